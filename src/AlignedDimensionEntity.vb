@@ -277,7 +277,7 @@ Public Class AlignedDimensionEntity
             effectivePenWidth = Math.Max(0.75F, GetEffectiveLineWeight(layerManager) * 0.5F)
         End If
         If IsSelected Then
-            effectiveColor = Color.Red
+            effectiveColor = System.Drawing.Color.Red
             effectivePenWidth += 1.0F
         End If
         Dim pen = GdiResourceCache.GetPen(effectiveColor, effectivePenWidth, Nothing)

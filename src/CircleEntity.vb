@@ -79,7 +79,7 @@ Public Class CircleEntity
         If IsSelected Then
             ' Drawn after the normal stroke and 2 px wider, so the red dashes cover the circle's
             ' own line.
-            Dim selectedPen = WelveZa.GdiResourceCache.GetPen(Color.Red, effectiveLineWeight + 2, _highlightDashPattern)
+            Dim selectedPen = WelveZa.GdiResourceCache.GetPen(System.Drawing.Color.Red, effectiveLineWeight + 2, _highlightDashPattern)
             g.DrawEllipse(selectedPen, center.X - rPx, center.Y - rPx, diameterPx, diameterPx)
         End If
     End Sub
@@ -92,36 +92,36 @@ Public Class CircleEntity
     Private Function ColorFromString(colorString As String) As Color
         ' Matching ignores case; null, empty and unknown names all give black.
         If String.IsNullOrEmpty(colorString) Then
-            Return Color.Black ' Varsayılan renk
+            Return System.Drawing.Color.Black ' Varsayılan renk
         End If
 
         ' İngilizce renk isimlerini standart Color nesnesine çevir
         If colorString.Equals("black", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Black
+            Return System.Drawing.Color.Black
         ElseIf colorString.Equals("white", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.White
+            Return System.Drawing.Color.White
         ElseIf colorString.Equals("red", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Red
+            Return System.Drawing.Color.Red
         ElseIf colorString.Equals("green", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Green
+            Return System.Drawing.Color.Green
         ElseIf colorString.Equals("blue", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Blue
+            Return System.Drawing.Color.Blue
         ElseIf colorString.Equals("yellow", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Yellow
+            Return System.Drawing.Color.Yellow
         ElseIf colorString.Equals("cyan", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Cyan
+            Return System.Drawing.Color.Cyan
         ElseIf colorString.Equals("magenta", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Magenta
+            Return System.Drawing.Color.Magenta
         ElseIf colorString.Equals("orange", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Orange
+            Return System.Drawing.Color.Orange
         ElseIf colorString.Equals("purple", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Purple
+            Return System.Drawing.Color.Purple
         ElseIf colorString.Equals("gray", StringComparison.OrdinalIgnoreCase) OrElse
                colorString.Equals("grey", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Gray
+            Return System.Drawing.Color.Gray
         Else
             ' Bilinmeyen renk için varsayılan
-            Return Color.Black
+            Return System.Drawing.Color.Black
         End If
     End Function
 

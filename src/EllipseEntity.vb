@@ -433,7 +433,7 @@ Partial Public Class EllipseEntity
             localAngles.Add(NormalizeAngleDeg(startDeg + sweepDeg))
         End If
 
-        Using handleBrush As New SolidBrush(Color.Red)
+        Using handleBrush As New SolidBrush(System.Drawing.Color.Red)
             For Each angleDeg As Single In localAngles
                 Dim angleRad As Single = angleDeg * CSng(Math.PI / 180.0F)
                 Dim lx = majorLen * CSng(Math.Cos(angleRad))

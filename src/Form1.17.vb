@@ -1,4 +1,3 @@
-Imports WelveZa.Entity
 Imports System.Collections.Generic
 Imports System.Collections.Concurrent
 Imports System.Linq
@@ -152,8 +151,6 @@ Partial Public Class Form1
     End Sub
 
     Private Sub InitializeLayerControls()
-        ' Layer ComboBox için olay bağlantıları
-        AddHandler LayerComboBox.SelectedIndexChanged, AddressOf LayerComboBox_SelectedIndexChanged
 
         ' Mevcut katman varsa seç
         If LayerManagerRef.AktifKatman IsNot Nothing Then
@@ -313,8 +310,8 @@ Partial Public Class Form1
             End Using
         End Using
 
-        ' İmleci PanelCanvas'a uygula
-        PanelCanvas.Cursor = New Cursor(bmp.GetHicon())
+        ' İmleci PanelCanvas'a uygula (Mono's X11 cursors cannot take a GDI icon handle: the plain cross stands in)
+        PanelCanvas.Cursor = If(Type.GetType("Mono.Runtime") Is Nothing, New Cursor(bmp.GetHicon()), Cursors.Cross)
     End Sub
     Private Sub CreateCustomCursor()
         ' İmleç bitmap boyutu
@@ -368,7 +365,7 @@ Partial Public Class Form1
         End Using
 
         ' Özel bir imleç oluştur ve PanelCanvas'a uygula
-        customCursor = New Cursor(bmp.GetHicon())
+        customCursor = If(Type.GetType("Mono.Runtime") Is Nothing, New Cursor(bmp.GetHicon()), Cursors.Cross)
         PanelCanvas.Cursor = customCursor
     End Sub
 

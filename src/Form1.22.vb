@@ -429,8 +429,9 @@ Partial Public Class Form1
                     ExecutePrint(result.Settings, directPrint:=True)
             End Select
 
-            ' Focus returns to the canvas after every outcome, including Cancel.
+            ' Focus returns to the canvas after every outcome, including Cancel, and the dialog closes.
             Me.PanelCanvas.Focus()
+            printDialogForm.Close()
         End Sub
 
         ' The settings form is modeless so the canvas can still take window-selection clicks.

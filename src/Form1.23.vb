@@ -125,6 +125,13 @@ Partial Public Class Form1
         Return rect
     End Function
 
+    ' One page: the drawing inside printArea, scaled to the page's margins.
+    Private Sub PrintLayout(sender As Object, e As PrintPageEventArgs, printArea As RectangleF, scaleText As String,
+                            paperSize As PaperSize, landscape As Boolean, settings As PrintSettingsForm)
+        RenderPageToGraphics(e.Graphics, e.MarginBounds, settings, printArea)
+        e.HasMorePages = False
+    End Sub
+
     ''' <summary>
     ''' Sayfaya yazdırma işlemini gerçekleştirir (PrintPage mantığını kullanarak).
     ''' </summary>

@@ -4,7 +4,6 @@ Partial Public Class Form1
     Inherits Form
 
 
-    Private Property _angularDimCmd As AngularDimensionCommand
 
     Private Sub HandleCommandClick(e As MouseEventArgs, worldPoint As PointF, isCtrl As Boolean, isShift As Boolean)
         ' Dispatches a canvas click to the active command. CurrentCommand must be set before any

@@ -7,7 +7,6 @@ Partial Public Class Form1
 
 #Region "Değişkenler ve Özellikler"
 
-    Private Property LayerComboBox As LayerComboBoxControl ' Katman seçme kutusu
 
     ' Seçim penceresi için değişkenler
 

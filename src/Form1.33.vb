@@ -519,22 +519,31 @@ Partial Public Class Form1
         End If
     End Sub
 
+    Private Sub ResetDimensionTextPosition_Click(sender As Object, e As EventArgs)
+        If _selectionManager.Count <> 1 Then Return
+        If _dimTextEditor.ResetTextPosition(_selectionManager.Selected(0)) Then
+            SaveState()
+            PanelCanvas.Invalidate()
+            KomutAdiToolStripStatusLabel1.Text = "Ölçü yazısı konumu sıfırlandı"
+        End If
+    End Sub
+
     ' --- HIZLI ALAN KOMUTU - Hazır Nesnelerin Üzerine Tıklayınca Alanı Hesaplar ---
     ' Grafik Teorisi kullanılır (iç boşlukları bulur)
     Private Sub HandleFastAreaClick(worldPoint As PointF)
         Dim tolerance As Single = 0.01F ' Yüksek hassasiyet
         Dim result = BoundaryDetector.CalculateNetAreaAtPoint(Entities, worldPoint, tolerance, LayerManagerRef)
 
-        If result.outerBoundary Is Nothing Then
+        If result.OuterPolygon Is Nothing Then
             KomutAdiToolStripStatusLabel1.Text = "Hızlı Alan - Tıkladığınız noktada geçerli bir dış sınır bulunamadı."
             Return
         End If
 
-        Dim outerArea As Double = result.outerAreaUnits
-        Dim innerArea As Double = result.innerAreaUnits
-        Dim netAreaUnits As Double = result.netAreaUnits
+        Dim outerArea As Double = result.OuterArea
+        Dim innerArea As Double = result.InnerArea
+        Dim netAreaUnits As Double = result.NetArea
         ' A Nothing list of inner boundaries is reported as 0 holes, not as an error.
-        Dim innerCount As Integer = If(result.innerBoundaries IsNot Nothing, result.innerBoundaries.Count, 0)
+        Dim innerCount As Integer = If(result.InnerFaces IsNot Nothing, result.InnerFaces.Count, 0)
 
         Dim unitAbbr As String = GetUnitAbbreviation()
         ' The area unit is the length abbreviation with "2" appended, e.g. "m" becomes "m2".
@@ -583,7 +592,7 @@ Partial Public Class Form1
 
         ' Polar format: "5<30"
         If value.Contains("<") Then
-            Dim parts = value.Split("<"c, StringSplitOptions.None)
+            Dim parts = value.Split({"<"c}, StringSplitOptions.None)
             If parts.Length <> 2 Then Return False
 
             Dim lengthVal As Single

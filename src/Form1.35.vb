@@ -8,7 +8,6 @@ Partial Public Class Form1
     ' v25.7.31: WCS level (coordinate) of the source dimension line for dim-continue.
     ' NaN means no level recorded.
 
-    Private Property LayerComboBox As LayerComboBoxControl
 
     ''' <summary>
     ''' Returns the value shared by every selected entity. Otherwise it returns Nothing, which for a

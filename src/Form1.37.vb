@@ -527,9 +527,9 @@ Partial Public Class Form1
         Me.ZoomHizi = newZoomHizi
         Try
 
-            If Configuration.JsonSettingsManager.Instance IsNot Nothing AndAlso Configuration.JsonSettingsManager.Instance.Current IsNot Nothing Then
-                Configuration.JsonSettingsManager.Instance.Current.ZoomHizi = Me.ZoomHizi
-                Configuration.JsonSettingsManager.Instance.Save()
+            If JsonSettingsManager.Instance IsNot Nothing AndAlso JsonSettingsManager.Instance.Current IsNot Nothing Then
+                JsonSettingsManager.Instance.Current.ZoomHizi = Me.ZoomHizi
+                JsonSettingsManager.Instance.Save()
             End If
         Catch ex As Exception
             MessageBox.Show("Ayar kaydedilirken hata oluştu: " & ex.Message,

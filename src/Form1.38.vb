@@ -326,7 +326,6 @@ Partial Public Class Form1
         zoomLevel = viewport.Scale
         viewport.SetOriginToBottomLeft()
         viewport.WorldCenter = New PointF(0, 0)
-        KomutSatiriTextBox.PlaceholderText = "Komut girin veya komut için 'help' yazın..."
         KomutSatiriTextBox.AcceptsReturn = False
         KomutSatiriTextBox.Font = New Font("Consolas", 10.0F)
 
@@ -352,8 +351,7 @@ Partial Public Class Form1
                 ' Only the first argument is used, with any surrounding quotes removed.
                 Dim filePath = args(1).Trim(""""c)
                 If System.IO.File.Exists(filePath) Then
-                    ' BeginInvoke defers setting the file until Form1_Load has returned.
-                    BeginInvoke(Sub() _initialFileToOpen = filePath)
+                    ' Form1_Shown opens it through My.Application's pending path.
                     hasCommandLineFile = True
                 End If
             End If

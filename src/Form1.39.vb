@@ -7,6 +7,7 @@ Imports System.Text.Json
 Partial Public Class Form1
     Inherits Form
 
+    Private ReadOnly GuncellemeUrl As String = System.Configuration.ConfigurationManager.AppSettings("GuncellemeUrl")
 
     ' ----------------------------
     ' ---------- GÜNCELLEME ----------
@@ -25,7 +26,7 @@ Partial Public Class Form1
         Try
             ' Keeps only the text before the first space, so "2.4.1 beta" is sent as "2.4.1".
             Dim mevcutSurum As String = Application.ProductVersion.Split(" "c)(0).Trim()
-            Dim url As String = "https://updates.example/Welveza/Atacadguncellik.php?versiyon=" & Uri.EscapeDataString(mevcutSurum)
+            Dim url As String = If(GuncellemeUrl, "https://updates.example/Welveza/Atacadguncellik.php") & "?versiyon=" & Uri.EscapeDataString(mevcutSurum)
 
             Dim jsonSonuc As String
 

@@ -275,8 +275,6 @@ Partial Public Class Form1
     End Sub
 
 
-    ' Zoom hızı ayarı (örneğin 1.1 → %10 yakınlaşma)
-    Public Property ZoomHizi As Single
 
     Private Sub PanelCanvas_MouseWheel(sender As Object, e As MouseEventArgs) Handles PanelCanvas.MouseWheel
         ' Only the sign of Delta is used: each wheel event zooms exactly one step, however far the

@@ -175,7 +175,7 @@ Partial Public Class Form1
         writer.WriteLine(SafeFormat(endAngle))
     End Sub
 
-    Friend Function NormalizeAngle(angle As Single) As Single
+    Friend Shared Function NormalizeAngle(angle As Single) As Single
         ' VB Mod on Single keeps the sign of the dividend, so -30 Mod 360 is -30 and becomes 330,
         ' and 720 becomes 0. Finite input ends between 0 and 360.
         angle = angle Mod 360.0F

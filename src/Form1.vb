@@ -344,7 +344,7 @@ Partial Public Class Form1
     ' ---- Alan hesaplama (AreaCalc) için durum değişkenleri ----
     Private isPanningWithClick As Boolean
     Private panFirstClickWorld As PointF
-    Private panFirstClickScreen As Point
+    Private panFirstClickScreen As PointF
 
     Private areaPoints As List(Of PointF)
 #End Region

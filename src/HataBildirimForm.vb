@@ -4,7 +4,7 @@ Imports System.Reflection
 Imports Newtonsoft.Json
 
 Public Class HataBildirimForm
-    Private Const PhpUrl As String = "https://destek.example/destek/hatabildirimiatacad.php"
+    Private ReadOnly PhpUrl As String = If(System.Configuration.ConfigurationManager.AppSettings("HataBildirimUrl"), "https://destek.example/destek/hatabildirimiatacad.php")
     Private Const MinimumSktKarakter As Integer = 50
     Private ReadOnly _sktModu As Boolean
     Private ReadOnly _sktTarihi As Date?

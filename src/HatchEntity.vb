@@ -106,7 +106,7 @@ Public Class HatchEntity
             Dim hUpper As String = If(Me.HatchPattern, "LINE45").ToUpperInvariant()
 
             If hUpper = "SOLID" Then
-                Dim fb As SolidBrush = GdiResourceCache.GetBrush(Color.FromArgb(128, col))
+                Dim fb As SolidBrush = GdiResourceCache.GetBrush(System.Drawing.Color.FromArgb(128, col))
                 g.FillPath(fb, combinedPath)
             Else
                 ' The caller's clip is put back even when drawing throws. It is reassigned
@@ -170,7 +170,7 @@ Public Class HatchEntity
 
         ' Hatch lines are always 1 px and partly transparent, whatever the entity's line
         ' weight.
-        Dim pen As Pen = GdiResourceCache.GetPen(Color.FromArgb(180, col), 1.0F, Nothing)
+        Dim pen As Pen = GdiResourceCache.GetPen(System.Drawing.Color.FromArgb(180, col), 1.0F, Nothing)
 
         ' The lines are 2 × maxDim long and centred on the box, with offsets from -maxDim to
         ' maxDim. Because the half-diagonal is at most maxDim, this covers the whole box at

@@ -27,7 +27,7 @@ Public Class ImprovedHatchEntity
         Me.HatchPattern = "LINE45" ' Varsayılan pattern 45 derece çizgi
         Me.PatternScale = 1.0F
         Me.PatternAngle = 45.0F
-        Me.HatchColor = Color.Blue ' Varsayılan renk
+        Me.HatchColor = System.Drawing.Color.Blue ' Varsayılan renk
     End Sub
 
     ' Çizim metodu
@@ -45,7 +45,7 @@ Public Class ImprovedHatchEntity
             DrawHatchPattern(g, effectiveColor)
         Else
             ' Solid fill yap
-            Using fillBrush As New SolidBrush(Color.FromArgb(128, effectiveColor))
+            Using fillBrush As New SolidBrush(System.Drawing.Color.FromArgb(128, effectiveColor))
                 ' Alpha 128 lays the fill at about half opacity. FillPolygon joins the last
                 ' point back to the first.
                 g.FillPolygon(fillBrush, BoundaryPoints.ToArray())
@@ -53,7 +53,7 @@ Public Class ImprovedHatchEntity
         End If
 
         ' Sınır çizgisini çiz
-        Using borderPen As New Pen(Color.Red, 1)
+        Using borderPen As New Pen(System.Drawing.Color.Red, 1)
             ' The border is always red and 1 wide, whatever the effective colour or pattern.
             g.DrawPolygon(borderPen, BoundaryPoints.ToArray())
         End Using
@@ -64,7 +64,7 @@ Public Class ImprovedHatchEntity
     ''' </summary>
     Private Sub DrawHatchPattern(g As Graphics, baseColor As Color)
         ' Hatch pattern stilini al
-        Dim patternColor As Color = Color.FromArgb(200, baseColor)
+        Dim patternColor As Color = System.Drawing.Color.FromArgb(200, baseColor)
 
         ' Pen oluştur
         Using hatchPen As New Pen(patternColor, 0.5F)

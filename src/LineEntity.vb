@@ -71,33 +71,33 @@ Public Class LineEntity
     End Sub
 
     Private Function ColorFromString(colorString As String) As Color
-        If String.IsNullOrEmpty(colorString) Then Return Color.Black
+        If String.IsNullOrEmpty(colorString) Then Return System.Drawing.Color.Black
 
         If colorString.Equals("black", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Black
+            Return System.Drawing.Color.Black
         ElseIf colorString.Equals("red", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Red
+            Return System.Drawing.Color.Red
         ElseIf colorString.Equals("green", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Green
+            Return System.Drawing.Color.Green
         ElseIf colorString.Equals("blue", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Blue
+            Return System.Drawing.Color.Blue
         ElseIf colorString.Equals("yellow", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Yellow
+            Return System.Drawing.Color.Yellow
         ElseIf colorString.Equals("cyan", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Cyan
+            Return System.Drawing.Color.Cyan
         ElseIf colorString.Equals("magenta", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Magenta
+            Return System.Drawing.Color.Magenta
         ElseIf colorString.Equals("white", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.White
+            Return System.Drawing.Color.White
         ElseIf colorString.Equals("orange", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Orange
+            Return System.Drawing.Color.Orange
         ElseIf colorString.Equals("purple", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Purple
+            Return System.Drawing.Color.Purple
         ElseIf colorString.Equals("gray", StringComparison.OrdinalIgnoreCase) OrElse
            colorString.Equals("grey", StringComparison.OrdinalIgnoreCase) Then
-            Return Color.Gray
+            Return System.Drawing.Color.Gray
         Else
-            Return Color.Black
+            Return System.Drawing.Color.Black
         End If
     End Function
 

@@ -229,7 +229,7 @@ Public Class MTextEntity
                     g.TranslateTransform(-screenPos.X, -screenPos.Y)
                 End If
 
-                Dim selPen = GdiResourceCache.GetPen(Color.OrangeRed, 1.5F, _selectionDashPattern)
+                Dim selPen = GdiResourceCache.GetPen(System.Drawing.Color.OrangeRed, 1.5F, _selectionDashPattern)
                 g.DrawRectangle(selPen, drawRect.X, drawRect.Y, drawRect.Width, drawRect.Height)
 
                 If state IsNot Nothing Then g.Restore(state)

@@ -142,7 +142,7 @@ Public Class PolygonEntity
             ' Hide the guide circle when it is too small on screen
             If screenRadius > 1 Then
                 ' Use dimmed color for the guide circle
-                Dim circleColor As Color = If(IsInscribed, Color.DodgerBlue, Color.DarkOrange)
+                Dim circleColor As Color = If(IsInscribed, System.Drawing.Color.DodgerBlue, System.Drawing.Color.DarkOrange)
                 ' This pen is created locally and disposed here. The outline pens come from
                 ' GdiResourceCache and are not disposed in this method.
                 Using circlePen As New Pen(circleColor, 1.0F)
@@ -172,7 +172,7 @@ Public Class PolygonEntity
 
         ' Draw selection highlight
         If IsSelected Then
-            Dim highlightPen = GdiResourceCache.GetPen(Color.Red, drawWidth + 1.5F, _highlightDashPattern)
+            Dim highlightPen = GdiResourceCache.GetPen(System.Drawing.Color.Red, drawWidth + 1.5F, _highlightDashPattern)
             g.DrawPolygon(highlightPen, screenPoints)
         End If
     End Sub

@@ -123,7 +123,7 @@ Public Class PolylineEntity
         End If
 
         If IsSelected Then
-            Dim highlightPen = GdiResourceCache.GetPen(Color.Red, drawWidth + 1.5F, _highlightDashPattern)
+            Dim highlightPen = GdiResourceCache.GetPen(System.Drawing.Color.Red, drawWidth + 1.5F, _highlightDashPattern)
             If IsClosed AndAlso drawPoints.Length >= 3 Then
                 g.DrawPolygon(highlightPen, drawPoints)
             Else
@@ -132,8 +132,8 @@ Public Class PolylineEntity
 
             ' Draw vertex markers for the down-sampled array, not the original full list
             Dim skip = Math.Max(1, drawPoints.Length \ 500)
-            Dim brush = GdiResourceCache.GetBrush(Color.Yellow)
-            Dim outlinePen = GdiResourceCache.GetPen(Color.DarkOrange, 1.0F, Nothing)
+            Dim brush = GdiResourceCache.GetBrush(System.Drawing.Color.Yellow)
+            Dim outlinePen = GdiResourceCache.GetPen(System.Drawing.Color.DarkOrange, 1.0F, Nothing)
             For i = 0 To drawPoints.Length - 1 Step skip
                 Dim pt = drawPoints(i)
                 g.FillEllipse(brush, pt.X - 3, pt.Y - 3, 6, 6)

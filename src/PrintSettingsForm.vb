@@ -260,7 +260,7 @@ Public Class PrintSettingsForm
         Me.Controls.Add(btnCancel)
         Me.Controls.Add(btnPrint)
 
-        ' Enter runs btnPrint_Click, and Esc closes through btnCancel's DialogResult.Cancel.
+        ' Enter runs btnPrint_Click, and Esc runs btnCancel_Click.
         Me.AcceptButton = btnPrint
         Me.CancelButton = btnCancel
     End Sub
@@ -1258,15 +1258,42 @@ Public Class PrintSettingsForm
     End Sub
 
     ' Durumun dışarıya bildirilmesi için event
-    Public Event WindowSelectionRequested()
-    Public Event FormFinishedWithResult(result As DialogResult, directPrint As Boolean)
+    Public Event WindowSelectionRequested(onSelected As PrintWindowSelectedHandler)
+    Public Event FormFinishedWithResult(result As PrintSettingsFormResult)
+
+    Private _finished As Boolean
 
     ''' <summary>
-    ''' Only raises the event. It neither closes the form nor sets DialogResult, so closing is up to
-    ''' the listener.
+    ''' Only raises the event: OK with directPrint is Print, OK alone is Preview, anything else is
+    ''' Cancel. It neither closes the form nor sets DialogResult, so closing is up to the listener.
     ''' </summary>
     Public Sub NotifyFinish(result As DialogResult, directPrint As Boolean)
-        RaiseEvent FormFinishedWithResult(result, directPrint)
+        _finished = True
+        Dim action As PrintFormAction = If(result <> DialogResult.OK, PrintFormAction.Cancel,
+                                           If(directPrint, PrintFormAction.Print, PrintFormAction.Preview))
+        RaiseEvent FormFinishedWithResult(New PrintSettingsFormResult With {.Action = action, .Settings = Me})
     End Sub
 
+    ' The form is modeless, so İptal (and Esc) does not close it by its DialogResult; the listener does.
+    Private Sub btnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
+        NotifyFinish(DialogResult.Cancel, False)
+    End Sub
+
+    ' Closing the window without a result counts as Cancel.
+    Private Sub PrintSettingsForm_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        If Not _finished Then NotifyFinish(DialogResult.Cancel, False)
+    End Sub
+
+End Class
+
+Public Enum PrintFormAction
+    Cancel
+    Preview
+    Print
+End Enum
+
+''' <summary>What the print settings dialog finished with, and the dialog holding the settings.</summary>
+Public Class PrintSettingsFormResult
+    Public Property Action As PrintFormAction
+    Public Property Settings As PrintSettingsForm
 End Class

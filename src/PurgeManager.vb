@@ -8,18 +8,23 @@ Public Module PurgeManager
     ''' <summary>
     ''' Purge sonucu — kaç tanım silindi, kaç blok silindi.
     ''' </summary>
-    Public Structure PurgeResult
+    Public Class PurgeResult
         ''' <summary>Silinen katman sayısı</summary>
-        Public LayerCount As Integer
+        Public LayersPurged As Integer
         ''' <summary>Silinen yazı stili sayısı</summary>
-        Public TextStyleCount As Integer
+        Public TextStylesPurged As Integer
         ''' <summary>Silinen ölçü stili sayısı</summary>
-        Public DimStyleCount As Integer
+        Public DimStylesPurged As Integer
         ''' <summary>Silinen blok tanım sayısı</summary>
-        Public BlockCount As Integer
+        Public BlocksPurged As Integer
         ''' <summary>Toplam kaç entity parçası temizlendi</summary>
         Public EntitiesCleaned As Integer
-    End Structure
+        Public ReadOnly Property TotalCount As Integer
+            Get
+                Return LayersPurged + TextStylesPurged + DimStylesPurged + BlocksPurged
+            End Get
+        End Property
+    End Class
 
     ''' <summary>
     ''' Listede geçen entity'lerin kullandığı katman adlarını toplar.
@@ -36,6 +41,15 @@ Public Module PurgeManager
                 [set].Add(entity.Layer)
             End If
         Next
+        ' Layers used only inside block definitions count as used too.
+        If BlockManager.Blocks IsNot Nothing Then
+            For Each blockDef As Block In BlockManager.Blocks.Values
+                If blockDef Is Nothing OrElse blockDef.Entities Is Nothing Then Continue For
+                For Each bEnt As Entity In blockDef.Entities
+                    If bEnt IsNot Nothing AndAlso Not String.IsNullOrEmpty(bEnt.Layer) Then [set].Add(bEnt.Layer)
+                Next
+            Next
+        End If
         Return [set]
     End Function
 
@@ -170,11 +184,9 @@ Public Module PurgeManager
             Next
 
             For Each name In toRemove
-                ' Only deletions that KatmanSil reports as done are counted, so LayerCount can be
-                ' lower than the number of layers shown in the preview.
-                If layerManager.KatmanSil(name) Then
-                    result.LayerCount += 1
-                End If
+                ' "0" and the active layer are kept above, so RemoveLayer does not refuse these.
+                layerManager.RemoveLayer(name)
+                result.LayersPurged += 1
             Next
         End If
 
@@ -199,7 +211,7 @@ Public Module PurgeManager
 
             For Each ts In toRemove
                 If TextStyleManager.Instance.RemoveStyle(ts.Name) Then
-                    result.TextStyleCount += 1
+                    result.TextStylesPurged += 1
                 End If
             Next
         End If
@@ -223,8 +235,8 @@ Public Module PurgeManager
             Next
 
             For Each ds In toRemove
-                If DimensionStyleManager.Instance.RemoveStyle(ds.Name) Then
-                    result.DimStyleCount += 1
+                If DimensionStyleManager.Instance.RemoveStyle(ds) Then
+                    result.DimStylesPurged += 1
                 End If
             Next
         End If
@@ -233,7 +245,7 @@ Public Module PurgeManager
         If purgeBlocks AndAlso BlockManager.Blocks IsNot Nothing Then
             Dim usedBlocks = GetUsedBlockNames(entities)
 
-            ' The keys are copied because DeleteBlock changes Blocks during the loop.
+            ' The keys are copied because Remove changes Blocks during the loop.
             Dim blockNames = New List(Of String)(BlockManager.Blocks.Keys)
             For Each bn In blockNames
                 If String.IsNullOrEmpty(bn) Then Continue For
@@ -241,9 +253,9 @@ Public Module PurgeManager
                 ' the entity list.
                 If usedBlocks.Contains(bn) Then Continue For
 
-                ' A failed DeleteBlock leaves the block in place and adds nothing to BlockCount.
-                If BlockManager.DeleteBlock(bn) Then
-                    result.BlockCount += 1
+                ' A failed Remove leaves the block in place and adds nothing to BlockCount.
+                If BlockManager.Blocks.Remove(bn) Then
+                    result.BlocksPurged += 1
                 End If
             Next
         End If

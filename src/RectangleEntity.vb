@@ -112,7 +112,7 @@ Public Class RectangleEntity
         If IsSelected Then
             ' The red dashed overlay is 2 units wider than the base pen so it shows around the
             ' normal outline.
-            Dim overlayPen As Pen = GdiResourceCache.GetPen(Color.Red, effLineWeight + 2.0F, _highlightDashPattern)
+            Dim overlayPen As Pen = GdiResourceCache.GetPen(System.Drawing.Color.Red, effLineWeight + 2.0F, _highlightDashPattern)
             g.DrawRectangle(overlayPen, left, top, Math.Max(0.5F, w), Math.Max(0.5F, h))
         End If
     End Sub

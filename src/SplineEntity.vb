@@ -302,8 +302,8 @@ Public Class SplineEntity
             screenCP(i) = WorldToScreen(ControlPoints(i))
         Next
 
-        Dim pCP = GdiResourceCache.GetPen(Color.RoyalBlue, 1.0F, Nothing)
-        Dim bCP = GdiResourceCache.GetBrush(Color.FromArgb(120, Color.RoyalBlue))
+        Dim pCP = GdiResourceCache.GetPen(System.Drawing.Color.RoyalBlue, 1.0F, Nothing)
+        Dim bCP = GdiResourceCache.GetBrush(System.Drawing.Color.FromArgb(120, System.Drawing.Color.RoyalBlue))
 
         For i = 0 To n - 1
             Dim p = screenCP(i)
@@ -312,7 +312,7 @@ Public Class SplineEntity
         Next
 
         If n >= 2 Then
-            Dim pDot = GdiResourceCache.GetPen(Color.RoyalBlue, 1.0F, _dotDashPattern)
+            Dim pDot = GdiResourceCache.GetPen(System.Drawing.Color.RoyalBlue, 1.0F, _dotDashPattern)
             g.DrawLines(pDot, screenCP)
         End If
     End Sub
@@ -335,7 +335,7 @@ Public Class SplineEntity
         Dim screenWidth As Single = Math.Abs(bottomRight.X - topLeft.X)
         Dim screenHeight As Single = Math.Abs(bottomRight.Y - topLeft.Y)
 
-        Dim selectionPen = GdiResourceCache.GetPen(Color.OrangeRed, 1.5F,
+        Dim selectionPen = GdiResourceCache.GetPen(System.Drawing.Color.OrangeRed, 1.5F,
             _highlightDashPattern)
 
         g.DrawRectangle(selectionPen, screenX, screenY, screenWidth, screenHeight)

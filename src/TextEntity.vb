@@ -666,12 +666,12 @@ Public Class TextEntity
             Dim offsetY As Single = drawY - posScreen.Y
 
             ' Highlight frame (cached dash pattern)
-            Dim highlightPen As Pen = GdiResourceCache.GetPen(Color.OrangeRed, 1.5F, _highlightDashPattern)
+            Dim highlightPen As Pen = GdiResourceCache.GetPen(System.Drawing.Color.OrangeRed, 1.5F, _highlightDashPattern)
             ' A 2 px margin on every side, so 4 px is added to the width and height.
             g.DrawRectangle(highlightPen, offsetX - 2, offsetY - 2, pixelSize.Width + 4, pixelSize.Height + 4)
 
             ' Origin marker at (0,0)
-            Dim originBrush As SolidBrush = GdiResourceCache.GetBrush(Color.Green)
+            Dim originBrush As SolidBrush = GdiResourceCache.GetBrush(System.Drawing.Color.Green)
             ' A 6 px marker centred on the insertion point.
             g.FillEllipse(originBrush, -3, -3, 6, 6)
         Finally

@@ -524,7 +524,7 @@ Public Class TrimCommand
 
     '--- Ellipse yardımcı fonksiyonlar ----------------------------------------------
 
-    Private Function GetEllipsePointAtAngle(ellipse As EllipseEntity, angleDeg As Single) As PointF
+    Friend Shared Function GetEllipsePointAtAngle(ellipse As EllipseEntity, angleDeg As Single) As PointF
         Dim a = ellipse.MajorAxisLength
         Dim b = ellipse.MinorAxisLength
         Dim angleRad = ellipse.RotationAngle * Math.PI / 180.0
@@ -541,16 +541,16 @@ Public Class TrimCommand
         )
     End Function
 
-    Private Function IsFullEllipseEntity(ellipse As EllipseEntity) As Boolean
+    Friend Shared Function IsFullEllipseEntity(ellipse As EllipseEntity) As Boolean
         Dim span As Single = Math.Abs(ellipse.EndAngle - ellipse.StartAngle)
         ' Spans of 359.9° or more, or exactly 0 to 360, count as full.
         Return span >= 359.9! OrElse (Math.Abs(ellipse.StartAngle) < 0.001F AndAlso Math.Abs(ellipse.EndAngle - 360.0F) < 0.001F)
     End Function
 
-    Private Function GetEllipseSpanDeg(ellipse As EllipseEntity) As (Start As Single, Sweep As Single)
+    Friend Shared Function GetEllipseSpanDeg(ellipse As EllipseEntity) As (Start As Single, Sweep As Single)
         If IsFullEllipseEntity(ellipse) Then Return (0.0F, 360.0F)
-        Dim s = _host.NormalizeAngle(ellipse.StartAngle)
-        Dim e = _host.NormalizeAngle(ellipse.EndAngle)
+        Dim s = Form1.NormalizeAngle(ellipse.StartAngle)
+        Dim e = Form1.NormalizeAngle(ellipse.EndAngle)
         Dim sweep = e - s
         ' When the normalized end is not past the start, the span wraps through 0. Example: start
         ' 300, end 60 gives sweep 120.
@@ -567,7 +567,7 @@ Public Class TrimCommand
         Return d <= sweepDeg + 0.01F
     End Function
 
-    Private Function EllipseToLines(ellipse As EllipseEntity) As List(Of LineEntity)
+    Friend Shared Function EllipseToLines(ellipse As EllipseEntity) As List(Of LineEntity)
         Dim lines As New List(Of LineEntity)()
         If ellipse Is Nothing OrElse ellipse.MajorAxisLength <= 0.0001F OrElse ellipse.MinorAxisLength <= 0.0001F Then Return lines
 
