@@ -76,8 +76,10 @@ Public Class ColorPenTableForm
         Me.Controls.Add(btnOK)
         Me.AcceptButton = btnOK
         Me.CancelButton = btnCancel
+    End Sub
 
-        ' This runs while PenTable is still the empty initial dictionary.
+    ' The grid is filled once the caller has set PenTable.
+    Private Sub ColorPenTableForm_Load(sender As Object, e As EventArgs) Handles Me.Load
         LoadTable()
     End Sub
 

@@ -130,8 +130,10 @@ Partial Public Class EllipseEntity
             g.SmoothingMode = SmoothingMode.AntiAlias
 
             g.TranslateTransform(center.X, center.Y)
-            ' After the translate, the origin is the screen centre. The rotation aligns local
-            ' X with the major axis, so the shape can be built axis-aligned.
+            ' After the translate, the origin is the screen centre. Screen Y points down, so it is
+            ' flipped to world Y first; the rotation then aligns local X with the major axis, so
+            ' the shape can be built axis-aligned.
+            g.ScaleTransform(1.0F, -1.0F)
             g.RotateTransform(RotationAngle)
 
             Using pen As New Pen(effectiveColor, penWidth)

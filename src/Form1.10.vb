@@ -289,8 +289,9 @@ Partial Public Class Form1
                     Dim sH = g.Save()
                     Try
                         g.TranslateTransform(ctrS.X, ctrS.Y)
-                        ' The rotation is applied about the centre, after the translate, and the
-                        ' ellipse is then drawn around the origin.
+                        ' The rotation is applied about the centre, after the translate and the
+                        ' flip of screen Y to world Y, and the ellipse is then drawn around the origin.
+                        g.ScaleTransform(1.0F, -1.0F)
                         g.RotateTransform(elli.RotationAngle)
                         ' A span of 359.9 or more, or exactly 0 to 360, is drawn as a closed
                         ' ellipse.

@@ -164,15 +164,13 @@ Partial Public Class Form1
                 form.FontFamily = mtext.FontFamily
                 form.TextHeight = mtext.TextHeight
                 form.Alignment = mtext.Alignment
-                ' For MText, the undo state is saved and the style fields are applied before the
-                ' text is compared. Changing only the font, height or alignment therefore still
-                ' counts as an edit.
+                ' For MText, the style fields are applied before the text is compared. Changing
+                ' only the font, height or alignment therefore still counts as an edit.
                 If form.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
 
                 newText = form.TextValue
                 If String.IsNullOrWhiteSpace(newText) Then Exit Sub
 
-                SaveState()
                 mtext.FontFamily = form.FontFamily
                 mtext.TextHeight = form.TextHeight
                 mtext.Alignment = form.Alignment
@@ -183,12 +181,12 @@ Partial Public Class Form1
             If String.IsNullOrWhiteSpace(inputText) Then Exit Sub
             newText = inputText
             If newText = currentText Then Exit Sub
-            SaveState()
         End If
 
-        ' Reached for MText with unchanged text. Its style changes are already applied, so only a
-        ' redraw is needed.
+        ' Reached for MText with unchanged text. Its style changes are already applied, so only the
+        ' undo state and a redraw are needed.
         If newText = currentText Then
+            SaveState()
             PanelCanvas.Invalidate()
             Exit Sub
         End If
@@ -196,6 +194,7 @@ Partial Public Class Form1
         textEntity.TextString = newText
         ' New text changes the extent, so cached bounds must be rebuilt.
         textEntity.InvalidateBoundsCache()
+        SaveState()
         PanelCanvas.Invalidate()
         KomutAdiToolStripStatusLabel1.Text = "Metin güncellendi"
     End Sub
@@ -650,6 +649,7 @@ Partial Public Class Form1
         For Each ent In Entities
             ConvertEntity(ent, scaleFactor)
         Next
+        MarkSpatialGridDirty()
 
         ' Görünümü ölçekle
         panOffset.X *= scaleFactor

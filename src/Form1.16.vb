@@ -631,8 +631,8 @@ Partial Public Class Form1
                         .Color = "ByLayer",
                         .LineType = "ByLayer",
                         .HatchPattern = hatchPattern,
-                        .PatternScale = 1.0F,
-                        .PatternAngle = 45.0F
+                        .PatternScale = currentHatchScale,
+                        .PatternAngle = currentHatchAngle
                     }
                     ApplyActiveDrawingProperties(hatchEntity)
                     Entities.Add(hatchEntity)
@@ -768,7 +768,7 @@ Partial Public Class Form1
     ' ========================================
     '   ORTHO MODU KONTROLÜ
     ' ========================================
-    Private Sub ToggleOrtho()
+    Private Sub ToggleOrtho() Handles OrthoToolStripMenuItem.Click
         OrthoMode = Not OrthoMode
         UpdateOrthoStatus()
         PanelCanvas.Invalidate() ' Ekranı yenile

@@ -201,11 +201,9 @@ Partial Public Class Form1
 
         ' Önce 0 katmanı aktif yap
         LayerManagerRef.SortLayersByName()
-        ' Every sync makes layer "0" the active layer whenever it exists, overriding whatever was
-        ' active before; the name read next is therefore "0" in that case, and only falls back to
-        ' the previous active layer when no "0" layer exists.
+        ' Layer "0" becomes active only when the active layer is missing or no longer in the list.
         Dim zeroLayer = LayerManagerRef.GetLayerByName("0")
-        If zeroLayer IsNot Nothing Then
+        If zeroLayer IsNot Nothing AndAlso Not LayerManagerRef.TumKatmanlar.Contains(LayerManagerRef.AktifKatman) Then
             LayerManagerRef.AktifKatman = zeroLayer
         End If
 
@@ -793,7 +791,8 @@ Partial Public Class Form1
             settingsForm.NumberOfLines = GetCurrentMultilineCount()
 
             ' Formu göster ve sonuç değerlendir
-            If settingsForm.ShowDialog() = DialogResult.OK Then
+            settingsForm.ShowDialog()
+            If settingsForm.DialogResult = DialogResult.OK Then
                 ' Ayarlar kaydedildiyse, yeni değerleri kullan
                 SetMultilineSettings(settingsForm.OffsetDistance, settingsForm.NumberOfLines)
 

@@ -111,12 +111,6 @@ Partial Public Class Form1
             Return
         End If
 
-        ' Undo state kaydet
-
-        SaveState()
-
-        ' The undo state was already saved before any removal, even if every selected entity turns
-        ' out to be locked.
         Dim deletedCount As Integer = 0
         Dim lockedCount As Integer = 0
 
@@ -133,6 +127,9 @@ Partial Public Class Form1
                 deletedCount += 1
             End If
         Next
+
+        ' Undo state kaydet
+        SaveState()
 
         ' Selection'ı temizle
         If _selectionManager IsNot Nothing Then
@@ -189,8 +186,8 @@ Partial Public Class Form1
                 ExecuteEraseCommand()
                 Return True
 
-            ' Escape cancels panning first. Otherwise it only clears the selection and leaves the
-            ' current command unchanged.
+            ' Escape cancels panning first. Otherwise it goes on to Form1_KeyDown, which cancels the
+            ' active command or mode, or clears the selection when none is active.
             Case Keys.Escape ' ESC tuşu
 
                 ' Önce pan komutu aktifse onu iptal et
@@ -200,8 +197,8 @@ Partial Public Class Form1
                     ResetCommand()
                     KomutAdiToolStripStatusLabel1.Text = "Pan iptal edildi"
                 Else
-                    ' Seçim modülü iptal komutunu çalıştır
-                    ClearSelection()
+                    ' Aktif komut/mod iptali veya seçim temizleme Form1_KeyDown'da
+                    Form1_KeyDown(Me, New KeyEventArgs(keyData))
                 End If
                 Return True
 

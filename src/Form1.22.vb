@@ -523,13 +523,13 @@ Partial Public Class Form1
 
             Dim printArea As RectangleF = RectangleF.Empty
 
-            ' Area priority is the selected window first, then the visible view, then an extent
+            ' The area chosen in the dialog: the selected window, the visible view, or else an extent
             ' computed from the entities.
-            If Not settings.SelectedWindowArea.IsEmpty Then
+            If settings.PrintArea = "window" AndAlso Not settings.SelectedWindowArea.IsEmpty Then
                 printArea = settings.SelectedWindowArea
 
                 ' 2. Ekran görünümü
-            ElseIf viewport IsNot Nothing Then
+            ElseIf settings.PrintArea = "view" AndAlso viewport IsNot Nothing Then
                 Dim viewBounds As RectangleF = viewport.GetVisibleWorldBounds()
                 If Not viewBounds.IsEmpty Then
                     ' The visible view is padded by 2% of its larger side. A 200 × 100 view gets 4

@@ -170,7 +170,7 @@ Partial Public Class Form1
         Function(pt) As PointF
             Return New PointF(
             wsX + (pt.X - printArea.X) * pageScale,
-            wsY + (pt.Y - printArea.Y) * pageScale)
+            wsY + (printArea.Y + printArea.Height - pt.Y) * pageScale)
         End Function
 
         ' Yazdırılacak alanı kırp: yalnızca yazdırma alanı sınırları içinde

@@ -214,8 +214,8 @@ Partial Public Class Form1
         Dim isect = GetLineLineInfiniteIntersection(line1.StartPoint, line1.EndPoint, line2.StartPoint, line2.EndPoint)
         If Not isect.HasValue Then KomutAdiToolStripStatusLabel1.Text = "Chamfer - Çizgiler paralel" : Return
         Dim P = isect.Value
-        Dim u1 = GetUnitDirectionAwayFrom(P, line1.StartPoint, line1.EndPoint, pick1)
-        Dim u2 = GetUnitDirectionAwayFrom(P, line2.StartPoint, line2.EndPoint, pick2)
+        Dim u1 = GetUnitDirectionToward(P, line1.StartPoint, line1.EndPoint, pick1)
+        Dim u2 = GetUnitDirectionToward(P, line2.StartPoint, line2.EndPoint, pick2)
         ' With a distance of 0, the chamfer point is P itself.
         Dim T1 = New PointF(P.X + u1.X * d1, P.Y + u1.Y * d1)
         Dim T2 = New PointF(P.X + u2.X * d2, P.Y + u2.Y * d2)
@@ -317,7 +317,8 @@ Partial Public Class Form1
 #Region "Paste Commit / Cancel"
 
     Private Sub CommitPaste(releasePoint As PointF)
-        If CopiedEntities Is Nothing OrElse CopiedEntities.Count = 0 Then
+        Dim activeClipboard As List(Of Entity) = GetActiveClipboard()
+        If activeClipboard Is Nothing OrElse activeClipboard.Count = 0 Then
             ResetCommand()
             Return
         End If
@@ -333,8 +334,8 @@ Partial Public Class Form1
         Dim deltaY = targetPoint.Y - pasteBasePoint.Y
 
         Dim newEntities As New List(Of Entity)()
-        For Each original In CopiedEntities
-            ' Clones are moved and added, so CopiedEntities keeps its original positions and can
+        For Each original In activeClipboard
+            ' Clones are moved and added, so the clipboard keeps its original positions and can
             ' be pasted again.
             Dim cloned = original.Clone()
             MoveEntityForPreview(cloned, deltaX, deltaY)

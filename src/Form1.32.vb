@@ -114,8 +114,8 @@ Partial Public Class Form1
                 .Color = "ByLayer",
                 .LineType = "ByLayer",
                 .HatchPattern = hatchPattern,
-                .PatternScale = 1.0F,
-                .PatternAngle = 45.0F
+                .PatternScale = currentHatchScale,
+                .PatternAngle = currentHatchAngle
             }
             IsDrawing = True
             _perpendicularBasePoint = worldPoint

@@ -669,21 +669,21 @@ Partial Public Class Form1
 
             ' v25.7.31: Dim-continue offset.
             '   - Horizontal/vertical: the new dim's dim line keeps the source's
-            '     dim line level (source.dimline - lastEnd on the measured axis).
+            '     dim line level (source start + source offset - lastEnd on the measured
+            '     axis; both get the same text clearance from the style when drawn).
             '   - Other orientations: the source's stored DimensionLineOffset.
             '   - Fallback (error, NaN or infinity): dimContinueOffset (default 0.15f).
             Dim chainOffset As Single = dimContinueOffset
             If dimContinueSource IsNot Nothing Then
                 Try
-                    Dim srcDimLine = dimContinueSource.GetDimensionLinePosition().Item1
                     Select Case dimContinueOrientation.ToLower()
                         Case "horizontal"
                             ' Keeps the new dimension line at the source's level on the measured
-                            ' axis. Example: source dimension line at Y = 10 and last end at Y = 7
-                            ' give an offset of 3.
-                            chainOffset = srcDimLine.Y - dimContinueLastEnd.Y
+                            ' axis. Example: source start at Y = 0 with offset 10 and last end at
+                            ' Y = 7 give an offset of 3.
+                            chainOffset = dimContinueSource.StartPoint.Y + dimContinueSource.DimensionLineOffset - dimContinueLastEnd.Y
                         Case "vertical"
-                            chainOffset = srcDimLine.X - dimContinueLastEnd.X
+                            chainOffset = dimContinueSource.StartPoint.X + dimContinueSource.DimensionLineOffset - dimContinueLastEnd.X
                         Case Else
                             ' Non-h/v: use source's stored offset directly.
                             chainOffset = dimContinueSource.DimensionLineOffset

@@ -261,7 +261,6 @@ Partial Public Class Form1
         SnapEnabled = True ' Enable snap by default
         ChxBxNearest.Checked = False ' Nearest snap is OFF by default
         NearestSnapEnabled = False
-        InitializeLayerManager()
         InitializeCustomControls()
         InitializeSelectionInfrastructure()
         InitializeFocusManagement()

@@ -288,7 +288,7 @@ Partial Public Class Form1
             End If
 
             ' Paste returns early, so the snap label is not refreshed during paste.
-            If cmdLower = "paste" AndAlso CopiedEntities.Count > 0 Then
+            If cmdLower = "paste" AndAlso GetActiveClipboard() IsNot Nothing Then
                 ' Calculate delta from stored base point
                 Dim pastePoint = snappedWorldPoint
                 ' Every copy moves by the cursor's offset from the stored base point. With base
@@ -300,7 +300,7 @@ Partial Public Class Form1
                 pastePreviewEntities.Clear()
 
                 ' Reconstruct preview list
-                For Each obj In CopiedEntities
+                For Each obj In GetActiveClipboard()
                     Dim preview = obj.Clone()
                     MoveEntityForPreview(preview, deltaX, deltaY)
                     Try

@@ -83,7 +83,7 @@ Partial Public Class Form1
         KomutSatiriTextBox.Focus()
     End Sub
 
-    Private Sub Btn_MultiLine_Click(sender As Object, e As EventArgs) Handles Btn_MultiLine.Click
+    Private Sub Btn_MultiLine_Click(sender As Object, e As EventArgs) Handles Btn_MultiLine.Click, MultilineToolStripMenuItem.Click
         SetCurrentCommand("multiline")
         KomutSatiriTextBox.Focus()
     End Sub

@@ -57,6 +57,9 @@ Public Class PrintPreviewFullScreenForm
                                        ' Print errors are shown to the user instead of ending the
                                        ' application.
                                        Try
+                                           ' Mono's preview control leaves its preview controller on the
+                                           ' document, so the printer's controller is set back first.
+                                           _document.PrintController = New StandardPrintController()
                                            _document.Print()
                                        Catch ex As Exception
                                            MessageBox.Show("Yazdırma hatası:" & vbCrLf & ex.Message,

@@ -47,6 +47,43 @@ Friend Module FormDriver
         Return f.ScreenToWorld(New PointF(e.X, e.Y))
     End Function
 
+    ''' <summary>
+    ''' Runs body; each modal window that opens meanwhile (MessageBox, InputBox, a dialog) is handed to
+    ''' answer, which fills it in and closes it. Returns the texts of the windows answered.
+    ''' </summary>
+    Function Answering(answer As Action(Of Form), body As Action) As List(Of String)
+        Dim seen As New List(Of String)
+        Dim known = Application.OpenForms.Cast(Of Form)().ToList()
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               Dim dlg = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso Not known.Contains(x))
+                               If dlg Is Nothing Then Return
+                               known.Add(dlg)
+                               seen.Add(dlg.Text & ": " & String.Join(" ", AllTexts(dlg)))
+                               answer(dlg)
+                           End Sub
+        t.Start()
+        Try
+            body()
+        Finally
+            t.Dispose()
+        End Try
+        Return seen
+    End Function
+
+    ''' <summary>Presses the dialog's button whose text is given (OK, Evet, Tamam…).</summary>
+    Sub Press(dlg As Form, buttonText As String)
+        DirectCast(AllControls(dlg).First(Function(c) TypeOf c Is Button AndAlso c.Text.Replace("&", "") = buttonText), Button).PerformClick()
+    End Sub
+
+    Function AllControls(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(AllControls(x)))
+    End Function
+
+    Function AllTexts(c As Control) As IEnumerable(Of String)
+        Return AllControls(c).Select(Function(x) x.Text).Where(Function(s) Not String.IsNullOrEmpty(s))
+    End Function
+
     Sub Close(f As Form1)
         f.Entities.Clear()
         f.Dispose()
