@@ -246,6 +246,7 @@ Partial Public Class Form1
                     End If
                 ElseIf cevap = DialogResult.No Then
                     CleanupFormResources()
+                    JsonSettingsManager.Instance.Save()
                     Return
                 End If
             End If

@@ -253,7 +253,7 @@ Public Class Jalmelio2dFileManager
                     For Each pt In h.BoundaryPoints : pts.Add({pt.X, pt.Y}) : Next
                     data("BoundaryPoints") = pts
                     data("HatchPattern") = If(h.HatchPattern, "SOLID")
-                Case TypeOf ent Is TextEntity
+                Case TypeOf ent Is TextEntity AndAlso TypeOf ent IsNot MTextEntity
                     Dim t = DirectCast(ent, TextEntity)
                     data("PositionX") = t.Position.X : data("PositionY") = t.Position.Y
                     data("Text") = t.TextString : data("Height") = t.TextHeight

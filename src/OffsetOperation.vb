@@ -204,12 +204,12 @@ Public Class OffsetOperation
     End Function
 
     Private Shared Function GetOffsetSign(side As String) As Single
-        ' Any unrecognised side is treated like "right"/"outside". A null side throws here, and
+        ' Any unrecognised side is treated like "right"/"inside". A null side throws here, and
         ' OffsetEntity turns that into Nothing.
         Select Case side.ToLower()
-            Case "left", "inside"
+            Case "left", "outside"
                 Return 1.0F
-            Case "right", "outside"
+            Case "right", "inside"
                 Return -1.0F
             Case Else
                 Return -1.0F
