@@ -178,6 +178,11 @@ Public Class BlockReference
             textEnt.TextHeight *= uniformScale
             textEnt.Rotation = (textEnt.Rotation + Rotation) Mod 360
 
+        ElseIf TypeOf cloned Is EllipseEntity Then
+            Dim ell = DirectCast(cloned, EllipseEntity)
+            ell.CenterPoint = TransformPointFast(ell.CenterPoint, cosA, sinA)
+            ell.MajorAxisEndPoint = TransformPointFast(ell.MajorAxisEndPoint, cosA, sinA)
+
         ElseIf TypeOf cloned Is PointEntity Then
             Dim pointEnt = DirectCast(cloned, PointEntity)
             pointEnt.Position = TransformPointFast(pointEnt.Position, cosA, sinA)

@@ -170,6 +170,9 @@ Public Class BoundaryDetector
             If unique.Count >= 3 Then result.Add(unique)
         End If
 
+        ' With includeInner, the islands inside that boundary are returned after it.
+        If includeInner AndAlso result.Count > 0 Then result.AddRange(FindAllFacesAtPoint(entities, seedPoint, tolerance, layerManager).AllFaces)
+
         Return result
 
     End Function

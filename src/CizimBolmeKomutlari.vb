@@ -194,8 +194,8 @@ Public Module CizimBolmeKomutlari
                                                     pt1.X - circ.CenterPoint.X) * 180.0 / Math.PI))
         Dim a2 = NormalizeAngleDeg(CSng(Math.Atan2(pt2.Y - circ.CenterPoint.Y,
                                                     pt2.X - circ.CenterPoint.X) * 180.0 / Math.PI))
-        ' Equal angles remove nothing and return no arc.
-        If Math.Abs(a1 - a2) < 0.01F Then Exit Sub
+        ' Equal angles remove nothing: the circle itself is returned, so the caller keeps it.
+        If Math.Abs(a1 - a2) < 0.01F Then result.Add(circ) : Exit Sub
         Dim sweepAB = NormalizeAngleDeg(a2 - a1)
         Dim startAng = NormalizeAngleDeg(a2)
         Dim sweepBA = 360.0F - sweepAB

@@ -631,7 +631,8 @@ Partial Public Class Form1
         ' Gerçek dünya birimi olarak çok küçük bir tolerans değeri (yaklaşık 15 piksel)
         Dim worldTolerance As Single = 15.0F / tolerance
 
-        ' Walks from last to first, so later-added entities are appended to the selection first.
+        ' Walks from last to first, so later-added entities come first in the result.
+        Dim hits As New List(Of Entity)()
         For i As Integer = Entities.Count - 1 To 0 Step -1
             Dim ent As Entity = Entities(i)
 
@@ -639,13 +640,12 @@ Partial Public Class Form1
             If Not LayerManagerRef.CanSelectEntity(ent) Then Continue For
 
             If ent.IsPointOnEntity(worldPoint, worldTolerance) Then
-                ' Hits are appended to the existing selection rather than replacing it, and the
-                ' same list object is returned.
-                SelectedEntities.Add(ent)
+                ' Only this point's hits are returned; earlier picks are not carried over.
+                hits.Add(ent)
             End If
         Next
 
-        Return SelectedEntities
+        Return hits
     End Function
 
 End Class

@@ -588,6 +588,7 @@ Partial Public Class Form1
                 ' Clones decouple the clipboard from later edits to the selected originals.
                 CopiedEntities.Add(ent.Clone())
             Next
+            clipboardSource = ClipboardSourceType.Copy
             KomutAdiToolStripStatusLabel1.Text = $"{CopiedEntities.Count} nesne kopyalandı (Ctrl+V ile yapıştır)"
             PanelCanvas.Invalidate()
         Else

@@ -179,7 +179,7 @@ Partial Public Class Form1
     End Sub
     ''' <summary>
     ''' This needs LayerManagerRef with a non-null AktifKatman, since the layer name is read without
-    ''' a check. LineWeight is always copied as is, with no ByLayer case.
+    ''' a check. A current line weight of 0 stands for ByLayer.
     ''' </summary>
     Private Sub ApplyActiveDrawingProperties(ent As Entity)
         'Dinamik Entity özellikleri verilmesi için
@@ -203,9 +203,9 @@ Partial Public Class Form1
         End If
 
         ' --- Çizgi Kalınlığı (LineWeight) ---
-        ' Entity kendi LineWeight özelliğini tutuyor
-        ' Display sırasında Layer'dan kalınlık alınacak
+        ' 0 = ByLayer: kalınlık katmandan alınır, aksi halde entity kendi kalınlığını kullanır
         ent.LineWeight = currentDrawingLineWeight
+        ent.LineWeightIsByLayer = (currentDrawingLineWeight = 0.0F)
 
     End Sub
 

@@ -167,6 +167,7 @@ Partial Public Class Form1
 
         Entities.Clear()
         SelectedEntities.Clear()
+        _selectionManager?.Clear()
 
 
         ' Undo/redo temizle

@@ -133,6 +133,7 @@ Partial Public Class Form1
             For Each ent In SelectedEntities
                 CopiedEntities.Add(ent.Clone())
             Next
+            clipboardSource = ClipboardSourceType.Copy
 
             KomutAdiToolStripStatusLabel1.Text = $"{CopiedEntities.Count} nesne kopyalandı (Ctrl+V ile yapıştır)"
             PanelCanvas.Invalidate()

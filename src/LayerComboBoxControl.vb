@@ -204,9 +204,9 @@ Public Class LayerComboBoxControl
         Else
             scrollBar.Visible = True
             scrollBar.Enabled = True
-            ' The range is counted in pixels of hidden rows. For example, 12 layers with 8 visible
-            ' give 4 × 25 = 100.
-            scrollBar.Maximum = Math.Max(0, (layerControls.Count - maxVisibleItems) * rowHeight)
+            ' The range is the whole list height in pixels, so the largest reachable value
+            ' (Maximum - LargeChange + 1) uncovers the last row. For example, 9 layers give 236.
+            scrollBar.Maximum = layerControls.Count * (rowHeight + 1) + 2
             scrollBar.LargeChange = maxVisibleItems * rowHeight
         End If
         ' Each reload starts scrolled to the top.
