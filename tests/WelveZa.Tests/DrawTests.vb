@@ -25,6 +25,13 @@ Public Class DrawTests
                End Sub
     End Function
 
+    ''' <summary>The text command's dialogs: the settings dialog (Uygula), then the InputBox with the text.</summary>
+    Private Shared Function TextDialogs(text As String) As Action(Of Form)
+        Return Sub(d)
+                   If TypeOf d Is TextSettingsForm Then Press(d, "Uygula") Else Reply(text)(d)
+               End Sub
+    End Function
+
     Private Shared Function Near(a As PointF, b As PointF) As Boolean
         Return Math.Abs(a.X - b.X) < 0.001F AndAlso Math.Abs(a.Y - b.Y) < 0.001F
     End Function
@@ -227,17 +234,13 @@ Public Class DrawTests
     Public Sub TextAsksForSettingsThenTheTextAndSkipsAnEmptyText()
         Dim f = NewForm()
         Try
-            Dim answer = Sub(d As Form)
-                             If TypeOf d Is TextSettingsForm Then Press(d, "Uygula") Else Reply("")(d)
-                         End Sub
             Type(f, "text")
-            Answering(answer, Sub() Click(f, New PointF(1, 1)))
+            Answering(TextDialogs(""), Sub() Click(f, New PointF(1, 1)))
             Assert.Empty(f.Entities)
 
             Type(f, "text")
             Dim p As PointF
-            Answering(Sub(d) If TypeOf d Is TextSettingsForm Then Press(d, "Uygula") Else Reply("Kapı Ölçüsü")(d),
-                      Sub() p = Click(f, New PointF(1, 1)))
+            Answering(TextDialogs("Kapı Ölçüsü"), Sub() p = Click(f, New PointF(1, 1)))
             Dim t = f.Entities.OfType(Of TextEntity)().Single()
             Assert.Equal("Kapı Ölçüsü", t.TextString)
             Assert.Equal(p, t.Position)

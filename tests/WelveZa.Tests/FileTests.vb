@@ -42,7 +42,7 @@ Public Class FileTests
         Type(f, "")
     End Sub
 
-    ''' <summary>An ASCII DXF in code page 1254, as older Turkish AutoCAD writes it.</summary>
+    ''' <summary>An ASCII DXF in the given encoding: code page 1254 as older Turkish AutoCAD writes it, or UTF-8.</summary>
     Private Shared Sub WriteAsciiDxf(filePath As String, enc As Encoding)
         Dim pairs = {"0", "SECTION", "2", "TABLES", "0", "TABLE", "2", "LAYER",
                      "0", "LAYER", "2", "Kapı", "62", "3", "0", "ENDTAB", "0", "ENDSEC",
