@@ -655,8 +655,10 @@ Partial Public Class Form1
         panOffset.X *= scaleFactor
         panOffset.Y *= scaleFactor
         ' Zoom is divided by the same factor that multiplied the coordinates, so coordinate times
-        ' zoom stays the same.
+        ' zoom stays the same. The canvas draws through the viewport, so it follows too.
         zoomLevel /= scaleFactor
+        viewport.Scale = zoomLevel
+        viewport.WorldCenter = ScalePoint(viewport.WorldCenter, scaleFactor)
     End Sub
 
     ' Ölçek faktörünü hesapla (fromUnit'ten toUnit'e dönüşüm)

@@ -253,11 +253,8 @@ Partial Public Class Form1
     End Sub
     Private Sub PanelCanvas_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs) Handles PanelCanvas.PreviewKeyDown
         If e.KeyCode = Keys.F8 Then
-            OrthoMode = Not OrthoMode
-            UpdateOrthoStatus()
-            PanelCanvas.Invalidate() ' Çizgileri yeniden çiz
-            ' Marking F8 as an input key keeps it from being handled as a dialog key and lets the
-            ' panel receive it.
+            ' Ortho is toggled once, in Form1_KeyDown (KeyPreview). Marking F8 as an input key
+            ' keeps it from being handled as a dialog key and lets the panel receive it.
             e.IsInputKey = True
             Return
         End If

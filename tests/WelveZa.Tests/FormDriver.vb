@@ -40,6 +40,7 @@ Friend Module FormDriver
         Dim canvas = GetField(f, "PanelCanvas")
         Dim s = f.WorldToScreen(world)
         Dim e As New MouseEventArgs(button, 1, CInt(Math.Round(s.X)), CInt(Math.Round(s.Y)), 0)
+        Threading.Thread.Sleep(30) ' MouseMove handles at most one move each 25 ms
         CallPrivate(f, "PanelCanvas_MouseMove", canvas, e)
         CallPrivate(f, "PanelCanvas_MouseDown", canvas, e)
         CallPrivate(f, "PanelCanvas_MouseUp", canvas, e)
