@@ -2,10 +2,6 @@ Public Class DimensionHatchTests
 
     ' ---------- helpers ----------
 
-    Private Shared Function Status(f As Form1) As String
-        Return DirectCast(GetField(f, "KomutAdiToolStripStatusLabel1"), ToolStripStatusLabel).Text
-    End Function
-
     Private Shared Function Ctl(Of T As Control)(dlg As Form, name As String) As T
         Return DirectCast(AllControls(dlg).First(Function(c) c.Name = name), T)
     End Function
@@ -92,8 +88,7 @@ Public Class DimensionHatchTests
         Try
             Dim src As New LinearDimensionEntity(New PointF(0, 0), New PointF(2, 0)) With {
                 .Layer = "0", .DimensionOrientation = "horizontal", .DimensionLineOffset = -1, .DimensionStyleName = st.Name}
-            f.Entities.Add(src)
-            CallPrivate(f, "MarkSpatialGridDirty")
+            Add(f, src)
             Type(f, "dc")
             Click(f, New PointF(1, src.GetDimensionLinePosition().Item1.Y))
             Dim p = Click(f, New PointF(4, 0.5F))

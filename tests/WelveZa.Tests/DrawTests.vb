@@ -2,38 +2,16 @@ Public Class DrawTests
 
     ' ---------- helpers ----------
 
-    Private Shared Sub Key(f As Form1, keys As Keys)
-        CallPrivate(f, "Form1_KeyDown", f, New KeyEventArgs(keys))
-        Application.DoEvents()
-    End Sub
-
     ''' <summary>Enter as the keyboard sends it: the form sees it first (KeyPreview).</summary>
     Private Shared Sub Enter(f As Form1)
-        Key(f, Keys.Enter)
+        PressKey(f, Keys.Enter)
     End Sub
-
-    Private Shared Function Status(f As Form1) As String
-        Return DirectCast(GetField(f, "KomutAdiToolStripStatusLabel1"), ToolStripStatusLabel).Text
-    End Function
-
-    ''' <summary>Answers an InputBox with the given text.</summary>
-    Private Shared Function Reply(ParamArray texts As String()) As Action(Of Form)
-        Dim queue As New Queue(Of String)(texts)
-        Return Sub(d)
-                   AllControls(d).OfType(Of TextBox)().First().Text = queue.Dequeue()
-                   Press(d, "OK")
-               End Sub
-    End Function
 
     ''' <summary>The text command's dialogs: the settings dialog (Uygula), then the InputBox with the text.</summary>
     Private Shared Function TextDialogs(text As String) As Action(Of Form)
         Return Sub(d)
                    If TypeOf d Is TextSettingsForm Then Press(d, "Uygula") Else Reply(text)(d)
                End Sub
-    End Function
-
-    Private Shared Function Near(a As PointF, b As PointF) As Boolean
-        Return Math.Abs(a.X - b.X) < 0.001F AndAlso Math.Abs(a.Y - b.Y) < 0.001F
     End Function
 
     Private Shared Function Bounds(ents As IEnumerable(Of Entity)) As RectangleF
@@ -182,7 +160,7 @@ Public Class DrawTests
             Dim b = Click(f, New PointF(4, 0))
             Click(f, New PointF(2, 1))
             Dim el = f.Entities.OfType(Of EllipseEntity)().Single()
-            Assert.True(Near(New PointF((a.X + b.X) / 2, (a.Y + b.Y) / 2), el.CenterPoint))
+            Near(New PointF((a.X + b.X) / 2, (a.Y + b.Y) / 2), el.CenterPoint)
             Assert.Equal(b, el.MajorAxisEndPoint)
             Assert.Equal(0.5F, el.MinorAxisRatio, 2)
         Finally
@@ -291,7 +269,7 @@ Public Class DrawTests
         Dim f = NewForm()
         Try
             Dim before = SelectLineAndEllipse(f)
-            Key(f, Keys.Control Or Keys.B)
+            PressKey(f, Keys.Control Or Keys.B)
             Dim ref = f.Entities.OfType(Of BlockReference)().Single()
             Assert.Single(f.Entities)
             Assert.NotNull(BlockManager.GetBlock(ref.BlockName))
@@ -322,15 +300,15 @@ Public Class DrawTests
         Try
             f.Entities.Add(New LineEntity(New PointF(1, 1), New PointF(3, 2)) With {.Layer = "0"})
             CallPrivate(f, "SelectAllEntities")
-            Key(f, Keys.Control Or Keys.Shift Or Keys.X)
+            PressKey(f, Keys.Control Or Keys.Shift Or Keys.X)
             Assert.Empty(f.Entities)
-            Key(f, Keys.Control Or Keys.Shift Or Keys.V)
+            PressKey(f, Keys.Control Or Keys.Shift Or Keys.V)
             Dim p = Click(f, New PointF(5, 5))
             Dim ref = f.Entities.OfType(Of BlockReference)().Single()
             Assert.Equal(p, ref.InsertionPoint)
             Dim line = ref.Explode().OfType(Of LineEntity)().Single()
-            Assert.True(Near(p, line.StartPoint))
-            Assert.True(Near(New PointF(p.X + 2, p.Y + 1), line.EndPoint))
+            Near(p, line.StartPoint)
+            Near(New PointF(p.X + 2, p.Y + 1), line.EndPoint)
         Finally
             Close(f)
         End Try
@@ -353,14 +331,14 @@ Public Class DrawTests
             Click(f, New PointF(2, 3))              ' picks the reference line
             Dim p = Click(f, New PointF(2.5F, 1.2F))
             Dim first = f.Entities.OfType(Of LineEntity)().Last()
-            Assert.True(Near(New PointF(p.X, start.Y), first.EndPoint)) ' parallel to y = 3
+            Near(New PointF(p.X, start.Y), first.EndPoint) ' parallel to y = 3
             parallelButton.PerformClick()
 
             perpButton.PerformClick()
             Click(f, New PointF(2, 3))
             Dim q = Click(f, New PointF(3.1F, 2.5F))
             Dim second = f.Entities.OfType(Of LineEntity)().Last()
-            Assert.True(Near(New PointF(first.EndPoint.X, q.Y), second.EndPoint)) ' perpendicular to it
+            Near(New PointF(first.EndPoint.X, q.Y), second.EndPoint) ' perpendicular to it
         Finally
             Close(f)
         End Try
@@ -381,7 +359,7 @@ Public Class DrawTests
             Next
             Click(f, New PointF(3, 0.7F))
             Dim line = f.Entities.OfType(Of LineEntity)().Single()
-            Assert.True(Near(New PointF(start.X, start.Y + 1.5F), line.EndPoint))
+            Near(New PointF(start.X, start.Y + 1.5F), line.EndPoint)
         Finally
             Close(f)
         End Try

@@ -30,11 +30,6 @@ Public Class FileTests
                End Sub
     End Function
 
-    Private Shared Sub Key(f As Form1, keys As Keys)
-        CallPrivate(f, "Form1_KeyDown", f, New KeyEventArgs(keys))
-        Application.DoEvents()
-    End Sub
-
     Private Shared Sub DrawLine(f As Form1, a As PointF, b As PointF)
         Type(f, "line")
         Click(f, a)
@@ -84,9 +79,9 @@ Public Class FileTests
         Try
             DrawLine(f, New PointF(0, 0), New PointF(3, 1))
             CallPrivate(f, "SelectAllEntities")
-            Answering(Sub(d) Press(d, "No"), Sub() Key(f, Keys.Control Or Keys.N))
+            Answering(Sub(d) Press(d, "No"), Sub() PressKey(f, Keys.Control Or Keys.N))
             Assert.Single(f.Entities)
-            Dim seen = Answering(Sub(d) Press(d, "Yes"), Sub() Key(f, Keys.Control Or Keys.N))
+            Dim seen = Answering(Sub(d) Press(d, "Yes"), Sub() PressKey(f, Keys.Control Or Keys.N))
             Assert.Equal("Yeni Çizim", seen.Single().Split(":"c)(0))
             Assert.Empty(f.Entities)
             Assert.Equal(0, DirectCast(GetField(f, "_selectionManager"), SelectionManager).Count)
@@ -104,7 +99,7 @@ Public Class FileTests
             DrawLine(f, New PointF(0, 0), New PointF(3, 1))
             Assert.EndsWith(" *", f.Text)
             Dim target = Path.Combine(dir, "a.jalmelio2d")
-            Answering(FileDialogAnswer(target), Sub() Key(f, Keys.Control Or Keys.S))
+            Answering(FileDialogAnswer(target), Sub() PressKey(f, Keys.Control Or Keys.S))
             Assert.Equal("LineEntity", Jalmelio2dFileManager.Load(target).Entities.Single().Type)
             Assert.False(f.Text.EndsWith("*"))
             Assert.Contains(target, f.Text)
@@ -121,7 +116,7 @@ Public Class FileTests
         Try
             DrawLine(f, New PointF(0, 0), New PointF(3, 1))
             Dim sat = Path.Combine(dir, "b.sat2d")
-            Answering(FileDialogAnswer(sat), Sub() Key(f, Keys.Control Or Keys.Shift Or Keys.S))
+            Answering(FileDialogAnswer(sat), Sub() PressKey(f, Keys.Control Or Keys.Shift Or Keys.S))
             Assert.Equal("SAT2D", Encoding.ASCII.GetString(File.ReadAllBytes(sat), 0, 5))
             Assert.Single(Jalmelio2dFileManager.LoadSat2d(sat).Entities)
 
@@ -147,7 +142,7 @@ Public Class FileTests
         Jalmelio2dFileManager.Save(file1, ents, lm, "Duvar", "Meters")
         Dim f = NewForm()
         Try
-            Answering(FileDialogAnswer(file1), Sub() Key(f, Keys.Control Or Keys.O))
+            Answering(FileDialogAnswer(file1), Sub() PressKey(f, Keys.Control Or Keys.O))
             Dim c = f.Entities.OfType(Of CircleEntity)().Single()
             Assert.Equal(2.0F, c.Radius)
             Assert.Equal("Duvar", c.Layer)
@@ -211,7 +206,7 @@ Public Class FileTests
         Try
             DrawLine(f, New PointF(0, 0), New PointF(3, 1))
             Dim dxf = Path.Combine(dir, "f.dxf")
-            Answering(FileDialogAnswer(dxf), Sub() Key(f, Keys.Control Or Keys.E))
+            Answering(FileDialogAnswer(dxf), Sub() PressKey(f, Keys.Control Or Keys.E))
             Dim text = File.ReadAllText(dxf)
             Assert.Contains("AC1015", text)
             Assert.IsType(Of LineEntity)(DxfImporter.ImportFromDxf(dxf, New LayerManager()).Single())

@@ -48,6 +48,42 @@ Friend Module FormDriver
         Return f.ScreenToWorld(New PointF(e.X, e.Y))
     End Function
 
+    ''' <summary>Press at one world point, move and release at another (a drag on the canvas).</summary>
+    Sub Drag(f As Form1, fromPt As PointF, toPt As PointF)
+        Dim canvas = GetField(f, "PanelCanvas")
+        Dim a = f.WorldToScreen(fromPt), b = f.WorldToScreen(toPt)
+        Dim down As New MouseEventArgs(MouseButtons.Left, 1, CInt(a.X), CInt(a.Y), 0)
+        Dim up As New MouseEventArgs(MouseButtons.Left, 1, CInt(b.X), CInt(b.Y), 0)
+        CallPrivate(f, "PanelCanvas_MouseMove", canvas, down)
+        CallPrivate(f, "PanelCanvas_MouseDown", canvas, down)
+        CallPrivate(f, "PanelCanvas_MouseMove", canvas, up)
+        CallPrivate(f, "PanelCanvas_MouseUp", canvas, up)
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>A key on the form, as its key preview receives it (Enter on an empty command box, Delete, Ctrl+V…).</summary>
+    Sub PressKey(f As Form1, key As Keys)
+        CallPrivate(f, "Form1_KeyDown", f, New KeyEventArgs(key))
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>The status bar's command label text.</summary>
+    Function Status(f As Form1) As String
+        Return DirectCast(GetField(f, "KomutAdiToolStripStatusLabel1"), ToolStripStatusLabel).Text
+    End Function
+
+    ''' <summary>Puts an entity in the drawing the way the draw commands leave it (grid marked dirty).</summary>
+    Function Add(Of T As Entity)(f As Form1, ent As T) As T
+        f.Entities.Add(ent)
+        CallPrivate(f, "MarkSpatialGridDirty")
+        Return ent
+    End Function
+
+    ''' <summary>Asserts two points agree within tol on both axes.</summary>
+    Sub Near(expected As PointF, actual As PointF, Optional tol As Single = 0.001F)
+        Assert.True(Math.Abs(expected.X - actual.X) < tol AndAlso Math.Abs(expected.Y - actual.Y) < tol, $"expected {expected}, got {actual}")
+    End Sub
+
     ''' <summary>
     ''' Runs body; each modal window that opens meanwhile (MessageBox, InputBox, a dialog) is handed to
     ''' answer, which fills it in and closes it. Returns the texts of the windows answered.
@@ -70,6 +106,15 @@ Friend Module FormDriver
             t.Dispose()
         End Try
         Return seen
+    End Function
+
+    ''' <summary>Answers the InputBoxes that open, in turn, with the given texts.</summary>
+    Function Reply(ParamArray texts As String()) As Action(Of Form)
+        Dim queue As New Queue(Of String)(texts)
+        Return Sub(d)
+                   AllControls(d).OfType(Of TextBox)().First().Text = queue.Dequeue()
+                   Press(d, "OK")
+               End Sub
     End Function
 
     ''' <summary>Presses the dialog's button whose text is given (OK, Evet, Tamam…).</summary>

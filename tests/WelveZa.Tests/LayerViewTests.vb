@@ -10,16 +10,9 @@ Public Class LayerViewTests
         Return DirectCast(GetField(owner, name), T)
     End Function
 
-    Private Shared Function Status(f As Form1) As String
-        Return Ctl(Of ToolStripStatusLabel)(f, "KomutAdiToolStripStatusLabel1").Text
-    End Function
-
     ''' <summary>A line on the given layer, put in the drawing as a finished command leaves it.</summary>
     Private Shared Function AddLine(f As Form1, a As PointF, b As PointF, Optional layer As String = "0") As LineEntity
-        Dim line As New LineEntity(a, b) With {.Layer = layer}
-        f.Entities.Add(line)
-        CallPrivate(f, "MarkSpatialGridDirty")
-        Return line
+        Return Add(f, New LineEntity(a, b) With {.Layer = layer})
     End Function
 
     Private Shared Function UnitOf(f As Form1) As Form1.DrawingUnits
@@ -29,10 +22,6 @@ Public Class LayerViewTests
     Private Shared Function Mid(line As LineEntity) As PointF
         Return New PointF((line.StartPoint.X + line.EndPoint.X) / 2, (line.StartPoint.Y + line.EndPoint.Y) / 2)
     End Function
-
-    Private Shared Sub Near(expected As PointF, actual As PointF, Optional tol As Single = 0.001F)
-        Assert.True(Math.Abs(expected.X - actual.X) < tol AndAlso Math.Abs(expected.Y - actual.Y) < tol, $"{expected} <> {actual}")
-    End Sub
 
     ''' <summary>Runs body with the user's settings file saved beforehand and put back afterwards.</summary>
     Private Shared Sub KeepingSettings(body As Action)

@@ -1,19 +1,6 @@
 ''' <summary>Modify jobs (Değiştir menu), each driven as a user does: typed command, clicks, keys, dialogs.</summary>
 Public Class ModifyTests
 
-    ''' <summary>A key on the form, as its key preview receives it (Enter on an empty command box, Delete, Ctrl+V…).</summary>
-    Private Shared Sub PressKey(f As Form1, key As Keys)
-        CallPrivate(f, "Form1_KeyDown", f, New KeyEventArgs(key))
-        Application.DoEvents()
-    End Sub
-
-    ''' <summary>Puts an entity in the drawing the way the draw commands leave it (grid marked dirty).</summary>
-    Private Shared Function Add(Of T As Entity)(f As Form1, ent As T) As T
-        f.Entities.Add(ent)
-        CallPrivate(f, "MarkSpatialGridDirty")
-        Return ent
-    End Function
-
     Private Shared Function Line(x1 As Single, y1 As Single, x2 As Single, y2 As Single) As LineEntity
         Return New LineEntity(New PointF(x1, y1), New PointF(x2, y2))
     End Function
@@ -21,35 +8,6 @@ Public Class ModifyTests
     Private Shared Function Selection(f As Form1) As SelectionManager
         Return DirectCast(GetField(f, "_selectionManager"), SelectionManager)
     End Function
-
-    Private Shared Function Status(f As Form1) As String
-        Return DirectCast(GetField(f, "KomutAdiToolStripStatusLabel1"), ToolStripStatusLabel).Text
-    End Function
-
-    ''' <summary>Press at one world point, move and release at another (a drag on the canvas).</summary>
-    Private Shared Sub Drag(f As Form1, fromPt As PointF, toPt As PointF)
-        Dim canvas = GetField(f, "PanelCanvas")
-        Dim a = f.WorldToScreen(fromPt), b = f.WorldToScreen(toPt)
-        Dim down As New MouseEventArgs(MouseButtons.Left, 1, CInt(a.X), CInt(a.Y), 0)
-        Dim up As New MouseEventArgs(MouseButtons.Left, 1, CInt(b.X), CInt(b.Y), 0)
-        CallPrivate(f, "PanelCanvas_MouseMove", canvas, down)
-        CallPrivate(f, "PanelCanvas_MouseDown", canvas, down)
-        CallPrivate(f, "PanelCanvas_MouseMove", canvas, up)
-        CallPrivate(f, "PanelCanvas_MouseUp", canvas, up)
-        Application.DoEvents()
-    End Sub
-
-    ''' <summary>Answers an InputBox with the given text.</summary>
-    Private Shared Function Typing(text As String) As Action(Of Form)
-        Return Sub(d)
-                   AllControls(d).OfType(Of TextBox)().First().Text = text
-                   Press(d, "OK")
-               End Sub
-    End Function
-
-    Private Shared Sub Near(expected As PointF, actual As PointF)
-        Assert.True(Math.Abs(expected.X - actual.X) < 0.01F AndAlso Math.Abs(expected.Y - actual.Y) < 0.01F, $"expected {expected}, got {actual}")
-    End Sub
 
     <Fact>
     Public Sub MoveShiftsTheSelectionFromBaseToTarget()
@@ -61,8 +19,8 @@ Public Class ModifyTests
             Click(f, New PointF(0, 0))
             Click(f, New PointF(0.3F, 0.7F))
             Dim m = f.Entities.OfType(Of LineEntity)().Single()
-            Near(New PointF(0.3F, 0.7F), m.StartPoint)
-            Near(New PointF(1.3F, 0.7F), m.EndPoint)
+            Near(New PointF(0.3F, 0.7F), m.StartPoint, 0.01F)
+            Near(New PointF(1.3F, 0.7F), m.EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -79,8 +37,8 @@ Public Class ModifyTests
             Click(f, New PointF(0, 1))
             Dim lines = f.Entities.OfType(Of LineEntity)().ToList()
             Assert.Equal(2, lines.Count)
-            Near(New PointF(0, 0), lines(0).StartPoint)
-            Near(New PointF(1, 1), lines(1).EndPoint)
+            Near(New PointF(0, 0), lines(0).StartPoint, 0.01F)
+            Near(New PointF(1, 1), lines(1).EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -95,7 +53,7 @@ Public Class ModifyTests
             Type(f, "ro")
             Click(f, New PointF(0, 0))
             Type(f, "90")
-            Near(New PointF(0, 1), f.Entities.OfType(Of LineEntity)().Single().EndPoint)
+            Near(New PointF(0, 1), f.Entities.OfType(Of LineEntity)().Single().EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -112,8 +70,8 @@ Public Class ModifyTests
             Click(f, New PointF(0, 1))
             Dim lines = f.Entities.OfType(Of LineEntity)().ToList()
             Assert.Equal(2, lines.Count)
-            Near(New PointF(-0.2F, 0), lines(1).StartPoint)
-            Near(New PointF(-1, 0.5F), lines(1).EndPoint)
+            Near(New PointF(-0.2F, 0), lines(1).StartPoint, 0.01F)
+            Near(New PointF(-1, 0.5F), lines(1).EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -127,11 +85,11 @@ Public Class ModifyTests
             Type(f, "o")
             Click(f, New PointF(0.5F, 0))
             PressKey(f, Keys.Enter)
-            Dim seen = Answering(Typing("0.25"), Sub() Click(f, New PointF(0.5F, 0.5F)))
+            Dim seen = Answering(Reply("0.25"), Sub() Click(f, New PointF(0.5F, 0.5F)))
             Assert.Single(seen)
             Dim lines = f.Entities.OfType(Of LineEntity)().ToList()
             Assert.Equal(2, lines.Count)
-            Near(New PointF(0, 0.25F), lines(1).StartPoint)
+            Near(New PointF(0, 0.25F), lines(1).StartPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -147,20 +105,20 @@ Public Class ModifyTests
             Type(f, "sc")
             Click(f, New PointF(0, 0))
             Type(f, "2")
-            Near(New PointF(2, 0), f.Entities.OfType(Of LineEntity)().Single().EndPoint)
+            Near(New PointF(2, 0), f.Entities.OfType(Of LineEntity)().Single().EndPoint, 0.01F)
             ' Reference: base, then two points on one ray from it; the factor is their distance ratio
             Type(f, "sc")
             Click(f, New PointF(0, 0))
             Type(f, "r")
             Click(f, New PointF(1, 0))
             Click(f, New PointF(0.5F, 0))
-            Near(New PointF(1, 0), f.Entities.OfType(Of LineEntity)().Single().EndPoint)
+            Near(New PointF(1, 0), f.Entities.OfType(Of LineEntity)().Single().EndPoint, 0.01F)
             ' Ratio a/b scales by b/a
             Type(f, "sc")
             Click(f, New PointF(0, 0))
             Type(f, "o")
             Type(f, "1/3")
-            Near(New PointF(3, 0), f.Entities.OfType(Of LineEntity)().Single().EndPoint)
+            Near(New PointF(3, 0), f.Entities.OfType(Of LineEntity)().Single().EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -176,8 +134,8 @@ Public Class ModifyTests
             Click(f, New PointF(1, 0))
             Click(f, New PointF(1.5F, 0.5F))
             Dim l = f.Entities.OfType(Of LineEntity)().Single()
-            Near(New PointF(0, 0), l.StartPoint)
-            Near(New PointF(1.5F, 0.5F), l.EndPoint)
+            Near(New PointF(0, 0), l.StartPoint, 0.01F)
+            Near(New PointF(1.5F, 0.5F), l.EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -192,8 +150,8 @@ Public Class ModifyTests
             Type(f, "tr")
             Click(f, New PointF(0.5F, 0))
             Dim horizontal = f.Entities.OfType(Of LineEntity)().Where(Function(x) x.StartPoint.Y = 0 AndAlso x.EndPoint.Y = 0).Single()
-            Near(New PointF(-1, 0), horizontal.StartPoint)
-            Near(New PointF(0, 0), horizontal.EndPoint)
+            Near(New PointF(-1, 0), horizontal.StartPoint, 0.01F)
+            Near(New PointF(0, 0), horizontal.EndPoint, 0.01F)
             Assert.Equal(2, f.Entities.Count)
         Finally
             Close(f)
@@ -210,7 +168,7 @@ Public Class ModifyTests
             Click(f, New PointF(2, 0.5F))
             Click(f, New PointF(0.8F, 0))
             Dim target = f.Entities.OfType(Of LineEntity)().Where(Function(x) x.StartPoint.Y = 0).Single()
-            Near(New PointF(2, 0), target.EndPoint)
+            Near(New PointF(2, 0), target.EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -222,15 +180,15 @@ Public Class ModifyTests
         Try
             Add(f, Line(0, 0, 1, 0))
             Add(f, Line(0, 0, 0, 1))
-            Assert.Single(Answering(Typing("0.2"), Sub() Type(f, "f")))
+            Assert.Single(Answering(Reply("0.2"), Sub() Type(f, "f")))
             Click(f, New PointF(0.3F, 0))
             Click(f, New PointF(0, 0.3F))
             Dim arc = f.Entities.OfType(Of ArcEntity)().Single()
-            Near(New PointF(0.2F, 0.2F), arc.CenterPoint)
+            Near(New PointF(0.2F, 0.2F), arc.CenterPoint, 0.01F)
             Assert.Equal(0.2F, arc.Radius, 3)
             Dim lines = f.Entities.OfType(Of LineEntity)().ToList()
-            Near(New PointF(0.2F, 0), lines(0).StartPoint)
-            Near(New PointF(0, 0.2F), lines(1).StartPoint)
+            Near(New PointF(0.2F, 0), lines(0).StartPoint, 0.01F)
+            Near(New PointF(0, 0.2F), lines(1).StartPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -242,15 +200,15 @@ Public Class ModifyTests
         Try
             Add(f, Line(0, 0, 1, 0))
             Add(f, Line(0, 0, 0, 1))
-            Dim seen = Answering(Typing("0.2"), Sub() Type(f, "cha"))
+            Dim seen = Answering(Reply("0.2", "0.2", "0.2"), Sub() Type(f, "cha"))
             Click(f, New PointF(0.3F, 0))
             Click(f, New PointF(0, 0.3F))
             Dim lines = f.Entities.OfType(Of LineEntity)().ToList()
             Assert.Equal(3, lines.Count)
-            Near(New PointF(0.2F, 0), lines(0).StartPoint)
-            Near(New PointF(0, 0.2F), lines(1).StartPoint)
-            Near(New PointF(0.2F, 0), lines(2).StartPoint)
-            Near(New PointF(0, 0.2F), lines(2).EndPoint)
+            Near(New PointF(0.2F, 0), lines(0).StartPoint, 0.01F)
+            Near(New PointF(0, 0.2F), lines(1).StartPoint, 0.01F)
+            Near(New PointF(0.2F, 0), lines(2).StartPoint, 0.01F)
+            Near(New PointF(0, 0.2F), lines(2).EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -300,8 +258,8 @@ Public Class ModifyTests
             Click(f, New PointF(1.5F, 0))
             Dim parts = f.Entities.OfType(Of LineEntity)().ToList()
             Assert.Equal(2, parts.Count)
-            Near(New PointF(0.5F, 0), parts(0).EndPoint)
-            Near(New PointF(1.5F, 0), parts(1).StartPoint)
+            Near(New PointF(0.5F, 0), parts(0).EndPoint, 0.01F)
+            Near(New PointF(1.5F, 0), parts(1).StartPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -316,8 +274,8 @@ Public Class ModifyTests
             Click(f, New PointF(0.5F, 0))
             Dim parts = f.Entities.OfType(Of LineEntity)().ToList()
             Assert.Equal(2, parts.Count)
-            Near(New PointF(0.5F, 0), parts(0).EndPoint)
-            Near(New PointF(0.5F, 0), parts(1).StartPoint)
+            Near(New PointF(0.5F, 0), parts(0).EndPoint, 0.01F)
+            Near(New PointF(0.5F, 0), parts(1).StartPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -385,7 +343,7 @@ Public Class ModifyTests
             Dim t = Add(f, New TextEntity(New PointF(0, 0), "Eski"))
             Dim s = f.WorldToScreen(New PointF(0.05F, 0))
             Dim e As New MouseEventArgs(MouseButtons.Left, 2, CInt(s.X), CInt(s.Y), 0)
-            Dim seen = Answering(Typing("Yeni"), Sub() CallPrivate(f, "PanelCanvas_MouseDoubleClick", GetField(f, "PanelCanvas"), e))
+            Dim seen = Answering(Reply("Yeni"), Sub() CallPrivate(f, "PanelCanvas_MouseDoubleClick", GetField(f, "PanelCanvas"), e))
             Assert.Single(seen)
             Assert.Equal("Yeni", t.TextString)
         Finally
@@ -427,21 +385,21 @@ Public Class ModifyTests
             PressKey(f, Keys.Control Or Keys.V)
             Click(f, New PointF(0, 1))
             Assert.Equal(2, f.Entities.Count)
-            Near(New PointF(1, 1), DirectCast(f.Entities(1), LineEntity).EndPoint)
+            Near(New PointF(1, 1), DirectCast(f.Entities(1), LineEntity).EndPoint, 0.01F)
             ' cut the pasted copy, paste it elsewhere
             PressKey(f, Keys.Control Or Keys.X)
             Assert.Single(f.Entities)
             PressKey(f, Keys.Control Or Keys.V)
             Click(f, New PointF(0, 2))
             Assert.Equal(2, f.Entities.Count)
-            Near(New PointF(1, 2), DirectCast(f.Entities(1), LineEntity).EndPoint)
+            Near(New PointF(1, 2), DirectCast(f.Entities(1), LineEntity).EndPoint, 0.01F)
             ' after a cut, Değiştir>Copy of another entity is what the next paste places
             Add(f, New CircleEntity(New PointF(3, 0), 0.25F))
             Click(f, New PointF(3.25F, 0))
             CallPrivate(f, "CopyToolStripMenuItem_Click", Nothing, EventArgs.Empty)
             PressKey(f, Keys.Control Or Keys.V)
             Click(f, New PointF(0, 3))
-            Near(New PointF(0.25F, 3.25F), DirectCast(f.Entities.Last(), CircleEntity).CenterPoint)
+            Near(New PointF(0.25F, 3.25F), DirectCast(f.Entities.Last(), CircleEntity).CenterPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -489,8 +447,8 @@ Public Class ModifyTests
     <Fact>
     Public Sub OffsetGoesToTheClickedSide()
         Dim l = Line(0, 0, 2, 0)
-        Near(New PointF(0, 0.5F), DirectCast(OffsetOperation.OffsetEntity(l, 0.5F, "left"), LineEntity).StartPoint)
-        Near(New PointF(0, -0.5F), DirectCast(OffsetOperation.OffsetEntity(l, 0.5F, "right"), LineEntity).StartPoint)
+        Near(New PointF(0, 0.5F), DirectCast(OffsetOperation.OffsetEntity(l, 0.5F, "left"), LineEntity).StartPoint, 0.01F)
+        Near(New PointF(0, -0.5F), DirectCast(OffsetOperation.OffsetEntity(l, 0.5F, "right"), LineEntity).StartPoint, 0.01F)
         Dim c As New CircleEntity(New PointF(0, 0), 1)
         Assert.Equal(0.75F, DirectCast(OffsetOperation.OffsetEntity(c, 0.25F, "inside"), CircleEntity).Radius, 3)
         Assert.Equal(1.25F, DirectCast(OffsetOperation.OffsetEntity(c, 0.25F, "outside"), CircleEntity).Radius, 3)
@@ -517,8 +475,8 @@ Public Class ModifyTests
             trim.OnMouseDown(New PointF(1.5F, 0), False)
             Dim pieces = f.Entities.OfType(Of LineEntity)().Where(Function(x) x.StartPoint.Y = 0 AndAlso x.EndPoint.Y = 0).ToList()
             Assert.Equal(2, pieces.Count)
-            Near(New PointF(1, 0), pieces(0).EndPoint)
-            Near(New PointF(2, 0), pieces(1).StartPoint)
+            Near(New PointF(1, 0), pieces(0).EndPoint, 0.01F)
+            Near(New PointF(2, 0), pieces(1).StartPoint, 0.01F)
             ' a line nothing crosses stays as it is; a click on empty space says so
             trim.OnMouseDown(New PointF(1.5F, 2), False)
             Assert.Contains(lone, f.Entities)
@@ -532,11 +490,11 @@ Public Class ModifyTests
     <Fact>
     Public Sub ExtendMovesTheEndThatReachesTheBoundary()
         Dim toRight = DirectCast(ExtendOperation.ExtendEntity(Line(0, 0, 1, 0), Line(3, -1, 3, 1), PointF.Empty), LineEntity)
-        Near(New PointF(0, 0), toRight.StartPoint)
-        Near(New PointF(3, 0), toRight.EndPoint)
+        Near(New PointF(0, 0), toRight.StartPoint, 0.01F)
+        Near(New PointF(3, 0), toRight.EndPoint, 0.01F)
         Dim toLeft = DirectCast(ExtendOperation.ExtendEntity(Line(0, 0, 1, 0), Line(-2, -1, -2, 1), PointF.Empty), LineEntity)
-        Near(New PointF(-2, 0), toLeft.StartPoint)
-        Near(New PointF(1, 0), toLeft.EndPoint)
+        Near(New PointF(-2, 0), toLeft.StartPoint, 0.01F)
+        Near(New PointF(1, 0), toLeft.EndPoint, 0.01F)
         Dim toCircle = DirectCast(ExtendOperation.ExtendEntity(Line(0, 0, 1, 0), New CircleEntity(New PointF(0, 0), 2), PointF.Empty), LineEntity)
         Assert.Equal(2.0F, Math.Max(Math.Abs(toCircle.StartPoint.X), Math.Abs(toCircle.EndPoint.X)), 3)
         Assert.Null(ExtendOperation.ExtendEntity(Line(0, 0, 1, 0), Line(0, 1, 1, 1), PointF.Empty))
@@ -549,12 +507,12 @@ Public Class ModifyTests
         Try
             Dim a = Add(f, Line(0, 0, 1, 0))
             Dim b = Add(f, Line(0, 1, 1, 1))
-            Answering(Typing("0.2"), Sub() Type(f, "f"))
+            Answering(Reply("0.2"), Sub() Type(f, "f"))
             Click(f, New PointF(0.5F, 0))
             Click(f, New PointF(0.5F, 0))
             Assert.Equal("Fillet - Farklı bir çizgi seçin", Status(f))
             Click(f, New PointF(0.5F, 1))
-            Answering(Typing("0.2"), Sub() Type(f, "cha"))
+            Answering(Reply("0.2", "0.2", "0.2"), Sub() Type(f, "cha"))
             Click(f, New PointF(0.5F, 0))
             Click(f, New PointF(0.5F, 1))
             Assert.Equal({a, b}, f.Entities.ToArray())
@@ -571,13 +529,13 @@ Public Class ModifyTests
             ' 60° corner: the tangent points lie R / tan(30°) from the corner
             Add(f, Line(0, 0, 1, 0))
             Add(f, Line(0, 0, 0.5F, 0.866F))
-            Answering(Typing("0.1"), Sub() Type(f, "f"))
+            Answering(Reply("0.1"), Sub() Type(f, "f"))
             Click(f, New PointF(0.2F, 0))
             Click(f, New PointF(0.1F, 0.1732F))
             Dim t = 0.1F / CSng(Math.Tan(Math.PI / 6))
-            Near(New PointF(t, 0), f.Entities.OfType(Of LineEntity)().First().StartPoint)
+            Near(New PointF(t, 0), f.Entities.OfType(Of LineEntity)().First().StartPoint, 0.01F)
             Dim arc = f.Entities.OfType(Of ArcEntity)().Single()
-            Near(New PointF(t, 0.1F), arc.CenterPoint)
+            Near(New PointF(t, 0.1F), arc.CenterPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -606,7 +564,7 @@ Public Class ModifyTests
             Click(f, New PointF(-1, 0))
             Assert.Equal(5, GetField(f, "scaleStage"))
             Assert.Same(l, f.Entities.Single())
-            Near(New PointF(1, 0), l.EndPoint)
+            Near(New PointF(1, 0), l.EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -673,7 +631,7 @@ Public Class ModifyTests
             Assert.Single(f.Entities)
             ' text edit: undo gives the old text, redo the new one
             Dim s = f.WorldToScreen(New PointF(0.05F, 1))
-            Answering(Typing("B"), Sub() CallPrivate(f, "PanelCanvas_MouseDoubleClick", GetField(f, "PanelCanvas"), New MouseEventArgs(MouseButtons.Left, 2, CInt(s.X), CInt(s.Y), 0)))
+            Answering(Reply("B"), Sub() CallPrivate(f, "PanelCanvas_MouseDoubleClick", GetField(f, "PanelCanvas"), New MouseEventArgs(MouseButtons.Left, 2, CInt(s.X), CInt(s.Y), 0)))
             Type(f, "u")
             Assert.Equal("A", f.Entities.OfType(Of TextEntity)().Single().TextString)
             Type(f, "redo")

@@ -1,27 +1,8 @@
 Public Class SelectionTests
 
-    Private Shared Function Add(f As Form1, ParamArray ents As Entity()) As Form1
-        f.Entities.AddRange(ents)
-        CallPrivate(f, "MarkSpatialGridDirty")
-        Return f
-    End Function
-
     Private Shared Function Selected(f As Form1) As List(Of Entity)
         Return DirectCast(GetField(f, "_selectionManager"), SelectionManager).Selected.ToList()
     End Function
-
-    ''' <summary>A left-button drag on the canvas with no command, through Form1's own handlers.</summary>
-    Private Shared Sub Drag(f As Form1, fromWorld As PointF, toWorld As PointF)
-        Dim canvas = GetField(f, "PanelCanvas")
-        Dim a = f.WorldToScreen(fromWorld), b = f.WorldToScreen(toWorld)
-        Dim down As New MouseEventArgs(MouseButtons.Left, 1, CInt(a.X), CInt(a.Y), 0)
-        Dim up As New MouseEventArgs(MouseButtons.Left, 1, CInt(b.X), CInt(b.Y), 0)
-        CallPrivate(f, "PanelCanvas_MouseMove", canvas, down)
-        CallPrivate(f, "PanelCanvas_MouseDown", canvas, down)
-        CallPrivate(f, "PanelCanvas_MouseMove", canvas, up)
-        CallPrivate(f, "PanelCanvas_MouseUp", canvas, up)
-        Application.DoEvents()
-    End Sub
 
     <Fact>
     Public Sub ClickOnOverlappingEntitiesPicksTheOneDrawnLast()
@@ -29,7 +10,8 @@ Public Class SelectionTests
         Try
             Dim uzun As New LineEntity(New PointF(-1000, 0), New PointF(1000, 0))
             Dim kisa As New LineEntity(New PointF(4, 0), New PointF(6, 0))
-            Add(f, uzun, kisa)
+            Add(f, uzun)
+            Add(f, kisa)
             Click(f, New PointF(5, 0))
             Assert.Equal(New List(Of Entity) From {kisa}, Selected(f))
         Finally
@@ -61,7 +43,9 @@ Public Class SelectionTests
             Dim icerde As New LineEntity(New PointF(1, 1), New PointF(2, 1))
             Dim tasan As New LineEntity(New PointF(1, 3), New PointF(50, 3))
             Dim disarda As New LineEntity(New PointF(20, 20), New PointF(30, 20))
-            Add(f, icerde, tasan, disarda)
+            Add(f, icerde)
+            Add(f, tasan)
+            Add(f, disarda)
             ' Soldan sağa: pencere.
             Drag(f, New PointF(0, 5), New PointF(5, 0))
             Assert.Equal(New List(Of Entity) From {icerde}, Selected(f))
@@ -101,10 +85,10 @@ Public Class SelectionTests
         Dim f = NewForm()
         Try
             ' 10 x 5 dikdörtgenin üstü, yarı eksenleri 5 ve 3 olan yarım elips yayıyla kapanır.
-            Add(f, New LineEntity(New PointF(0, 0), New PointF(10, 0)),
-                   New LineEntity(New PointF(10, 0), New PointF(10, 5)),
-                   New LineEntity(New PointF(0, 0), New PointF(0, 5)),
-                   New EllipseEntity(New PointF(5, 5), New PointF(10, 5), 0.6F, 0F, 180.0F))
+            Add(f, New LineEntity(New PointF(0, 0), New PointF(10, 0)))
+            Add(f, New LineEntity(New PointF(10, 0), New PointF(10, 5)))
+            Add(f, New LineEntity(New PointF(0, 0), New PointF(0, 5)))
+            Add(f, New EllipseEntity(New PointF(5, 5), New PointF(10, 5), 0.6F, 0F, 180.0F))
             Type(f, "bo")
             Click(f, New PointF(5, 6.5F))
             Dim sinir = f.Entities.OfType(Of PolylineEntity)().Single()

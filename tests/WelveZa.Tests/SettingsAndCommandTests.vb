@@ -72,7 +72,7 @@ Public Class SettingsAndCommandTests
             Assert.False(CBool(GetField(f, "isPanning")))
             CallPrivate(f, "SelectAllEntities")
             PressEscape(f)
-            Assert.Equal("Seçim temizlendi", DirectCast(GetField(f, "KomutAdiToolStripStatusLabel1"), ToolStripStatusLabel).Text)
+            Assert.Equal("Seçim temizlendi", Status(f))
         Finally
             Close(f)
         End Try

@@ -30,7 +30,7 @@ Public Class UpdateReportTests
                 Assert.False(Calistir(Function() f.CheckForUpdatesAsync(True), kutular))
             End Using
             Assert.Empty(kutular)
-            Assert.Equal($"Güncelleme: Güncel (v{surum})", StatusText(f))
+            Assert.Equal($"Güncelleme: Güncel (v{surum})", Status(f))
 
             ' Older: the server has a newer release. The offer box shows even in silent mode; it is
             ' closed unanswered, so no browser starts.
@@ -38,7 +38,7 @@ Public Class UpdateReportTests
                 SetField(f, "GuncellemeUrl", sunucu.Adres & "Welveza/Atacadguncellik.php")
                 Assert.True(Calistir(Function() f.CheckForUpdatesAsync(True), kutular))
             End Using
-            Assert.Equal("Güncelleme: Yeni sürüm mevcut (v9999.1)", StatusText(f))
+            Assert.Equal("Güncelleme: Yeni sürüm mevcut (v9999.1)", Status(f))
             Dim kutu = Assert.Single(kutular)
             Assert.StartsWith("Güncelleme Mevcut", kutu)
             Assert.Contains("Sunucudaki sürüm : v9999.1", kutu)
@@ -144,10 +144,6 @@ Public Class UpdateReportTests
         Finally
             SynchronizationContext.SetSynchronizationContext(onceki)
         End Try
-    End Function
-
-    Private Shared Function StatusText(f As Form1) As String
-        Return DirectCast(GetField(f, "KomutAdiToolStripStatusLabel1"), ToolStripStatusLabel).Text
     End Function
 
     Private Shared Sub SetField(target As Object, name As String, value As Object)
