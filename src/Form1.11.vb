@@ -367,6 +367,7 @@ Partial Public Class Form1
             Case "clear", "temizle", "cls"
                 Entities.Clear()
                 If _selectionManager IsNot Nothing Then _selectionManager.Clear()
+                SaveState()
                 PanelCanvas.Invalidate()
                 KomutAdiToolStripStatusLabel1.Text = "Çizim temizlendi"
             Case "save", "kaydet"

@@ -62,8 +62,8 @@ Partial Public Class Form1
             Return
         End If
         Dim P = isect.Value
-        ' Each direction points from P toward the endpoint farther from its pick. The tangent
-        ' points and the kept part of each line lie on that side.
+        ' Each direction points along its line from P toward its pick. The tangent points and the
+        ' kept part of each line lie on that side.
         Dim u1 = GetUnitDirectionToward(P, line1.StartPoint, line1.EndPoint, pick1)
         Dim u2 = GetUnitDirectionToward(P, line2.StartPoint, line2.EndPoint, pick2)
         Dim dot = u1.X * u2.X + u1.Y * u2.Y
@@ -133,9 +133,8 @@ Partial Public Class Form1
     End Sub
 
     Private Function GetUnitDirectionToward(P As PointF, s As PointF, e As PointF, pick As PointF) As PointF
-        Dim ds = CalculateDistance(pick, s), de = CalculateDistance(pick, e)
-        Dim far = If(ds > de, s, e)
-        Dim d1 = far.X - P.X, d2 = far.Y - P.Y
+        Dim d1 = e.X - s.X, d2 = e.Y - s.Y
+        If (pick.X - P.X) * d1 + (pick.Y - P.Y) * d2 < 0 Then d1 = -d1 : d2 = -d2
         Dim len = CSng(Math.Sqrt(d1 * d1 + d2 * d2))
         If len < 0.0001F Then Return New PointF(1, 0)
         Return New PointF(d1 / len, d2 / len)
@@ -155,7 +154,10 @@ Partial Public Class Form1
     End Function
 
     Private Function TrimLineToPoint(line As LineEntity, P As PointF, pick As PointF, T As PointF) As LineEntity
-        Dim ds = CalculateDistance(pick, line.StartPoint), de = CalculateDistance(pick, line.EndPoint)
+        ' ds and de are how far each endpoint lies from P toward the pick; the lower one, on the
+        ' corner side, is replaced by T.
+        Dim ds = (line.StartPoint.X - P.X) * (pick.X - P.X) + (line.StartPoint.Y - P.Y) * (pick.Y - P.Y)
+        Dim de = (line.EndPoint.X - P.X) * (pick.X - P.X) + (line.EndPoint.Y - P.Y) * (pick.Y - P.Y)
         Dim newS As PointF, newE As PointF
         If ds < de Then newS = T : newE = line.EndPoint Else newS = line.StartPoint : newE = T
         If CalculateDistance(newS, newE) < 0.0001F Then Return Nothing
@@ -171,13 +173,9 @@ Partial Public Class Form1
         chamferFirstLine = Nothing
         chamferPickPoint1 = PointF.Empty
         SelectedEntities.Clear()
-        Dim unitAbbr = GetUnitAbbreviation()
-        Dim input1 = InputBox($"Chamfer 1. mesafe ({unitAbbr}):", "Chamfer Mesafe 1", chamferDistance1.ToString("F3", Globalization.CultureInfo.InvariantCulture), -1, -1)
-        ' An empty string, which is also what InputBox returns on Cancel, ends the command before
-        ' any distance prompt.
-        If String.IsNullOrEmpty(input1) Then KomutAdiToolStripStatusLabel1.Text = "Chamfer iptal edildi" : Return
         Dim d1 = PromptLengthFromUser("Chamfer 1. mesafe", chamferDistance1)
-        If Single.IsNaN(d1) OrElse d1 < 0 Then Return
+        ' Cancel returns NaN and ends the command before the second distance prompt.
+        If Single.IsNaN(d1) OrElse d1 < 0 Then KomutAdiToolStripStatusLabel1.Text = "Chamfer iptal edildi" : Return
         Dim d2 = PromptLengthFromUser("Chamfer 2. mesafe", chamferDistance2)
         If Single.IsNaN(d2) OrElse d2 < 0 Then Return
         chamferDistance1 = d1 : chamferDistance2 = d2
@@ -219,8 +217,8 @@ Partial Public Class Form1
         ' With a distance of 0, the chamfer point is P itself.
         Dim T1 = New PointF(P.X + u1.X * d1, P.Y + u1.Y * d1)
         Dim T2 = New PointF(P.X + u2.X * d2, P.Y + u2.Y * d2)
-        Dim newLine1 = TrimLineAtPickSide(line1, pick1, T1)
-        Dim newLine2 = TrimLineAtPickSide(line2, pick2, T2)
+        Dim newLine1 = TrimLineAtPickSide(line1, P, pick1, T1)
+        Dim newLine2 = TrimLineAtPickSide(line2, P, pick2, T2)
         Entities.Remove(line1) : Entities.Remove(line2)
         If newLine1 IsNot Nothing Then Entities.Add(newLine1)
         If newLine2 IsNot Nothing Then Entities.Add(newLine2)
@@ -231,11 +229,12 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>Line trim — fillet ile aynı mantık.</summary>
-    Private Function TrimLineAtPickSide(line As LineEntity, pick As PointF, T As PointF) As LineEntity
-        Dim ds = CalculateDistance(pick, line.StartPoint), de = CalculateDistance(pick, line.EndPoint)
+    Private Function TrimLineAtPickSide(line As LineEntity, P As PointF, pick As PointF, T As PointF) As LineEntity
+        Dim ds = (line.StartPoint.X - P.X) * (pick.X - P.X) + (line.StartPoint.Y - P.Y) * (pick.Y - P.Y)
+        Dim de = (line.EndPoint.X - P.X) * (pick.X - P.X) + (line.EndPoint.Y - P.Y) * (pick.Y - P.Y)
         Dim newS As PointF, newE As PointF
-        ' The endpoint nearer the pick is replaced by T and the other endpoint is kept. A result
-        ' shorter than 0.0001 is dropped.
+        ' The endpoint on the corner side (lower ds/de, measured from P toward the pick) is
+        ' replaced by T and the other endpoint is kept. A result shorter than 0.0001 is dropped.
         If ds < de Then newS = T : newE = line.EndPoint Else newS = line.StartPoint : newE = T
         If CalculateDistance(newS, newE) < 0.0001F Then Return Nothing
         Return New LineEntity(newS, newE) With {

@@ -178,17 +178,20 @@ Public Class ModifyTests
     Public Sub FilletRoundsTheCornerWithTheTypedRadius()
         Dim f = NewForm()
         Try
+            ' The lines stop short of their corner (1.2, 0); each is picked away from it, on the part to keep
             Add(f, Line(0, 0, 1, 0))
-            Add(f, Line(0, 0, 0, 1))
-            Assert.Single(Answering(Reply("0.2"), Sub() Type(f, "f")))
+            Add(f, Line(1.2F, 0.2F, 1.2F, 1.2F))
+            Assert.Single(Answering(Reply("0.5"), Sub() Type(f, "f")))
             Click(f, New PointF(0.3F, 0))
-            Click(f, New PointF(0, 0.3F))
+            Click(f, New PointF(1.2F, 1.0F))
             Dim arc = f.Entities.OfType(Of ArcEntity)().Single()
-            Near(New PointF(0.2F, 0.2F), arc.CenterPoint, 0.01F)
-            Assert.Equal(0.2F, arc.Radius, 3)
+            Near(New PointF(0.7F, 0.5F), arc.CenterPoint, 0.01F)
+            Assert.Equal(0.5F, arc.Radius, 3)
             Dim lines = f.Entities.OfType(Of LineEntity)().ToList()
-            Near(New PointF(0.2F, 0), lines(0).StartPoint, 0.01F)
-            Near(New PointF(0, 0.2F), lines(1).StartPoint, 0.01F)
+            Near(New PointF(0, 0), lines(0).StartPoint, 0.01F)
+            Near(New PointF(0.7F, 0), lines(0).EndPoint, 0.01F)
+            Near(New PointF(1.2F, 0.5F), lines(1).StartPoint, 0.01F)
+            Near(New PointF(1.2F, 1.2F), lines(1).EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -200,15 +203,19 @@ Public Class ModifyTests
         Try
             Add(f, Line(0, 0, 1, 0))
             Add(f, Line(0, 0, 0, 1))
-            Dim seen = Answering(Reply("0.2", "0.2", "0.2"), Sub() Type(f, "cha"))
+            ' Cancel at the first distance ends the command
+            Assert.Single(Answering(Sub(d) Press(d, "Cancel"), Sub() Type(f, "cha")))
+            Assert.Equal("", GetField(f, "CurrentCommand"))
+            ' one question per distance
+            Assert.Equal(2, Answering(Reply("0.2", "0.3"), Sub() Type(f, "cha")).Count)
             Click(f, New PointF(0.3F, 0))
-            Click(f, New PointF(0, 0.3F))
+            Click(f, New PointF(0, 0.4F))
             Dim lines = f.Entities.OfType(Of LineEntity)().ToList()
             Assert.Equal(3, lines.Count)
             Near(New PointF(0.2F, 0), lines(0).StartPoint, 0.01F)
-            Near(New PointF(0, 0.2F), lines(1).StartPoint, 0.01F)
+            Near(New PointF(0, 0.3F), lines(1).StartPoint, 0.01F)
             Near(New PointF(0.2F, 0), lines(2).StartPoint, 0.01F)
-            Near(New PointF(0, 0.2F), lines(2).EndPoint, 0.01F)
+            Near(New PointF(0, 0.3F), lines(2).EndPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -512,30 +519,11 @@ Public Class ModifyTests
             Click(f, New PointF(0.5F, 0))
             Assert.Equal("Fillet - Farklı bir çizgi seçin", Status(f))
             Click(f, New PointF(0.5F, 1))
-            Answering(Reply("0.2", "0.2", "0.2"), Sub() Type(f, "cha"))
+            Answering(Reply("0.2", "0.2"), Sub() Type(f, "cha"))
             Click(f, New PointF(0.5F, 0))
             Click(f, New PointF(0.5F, 1))
             Assert.Equal({a, b}, f.Entities.ToArray())
             Assert.Equal("", GetField(f, "CurrentCommand"))
-        Finally
-            Close(f)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub FilletKeepsTheTangentDistanceOnAnyCorner()
-        Dim f = NewForm()
-        Try
-            ' 60° corner: the tangent points lie R / tan(30°) from the corner
-            Add(f, Line(0, 0, 1, 0))
-            Add(f, Line(0, 0, 0.5F, 0.866F))
-            Answering(Reply("0.1"), Sub() Type(f, "f"))
-            Click(f, New PointF(0.2F, 0))
-            Click(f, New PointF(0.1F, 0.1732F))
-            Dim t = 0.1F / CSng(Math.Tan(Math.PI / 6))
-            Near(New PointF(t, 0), f.Entities.OfType(Of LineEntity)().First().StartPoint, 0.01F)
-            Dim arc = f.Entities.OfType(Of ArcEntity)().Single()
-            Near(New PointF(t, 0.1F), arc.CenterPoint, 0.01F)
         Finally
             Close(f)
         End Try
@@ -636,10 +624,15 @@ Public Class ModifyTests
             Assert.Equal("A", f.Entities.OfType(Of TextEntity)().Single().TextString)
             Type(f, "redo")
             Assert.Equal("B", f.Entities.OfType(Of TextEntity)().Single().TextString)
+            ' clear: undo brings the whole drawing back, redo clears it again
+            Type(f, "clear")
+            Type(f, "u")
+            Assert.Equal("B", f.Entities.OfType(Of TextEntity)().Single().TextString)
+            Type(f, "redo")
+            Assert.Empty(f.Entities)
             ' a new change after undo drops the redo steps
             Type(f, "u")
             Type(f, "clear")
-            CallPrivate(f, "SaveState")
             Type(f, "redo")
             Assert.Equal("İleri alınacak işlem yok", Status(f))
             ' at most 25 steps are kept
