@@ -305,7 +305,7 @@ Partial Public Class Form1
             End Using
         End Using
 
-        ' İmleci PanelCanvas'a uygula (Mono's X11 cursors cannot take a GDI icon handle: the plain cross stands in)
+        ' İmleci PanelCanvas'a uygula (Mono'nun X11 imleçleri GDI ikon tanıtıcısı alamaz: orada düz artı imleci kullanılır)
         PanelCanvas.Cursor = If(Type.GetType("Mono.Runtime") Is Nothing, New Cursor(bmp.GetHicon()), Cursors.Cross)
     End Sub
     Private Sub CreateCustomCursor()

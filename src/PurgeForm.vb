@@ -6,8 +6,8 @@
 Public Class PurgeForm
 
     ''' <summary>
-    ''' This stays at its default, with all counts zero, when the dialog is cancelled or the
-    ''' confirmation is declined. Read it only after DialogResult.OK.
+    ''' This stays Nothing when the dialog is cancelled or the confirmation is declined. Read it
+    ''' only after DialogResult.OK.
     ''' </summary>
     Public Property PurgeResult As PurgeManager.PurgeResult
 

@@ -253,7 +253,7 @@ Public Module PurgeManager
                 ' the entity list.
                 If usedBlocks.Contains(bn) Then Continue For
 
-                ' A failed Remove leaves the block in place and adds nothing to BlockCount.
+                ' A failed Remove leaves the block in place and adds nothing to BlocksPurged.
                 If BlockManager.Blocks.Remove(bn) Then
                     result.BlocksPurged += 1
                 End If

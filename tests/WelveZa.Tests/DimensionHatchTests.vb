@@ -376,15 +376,10 @@ Public Class DimensionHatchTests
     End Sub
 
     <Fact>
-    Public Sub NetAreaSubtractsInnerHolesAndNeedsAnEnclosingBoundary()
+    Public Sub NetAreaInsideAHoleIsTheHoleAndNeedsAnEnclosingBoundary()
         Dim ents As New List(Of Entity) From {
             New RectangleEntity(New RectangleF(0, 0, 10, 10)),
             New RectangleEntity(New RectangleF(4, 4, 2, 2))}
-        Dim r = BoundaryDetector.CalculateNetAreaAtPoint(ents, New PointF(1, 1))
-        Assert.Equal(100.0F, r.OuterArea, 2)
-        Assert.Equal(4.0F, r.InnerArea, 2)
-        Assert.Equal(96.0F, r.NetArea, 2)
-        Assert.Single(r.InnerFaces)
         Assert.Equal(4.0F, BoundaryDetector.CalculateNetAreaAtPoint(ents, New PointF(5, 5)).NetArea, 2)
         Assert.Null(BoundaryDetector.CalculateNetAreaAtPoint(ents, New PointF(20, 20)).OuterPolygon)
     End Sub

@@ -88,13 +88,17 @@ Public Class DrawTests
         Try
             Type(f, "rec")
             Dim corner = Click(f, New PointF(1, 1))
+            ' The pointer right of and above the corner: the rectangle grows that way
+            Dim canvas = DirectCast(GetField(f, "PanelCanvas"), Control)
+            Dim beside = f.WorldToScreen(New PointF(corner.X + 1, corner.Y + 1))
+            Cursor.Position = canvas.PointToScreen(New Point(CInt(beside.X), CInt(beside.Y)))
             Answering(Reply("0"), Sub() Type(f, ""))
             Assert.Equal("Geçersiz genişlik", Status(f))
             Assert.Empty(f.Entities)
             Answering(Reply("2", "1"), Sub() Type(f, ""))
             Dim r = f.Entities.OfType(Of RectangleEntity)().Single().WorldRect
             Assert.Equal({2.0F, 1.0F}, {r.Width, r.Height})
-            Assert.Contains(r.X, {corner.X, corner.X - 2})
+            Assert.Equal(corner.X, r.X)
             Assert.Contains(r.Y, {corner.Y, corner.Y - 1})
         Finally
             Close(f)
@@ -202,7 +206,7 @@ Public Class DrawTests
             Enter(f)
             Dim ml = f.Entities.OfType(Of MultilineEntity)().Single()
             Assert.Equal(pts, ml.Points)
-            Assert.True(ml.NumberOfLines >= 2)
+            Assert.Equal(2, ml.NumberOfLines)
         Finally
             Close(f)
         End Try

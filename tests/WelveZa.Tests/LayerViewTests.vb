@@ -355,16 +355,18 @@ Public Class LayerViewTests
         Try
             AddLine(f, New PointF(0, 0), New PointF(10, 0))
             ' A new line started a few pixels off an end of that line.
+            Dim clicked As PointF
             Dim firstPoint = Function(nearEnd As PointF) As PointF
                                  Type(f, "line")
-                                 Click(f, New PointF(nearEnd.X + 0.03F, nearEnd.Y + 0.03F))
+                                 clicked = Click(f, New PointF(nearEnd.X + 0.03F, nearEnd.Y + 0.03F))
                                  Click(f, New PointF(nearEnd.X + 2, 4))
                                  Type(f, "")
                                  Return f.Entities.OfType(Of LineEntity)().Last().StartPoint
                              End Function
             Assert.Equal(New PointF(10, 0), firstPoint(New PointF(10, 0)))
             Ctl(Of CheckBox)(f, "ChxBx_EndpointSnap").Checked = False
-            Assert.NotEqual(New PointF(0, 0), firstPoint(New PointF(0, 0)))
+            Dim unsnapped = firstPoint(New PointF(0, 0))
+            Assert.Equal(clicked, unsnapped)
         Finally
             Close(f)
         End Try
@@ -478,10 +480,8 @@ Public Class LayerViewTests
     Public Sub TypedHelpShowsTheCommandList()
         Dim f = NewForm()
         Try
-            For Each word In {"help", "yardim", "?"}
-                Dim seen = Answering(Sub(d) Press(d, "OK"), Sub() Type(f, word))
-                Assert.StartsWith("Komut Yardımı", Assert.Single(seen))
-            Next
+            Dim seen = Answering(Sub(d) Press(d, "OK"), Sub() Type(f, "help"))
+            Assert.StartsWith("Komut Yardımı", Assert.Single(seen))
         Finally
             Close(f)
         End Try

@@ -61,9 +61,6 @@ Public Class PrintTests
     Public Sub EachDialogResultRunsItsBranchAndClosesTheDialog()
         Dim f = FormWithLine()
         Try
-            ' With no printer (CI) both printing branches stop at the invalid-printer error.
-            Dim hasPrinter = PrinterSettings.InstalledPrinters.Count > 0
-
             ' İptal: nothing opens, the dialog closes.
             Dim dlg = OpenPrintDialog(f)
             Assert.Empty(Answering(Sub(d) d.Close(), Sub() Press(dlg, "İptal")))
@@ -77,15 +74,23 @@ Public Class PrintTests
             ' Tamam: the full-screen preview.
             dlg = OpenPrintDialog(f)
             Dim seen = Answering(Sub(d) d.Close(), Sub() Press(dlg, "Tamam"))
-            Assert.StartsWith(If(hasPrinter, "Baskı Önizleme", "Hata:"), seen.Single())
+            Assert.StartsWith("Baskı Önizleme", seen.Single())
             Assert.True(dlg.IsDisposed)
 
-            ' Print: doc.Print, then its success or error message.
+            ' Print: doc.Print, its success message, and the page lands as a PDF (CUPS's PDF printer, ~/PDF).
+            Dim pdfDir = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
+            Dim before = If(IO.Directory.Exists(pdfDir), IO.Directory.GetFiles(pdfDir, "*.pdf").Length, 0)
             dlg = OpenPrintDialog(f)
             CallPrivate(dlg, "ApplySettingsToProperties")
             seen = Answering(Sub(d) d.Close(), Sub() dlg.NotifyFinish(DialogResult.OK, True))
-            Assert.StartsWith(If(hasPrinter, "Başarılı:", "Hata:"), seen.Single())
+            Assert.StartsWith("Başarılı:", seen.Single())
             Assert.True(dlg.IsDisposed)
+            Dim landed = Function() IO.Directory.Exists(pdfDir) AndAlso IO.Directory.GetFiles(pdfDir, "*.pdf").Length > before
+            Dim waited = Stopwatch.StartNew()
+            While Not landed() AndAlso waited.ElapsedMilliseconds < 20000
+                Threading.Thread.Sleep(200)
+            End While
+            Assert.True(landed(), "no printed PDF in " & pdfDir)
         Finally
             Close(f)
         End Try

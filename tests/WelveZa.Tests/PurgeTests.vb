@@ -1,11 +1,12 @@
 Public Class PurgeTests
 
     <Fact>
-    Public Sub PurgeAllRemovesOnlyTheUnusedDefinitions()
+    Public Sub PurgeRemovesOnlyTheUnusedDefinitions()
         Dim ts = TextStyleManager.Instance, ds = DimensionStyleManager.Instance
         Dim oldTs = ts.Styles.ToList(), oldActiveTs = ts.ActiveStyle
         Dim oldDs = ds.Styles.ToList(), oldActiveDs = ds.ActiveStyle
         Dim oldBlocks = BlockManager.Blocks.ToList()
+        Dim f = NewForm()
         Try
             ts.Styles.Clear()
             ts.Styles.Add(New TextStyle("Standart", "Arial", 12, FontStyle.Regular, 0.25F) With {.IsReadOnly = True})
@@ -24,28 +25,41 @@ Public Class PurgeTests
             BlockManager.Blocks("UsedBlk") = usedBlock
             BlockManager.Blocks("UnusedBlk") = New Block("UnusedBlk", PointF.Empty)
 
-            Dim lm As New LayerManager()
+            Dim lm = DirectCast(GetField(f, "LayerManagerRef"), LayerManager)
+            lm.TumKatmanlar.RemoveAll(Function(l) l.Name <> "0") ' the program's starting layers
             For Each n In {"Active", "Used", "InBlock", "Unused"}
                 lm.AddLayer(New Layer(n, Color.Black, 0.25F, "Continuous"))
             Next
             lm.AktifKatman = lm.GetLayerByName("Active")
             Dim dimEnt As New LinearDimensionEntity(New PointF(0, 0), New PointF(1, 0))
             dimEnt.DimensionStyleName = "UsedDS"
-            Dim entities As New List(Of Entity) From {
+            f.Entities.AddRange({
                 New LineEntity(New PointF(0, 0), New PointF(1, 1)) With {.Layer = "Used"},
                 New TextEntity(New PointF(0, 0), "a") With {.FontFamily = "UsedTS", .Layer = "0"},
                 dimEnt,
-                New BlockReference() With {.BlockName = "UsedBlk", .Layer = "0"}}
+                New BlockReference() With {.BlockName = "UsedBlk", .Layer = "0"}})
             dimEnt.Layer = "0"
 
-            Dim r = PurgeManager.PurgeAll(entities, lm, True, True, True, True)
+            ' purge: the dialog lists what goes, Temizle (PURGE) and Yes remove it
+            Dim preview As String() = Nothing
+            Answering(Sub(d)
+                          If TypeOf d Is PurgeForm Then
+                              preview = AllControls(d).OfType(Of ListBox)().Single().Items.Cast(Of String)().ToArray()
+                              ' pressed after this answer returns, so the confirmation it opens is answered too
+                              d.BeginInvoke(Sub() Press(d, "Temizle (PURGE)"))
+                          Else
+                              Press(d, "Yes")
+                          End If
+                      End Sub, Sub() Type(f, "purge"))
 
-            Assert.Equal({"0", "Active", "Used", "InBlock"}, lm.TumKatmanlar.Select(Function(l) l.Name))
+            Assert.Equal({"[KATMAN] 'Unused'", "[YAZI STİLİ] 'UnusedTS'", "[ÖLÇÜ STİLİ] 'UnusedDS'", "[BLOK] 'UnusedBlk'"}, preview)
+            Assert.Equal({"0", "Active", "InBlock", "Used"}, lm.TumKatmanlar.Select(Function(l) l.Name))
             Assert.Equal({"Standart", "ActiveTS", "UsedTS"}, ts.Styles.Select(Function(s) s.Name))
             Assert.Equal({"ActiveDS", "UsedDS"}, ds.Styles.Select(Function(s) s.Name))
             Assert.Equal({"UsedBlk"}, BlockManager.Blocks.Keys)
-            Assert.Equal({1, 1, 1, 1, 4}, {r.LayersPurged, r.TextStylesPurged, r.DimStylesPurged, r.BlocksPurged, r.TotalCount})
+            Assert.Equal("PURGE tamamlandı: 1 katman, 1 yazı stili, 1 ölçü stili, 1 blok silindi", Status(f))
         Finally
+            Close(f)
             ts.Styles.Clear() : ts.Styles.AddRange(oldTs) : ts.ActiveStyle = oldActiveTs
             ds.Styles.Clear() : ds.Styles.AddRange(oldDs) : ds.ActiveStyle = oldActiveDs
             BlockManager.Blocks.Clear()

@@ -58,22 +58,6 @@ Public Class SelectionTests
     End Sub
 
     <Fact>
-    Public Sub EndpointSnapPutsTheLineStartOnAnotherLinesEnd()
-        Dim f = NewForm()
-        Try
-            Add(f, New LineEntity(New PointF(0, 0), New PointF(10, 0)))
-            Dim s = f.WorldToScreen(New PointF(10, 0))
-            Type(f, "line")
-            Click(f, f.ScreenToWorld(New PointF(s.X + 4, s.Y - 3)))
-            Click(f, New PointF(10, 5))
-            Type(f, "")
-            Assert.Equal(New PointF(10, 0), f.Entities.OfType(Of LineEntity)().Last().StartPoint)
-        Finally
-            Close(f)
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub NetAreaInsideAFullEllipseIsTheEllipseArea()
         Dim elips As New EllipseEntity(New PointF(0, 0), New PointF(10, 0), 0.5F)
         Dim r = BoundaryDetector.CalculateNetAreaAtPoint(New List(Of Entity) From {elips}, New PointF(1, 1))
