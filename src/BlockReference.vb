@@ -375,20 +375,15 @@ Public Class BlockReference
         Dim baseOffset As PointF = PointF.Empty
 
 
-        ' When this instance is a BlockEntity with its own entities, those and its
-        ' BlockBasePoint are used instead of the BlockManager definition.
+        ' A BlockEntity holds its own entities already placed in the drawing (or falls back to
+        ' the definition itself), so its own Explode is used; transforming them here would place
+        ' them twice.
         Dim tk As BlockEntity = TryCast(Me, BlockEntity)
-        If tk IsNot Nothing AndAlso tk.Entities IsNot Nothing AndAlso tk.Entities.Count > 0 Then
-            blockEntities = tk.Entities
-            ' The negated base point moves children so the block's base point lands exactly on
-            ' InsertionPoint.
-            baseOffset = New PointF(-tk.BlockBasePoint.X, -tk.BlockBasePoint.Y)
-        Else
-            Dim blockDef = BlockManager.GetBlock(BlockName)
-            If blockDef IsNot Nothing AndAlso blockDef.Entities IsNot Nothing AndAlso blockDef.Entities.Count > 0 Then
-                blockEntities = blockDef.Entities
-                baseOffset = New PointF(-blockDef.BasePoint.X, -blockDef.BasePoint.Y)
-            End If
+        If tk IsNot Nothing Then Return tk.Explode()
+        Dim blockDef = BlockManager.GetBlock(BlockName)
+        If blockDef IsNot Nothing AndAlso blockDef.Entities IsNot Nothing AndAlso blockDef.Entities.Count > 0 Then
+            blockEntities = blockDef.Entities
+            baseOffset = New PointF(-blockDef.BasePoint.X, -blockDef.BasePoint.Y)
         End If
 
         If blockEntities Is Nothing OrElse blockEntities.Count = 0 Then Return result

@@ -739,8 +739,8 @@ Partial Public Class Form1
 
             ElseIf TypeOf ent Is BlockReference Then
 
-                Dim blockRef = DirectCast(ent, BlockReference)
-                blockRef.InsertionPoint = New PointF(blockRef.InsertionPoint.X + deltaX, blockRef.InsertionPoint.Y + deltaY)
+                ' A BlockEntity's own shapes move with its insertion point.
+                BlockManager.ShiftEntity(ent, deltaX, deltaY)
 
             End If
             ' This runs for every entity after its points change, so the cached boxes used by the

@@ -154,6 +154,10 @@ Partial Public Class Form1
             dim_ent.ScreenStart = RotatePoint(dim_ent.ScreenStart, basePoint, radians)
             dim_ent.ScreenEnd = RotatePoint(dim_ent.ScreenEnd, basePoint, radians)
 
+        ElseIf TypeOf ent Is BlockEntity Then
+            ' Turned with its own shapes; this path adds nothing to Entities.
+            Return RotateEntityForPreview(ent, basePoint, angle)
+
         ElseIf TypeOf ent Is BlockReference Then
             Dim block = CType(ent, BlockReference)
             block.InsertionPoint = RotatePoint(block.InsertionPoint, basePoint, radians)
@@ -425,6 +429,14 @@ Partial Public Class Form1
             Dim block = CType(ent, BlockReference)
             block.InsertionPoint = RotatePoint(block.InsertionPoint, basePoint, radians)
             block.Rotation = NormalizeAngle(block.Rotation + angle)
+            ' A BlockEntity's own shapes turn with it (a rectangle comes back as a polyline).
+            If TypeOf ent Is BlockEntity Then
+                Dim children = DirectCast(ent, BlockEntity).Entities
+                For i As Integer = 0 To children.Count - 1
+                    children(i) = RotateEntityForPreview(children(i), basePoint, angle)
+                Next
+                DirectCast(ent, BlockEntity).InvalidateBlockCache()
+            End If
         End If
 
         ent.InvalidateBoundsCache()

@@ -449,25 +449,27 @@ Partial Public Class Form1
         BlockManager.CreateBlock(blockName, New PointF(0, 0), blockEntities)
     End Sub
 
-    ' Seçilen nesneleri BlockReference ile değiştir (Eski nesneleri sil)
+    ' Seçilen nesneleri BlockEntity ile değiştir (Eski nesneleri sil)
     Private Sub ReplaceSelectionWithBlockReference(blockName As String, basePoint As PointF)
         ' Seçili nesneleri sil
         For Each entity In SelectedEntities
             Entities.Remove(entity)
         Next
 
-        ' BlockReference oluştur
-        Dim blockRef As New BlockReference() With {
+        ' BlockEntity oluştur; silinen nesnelerin kopyaları bloğun içinde yerlerinde kalır
+        ' (dosyaya da böyle yazılır)
+        Dim blockRef As New BlockEntity() With {
             .BlockName = blockName,
             .InsertionPoint = basePoint,
             .Layer = "0",
             .Color = "ByLayer",
             .LineType = "ByLayer"
         }
-        ' The reference sits at basePoint, on layer "0" with ByLayer style.
+        blockRef.Entities.AddRange(SelectedEntities.Select(Function(e) e.Clone()))
+        ' The block sits at basePoint, on layer "0" with ByLayer style.
         Entities.Add(blockRef)
 
-        ' Yeni BlockReference'ı seçili yap
+        ' Yeni bloğu seçili yap
         If _selectionManager IsNot Nothing Then
             ' The selection is replaced by the new reference alone.
             _selectionManager.SetEntities(New List(Of Entity) From {blockRef}, False)
@@ -593,6 +595,8 @@ Partial Public Class Form1
 
         ' BLOK NESNELERİNİ OLUŞTUR VE EKLE
         Dim blockEntities As New List(Of Entity)
+        ' The same shapes, placed where the click puts them; the block carries these itself.
+        Dim placedEntities As New List(Of Entity)
 
         ' Önce bloğa eklenecek nesneleri hazırla
         For Each entity In previewEntities
@@ -601,6 +605,8 @@ Partial Public Class Form1
             Dim clone = entity.Clone()
             If clone IsNot Nothing Then
                 blockEntities.Add(clone)
+                placedEntities.Add(clone.Clone())
+                MoveEntityForPreview(placedEntities.Last(), worldPoint.X - blockBasePoint.X, worldPoint.Y - blockBasePoint.Y)
             End If
         Next
 
@@ -617,21 +623,22 @@ Partial Public Class Form1
 
         ' Blok eklendi - hemen kullanılabilir
 
-        ' BlockReference oluştur (tek satır!)
-        Debug.Print($"BlockReference olusturuluyor: BasePoint=({blockBasePoint.X},{blockBasePoint.Y}) ")
-        ' The reference is inserted at the clicked point, and the block content is stored relative
-        ' to its bottom-left base.
-        Dim blockRef As New BlockReference() With {
+        ' BlockEntity oluştur
+        Debug.Print($"BlockEntity olusturuluyor: BasePoint=({blockBasePoint.X},{blockBasePoint.Y}) ")
+        ' The block is inserted at the clicked point, and the BlockManager content is stored
+        ' relative to its bottom-left base.
+        Dim blockRef As New BlockEntity() With {
             .BlockName = blockName,
             .InsertionPoint = worldPoint,
             .Layer = "0",
             .Color = "ByLayer",
             .LineType = "ByLayer"
         }
+        blockRef.Entities.AddRange(placedEntities)
 
         Entities.Add(blockRef)
 
-        ' Yeni BlockReference'ı seçili yap (İLK NESNE OLARAK)
+        ' Yeni bloğu seçili yap (İLK NESNE OLARAK)
         If _selectionManager IsNot Nothing Then
             _selectionManager.SetEntities(New List(Of Entity) From {blockRef}, False)
         End If

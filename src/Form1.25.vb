@@ -307,6 +307,14 @@ Partial Public Class Form1
             blockRef.InsertionPoint = ScalePointAbout(blockRef.InsertionPoint, basePoint, factor)
             blockRef.ScaleX *= factor
             blockRef.ScaleY *= factor
+            ' A BlockEntity's own shapes are scaled about the same point.
+            If TypeOf ent Is BlockEntity Then
+                For Each child In DirectCast(ent, BlockEntity).Entities
+                    ScaleEntity(child, basePoint, factor)
+                    child.InvalidateBoundsCache()
+                Next
+                DirectCast(ent, BlockEntity).InvalidateBlockCache()
+            End If
         End If
     End Sub
 
@@ -620,7 +628,8 @@ Partial Public Class Form1
         ElseIf TypeOf ent Is BlockReference Then
             Dim blockRef As BlockReference = DirectCast(ent, BlockReference)
             If selectionRect.Contains(blockRef.InsertionPoint) Then
-                blockRef.InsertionPoint = New PointF(blockRef.InsertionPoint.X + dx, blockRef.InsertionPoint.Y + dy)
+                ' A BlockEntity's own shapes move with its insertion point.
+                BlockManager.ShiftEntity(blockRef, dx, dy)
                 changed = True
             End If
         End If

@@ -109,8 +109,8 @@ Partial Public Class Form1
             Next
             spline.InvalidateCache()
         ElseIf TypeOf ent Is BlockReference Then
-            Dim br = CType(ent, BlockReference)
-            br.InsertionPoint = New PointF(br.InsertionPoint.X + deltaX, br.InsertionPoint.Y + deltaY)
+            ' A BlockEntity's own shapes move with its insertion point.
+            BlockManager.ShiftEntity(ent, deltaX, deltaY)
         End If
     End Sub
 

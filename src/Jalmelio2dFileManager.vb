@@ -253,6 +253,13 @@ Public Class Jalmelio2dFileManager
                     For Each pt In h.BoundaryPoints : pts.Add({pt.X, pt.Y}) : Next
                     data("BoundaryPoints") = pts
                     data("HatchPattern") = If(h.HatchPattern, "SOLID")
+                    ' İlk halka dış sınır, sonrakiler adalar (boşluklar)
+                    Dim loops As New List(Of List(Of Single()))
+                    For Each lp In h.BoundaryLoops
+                        loops.Add(lp.Select(Function(pt) New Single() {pt.X, pt.Y}).ToList())
+                    Next
+                    data("BoundaryLoops") = loops
+                    data("PatternScale") = h.PatternScale : data("PatternAngle") = h.PatternAngle
                 Case TypeOf ent Is TextEntity AndAlso TypeOf ent IsNot MTextEntity
                     Dim t = DirectCast(ent, TextEntity)
                     data("PositionX") = t.Position.X : data("PositionY") = t.Position.Y
@@ -275,12 +282,25 @@ Public Class Jalmelio2dFileManager
                     data("Orientation") = If(d.DimensionOrientation, "aligned")
                     data("TextHeight") = d.TextHeight
                     data("TextOverride") = If(d.TextOverride, "")
+                    data("DimensionStyleName") = If(d.DimensionStyleName, "Plan (1/50)")
+                    If d.TextPositionOverride.HasValue Then
+                        data("TextPosX") = d.TextPositionOverride.Value.X
+                        data("TextPosY") = d.TextPositionOverride.Value.Y
+                    End If
                 Case TypeOf ent Is AlignedDimensionEntity
                     Dim d = DirectCast(ent, AlignedDimensionEntity)
                     data("ScreenStartX") = d.ScreenStart.X
                     data("ScreenStartY") = d.ScreenStart.Y
                     data("ScreenEndX") = d.ScreenEnd.X
                     data("ScreenEndY") = d.ScreenEnd.Y
+                    data("Offset") = d.DimensionLineOffset
+                    data("TextHeight") = d.TextHeight
+                    data("TextOverride") = If(d.TextOverride, "")
+                    data("DimensionStyleName") = If(d.DimensionStyleName, "Plan (1/50)")
+                    If d.TextPositionOverride.HasValue Then
+                        data("TextPosX") = d.TextPositionOverride.Value.X
+                        data("TextPosY") = d.TextPositionOverride.Value.Y
+                    End If
                 Case TypeOf ent Is AngularDimensionEntity
                     Dim d = DirectCast(ent, AngularDimensionEntity)
                     data("VertexX") = d.VertexPoint.X
@@ -481,9 +501,19 @@ Public Class Jalmelio2dFileManager
                 Case "PointEntity"
                     ent = New PointEntity(New PointF(getF("PositionX"), getF("PositionY")))
                 Case "HatchEntity"
-                    Dim h = New HatchEntity(getPtList("BoundaryPoints"))
+                    ' Halkaları (adalarla) yazılmış dosyalar onlarla, eskiler yalnız sınır noktalarıyla açılır
+                    Dim loops As New List(Of List(Of PointF))
+                    Dim loopsEl As Object = Nothing
+                    If ae.Data IsNot Nothing AndAlso ae.Data.TryGetValue("BoundaryLoops", loopsEl) AndAlso TypeOf loopsEl Is JsonElement Then
+                        For Each lp In DirectCast(loopsEl, JsonElement).EnumerateArray()
+                            loops.Add(lp.EnumerateArray().Select(Function(pt) New PointF(pt(0).GetSingle(), pt(1).GetSingle())).ToList())
+                        Next
+                    End If
+                    Dim h = If(loops.Count > 0, New HatchEntity(loops), New HatchEntity(getPtList("BoundaryPoints")))
                     h.HatchPattern = getS("HatchPattern")
                     If String.IsNullOrEmpty(h.HatchPattern) Then h.HatchPattern = "SOLID"
+                    If getF("PatternScale") > 0.0F Then h.PatternScale = getF("PatternScale")
+                    If ae.Data?.ContainsKey("PatternAngle") Then h.PatternAngle = getF("PatternAngle")
                     ent = h
                 Case "TextEntity"
                     Dim t = New TextEntity(New PointF(getF("PositionX"), getF("PositionY")), getS("Text"))
@@ -512,10 +542,21 @@ Public Class Jalmelio2dFileManager
                     d.DimensionOrientation = If(String.IsNullOrEmpty(getS("Orientation")), "aligned", getS("Orientation"))
                     d.TextHeight = getF("TextHeight")
                     d.TextOverride = getS("TextOverride")
+                    Dim dsn = getS("DimensionStyleName")
+                    If Not String.IsNullOrEmpty(dsn) Then d.DimensionStyleName = dsn
+                    d.TextPositionOverride = getNullPt("TextPosX", "TextPosY")
                     ent = d
                 Case "AlignedDimensionEntity"
-                    ent = New AlignedDimensionEntity(New PointF(getF("ScreenStartX"), getF("ScreenStartY")),
+                    Dim al = New AlignedDimensionEntity(New PointF(getF("ScreenStartX"), getF("ScreenStartY")),
                                                  New PointF(getF("ScreenEndX"), getF("ScreenEndY")))
+                    If ae.Data?.ContainsKey("Offset") Then al.DimensionLineOffset = getF("Offset")
+                    Dim th = getF("TextHeight")
+                    If th > 0.0F Then al.TextHeight = th
+                    al.TextOverride = getS("TextOverride")
+                    Dim dsn = getS("DimensionStyleName")
+                    If Not String.IsNullOrEmpty(dsn) Then al.DimensionStyleName = dsn
+                    al.TextPositionOverride = getNullPt("TextPosX", "TextPosY")
+                    ent = al
                 Case "AngularDimensionEntity"
                     Dim arcR = getF("ArcRadius")
                     If arcR <= 0.0001F Then arcR = 2.0F

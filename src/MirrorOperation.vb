@@ -362,19 +362,22 @@ Public Class MirrorOperation
     ''' <summary>
     ''' Mirrors a block reference across the specified line by creating a temporary mirrored block.
     ''' </summary>
-    Private Shared Function MirrorBlockReference(blockRef As BlockReference, mirrorLineStart As PointF, mirrorLineEnd As PointF) As BlockReference
-        ' Get the original block definition
+    Private Shared Function MirrorBlockReference(blockRef As BlockReference, mirrorLineStart As PointF, mirrorLineEnd As PointF) As BlockEntity
+        ' A BlockEntity with its own shapes carries them already placed; otherwise the block
+        ' definition is used.
+        Dim inlineBlock = TryCast(blockRef, BlockEntity)
+        Dim hasInline = inlineBlock IsNot Nothing AndAlso inlineBlock.Entities.Count > 0
         Dim originalBlock = BlockManager.GetBlock(blockRef.BlockName)
-        If originalBlock Is Nothing Then Return Nothing
+        If originalBlock Is Nothing AndAlso Not hasInline Then Return Nothing
 
         ' Create a temporary mirrored version of the block
         ' First, place copies of the block's entities at the insertion point
         Dim localMirroredEnts As New List(Of Entity)
         ' The block's entities are cloned, so the stored definition is never modified.
-        For Each ent In originalBlock.Entities
+        For Each ent In If(hasInline, inlineBlock.Entities, originalBlock.Entities)
             Dim localEnt = ent.Clone()
             ' Offset by the insertion point
-            MoveEntityLocal(localEnt, blockRef.InsertionPoint.X, blockRef.InsertionPoint.Y)
+            If Not hasInline Then MoveEntityLocal(localEnt, blockRef.InsertionPoint.X, blockRef.InsertionPoint.Y)
             localMirroredEnts.Add(localEnt)
         Next
 
@@ -397,18 +400,19 @@ Public Class MirrorOperation
         ' insertion point as the block's base point.
         BlockManager.CreateBlock(tempBlockName, mirroredInsertionPoint, mirroredLocalEnts)
 
-        ' Create a new block reference with the mirrored block
-        Return New BlockReference() With {
+        ' Create a new block with the mirrored block; it carries the mirrored entities as placed,
+        ' so its scale stays 1, as the temporary block holds them.
+        Dim mirroredBlock As New BlockEntity() With {
             .BlockName = tempBlockName,
             .InsertionPoint = mirroredInsertionPoint,
-            .ScaleX = blockRef.ScaleX,
-            .ScaleY = blockRef.ScaleY,
             .Rotation = 0,
             .Layer = blockRef.Layer,
             .Color = blockRef.Color,
             .LineType = blockRef.LineType,
             .LineWeight = blockRef.LineWeight
         }
+        mirroredBlock.Entities.AddRange(mirroredLocalEnts)
+        Return mirroredBlock
     End Function
 
     ''' <summary>

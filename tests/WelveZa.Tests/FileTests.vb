@@ -37,6 +37,12 @@ Public Class FileTests
         Type(f, "")
     End Sub
 
+    ''' <summary>Saves the drawing with Ctrl+S to filePath, then opens that file again with Ctrl+O.</summary>
+    Private Shared Sub SaveAndReopen(f As Form1, filePath As String)
+        Answering(FileDialogAnswer(filePath), Sub() PressKey(f, Keys.Control Or Keys.S))
+        Answering(FileDialogAnswer(filePath), Sub() PressKey(f, Keys.Control Or Keys.O))
+    End Sub
+
     ''' <summary>An ASCII DXF in the given encoding: code page 1254 as older Turkish AutoCAD writes it, or UTF-8.</summary>
     Private Shared Sub WriteAsciiDxf(filePath As String, enc As Encoding)
         Dim pairs = {"0", "SECTION", "2", "TABLES", "0", "TABLE", "2", "LAYER",
@@ -228,6 +234,73 @@ Public Class FileTests
             Assert.True(f.IsDisposed)
         Finally
             Close(f)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AMadeBlockIsSavedAndOpensWithItsShapes()
+        Dim dir = TempDir()
+        Dim f = NewForm()
+        Try
+            DrawLine(f, New PointF(0, 0), New PointF(3, 1))
+            DrawLine(f, New PointF(0, 2), New PointF(3, 2))
+            CallPrivate(f, "SelectAllEntities")
+            PressKey(f, Keys.Control Or Keys.B)
+            SaveAndReopen(f, Path.Combine(dir, "blok.jalmelio2d"))
+            Dim b = f.Entities.OfType(Of BlockEntity)().Single()
+            Assert.Equal(2, b.Entities.OfType(Of LineEntity)().Count())
+            Assert.Single(f.Entities)
+        Finally
+            Close(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AHatchIsSavedAndOpensWithItsIslandScaleAndAngle()
+        Dim dir = TempDir()
+        Dim f = NewForm()
+        Try
+            Add(f, New RectangleEntity(New RectangleF(0, 0, 10, 10)) With {.Layer = "0"})
+            Add(f, New RectangleEntity(New RectangleF(4, 4, 2, 2)) With {.Layer = "0"})
+            Answering(Sub(d)
+                          Dim num = AllControls(d).OfType(Of NumericUpDown)()
+                          num.Single(Function(c) c.Name = "numScale").Value = 2D
+                          num.Single(Function(c) c.Name = "numAngle").Value = 30D
+                          Press(d, "Tamam")
+                      End Sub, Sub() Type(f, "inhatch2"))
+            Click(f, New PointF(1, 1))
+            SaveAndReopen(f, Path.Combine(dir, "tarama.sat2d"))
+            Dim h = f.Entities.OfType(Of HatchEntity)().Single()
+            Assert.Equal(2, h.BoundaryLoops.Count)
+            Assert.Equal({2.0F, 30.0F}, {h.PatternScale, h.PatternAngle})
+        Finally
+            Close(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ALinearDimensionIsSavedAndOpensWithItsStyle()
+        Dim dir = TempDir()
+        Dim f = NewForm()
+        Dim mgr = DimensionStyleManager.Instance
+        Dim oldActive = mgr.ActiveStyle
+        Try
+            Dim combo = DirectCast(GetField(f, "Cmbx_DimStyles"), ComboBox)
+            combo.SelectedItem = combo.Items.Cast(Of DimensionStyle)().Single(Function(s) s.Name = "Detay (1/25)")
+            CallPrivate(f, "Cmbx_DimStyles_SelectionChangeCommitted", combo, EventArgs.Empty)
+            Type(f, "dimlinear")
+            Click(f, New PointF(0, 0))
+            Click(f, New PointF(2, 0))
+            Click(f, New PointF(1, 1))
+            mgr.ActiveStyle = mgr.Styles.Single(Function(s) s.Name = "Plan (1/50)")
+            SaveAndReopen(f, Path.Combine(dir, "olcu.jalmelio2d"))
+            Assert.Equal("Detay (1/25)", f.Entities.OfType(Of LinearDimensionEntity)().Single().DimensionStyleName)
+        Finally
+            mgr.ActiveStyle = oldActive
+            Close(f)
+            Directory.Delete(dir, True)
         End Try
     End Sub
 
