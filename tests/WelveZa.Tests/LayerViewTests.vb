@@ -446,6 +446,25 @@ Public Class LayerViewTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub MemoryMonitorOpensAndTakesSamples()
+        Dim f = NewForm()
+        Try
+            Assert.Empty(Answering(Sub(d) Press(d, "OK"), Sub() f.ToggleMemoryMonitor()))
+            Dim monitor = DirectCast(GetField(f, "_memoryMonitor"), MemoryMonitorForm)
+            Assert.True(monitor.Visible)
+            Dim samples = DirectCast(GetField(monitor, "_samples"), IList)
+            Dim until = Date.Now.AddSeconds(3)
+            Do While samples.Count < 2 AndAlso Date.Now < until
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+            Assert.True(samples.Count >= 2, $"{samples.Count} samples")
+        Finally
+            Close(f)
+        End Try
+    End Sub
+
     ' ---------- Help and settings ----------
 
     <Fact>
