@@ -13,7 +13,7 @@ Public Class AboutForm
         Catch
         End Try
 
-        LblVersion.Text = "Ver. " & Form1.YAZILIMSURUMU
+        LblVersion.Text = Form1.YAZILIMSURUMU
         LblOwnerVal.Text = My.Forms.Form1.LisansEposta
         ' Replaces the designer placeholder text with the running runtime's version.
         LblFrameworkVal.Text = ".NET " & Environment.Version.ToString()

@@ -449,7 +449,7 @@ Partial Public Class Form1
         dynamicInputForm.SetCommandType(CurrentCommand)
 
         ' Forma pozisyonu ver
-        dynamicInputForm.SetPosition(mousePosition)
+        dynamicInputForm.SetPosition(PanelCanvas.PointToScreen(mousePosition))
 
         ' Formu önde tut
         dynamicInputForm.BringToFront()

@@ -588,9 +588,8 @@ Partial Public Class Form1
 
     Private Sub InitializeSelectionInfrastructure()
         _selectionManager = New SelectionManager()
-        ' This accepts any non-null entity as long as Entities is not empty. Membership in
-        ' Entities is not checked.
-        _selectionManager.EntityValidator = Function(e) e IsNot Nothing AndAlso Entities IsNot Nothing AndAlso Entities.Count > 0
+        ' Only entities still in the drawing pass, so a previous selection brings back no erased ones.
+        _selectionManager.EntityValidator = Function(e) e IsNot Nothing AndAlso Entities IsNot Nothing AndAlso Entities.Contains(e)
         ' SelectionManager.Selected --> eski SelectedEntities listesini update et.
         AddHandler _selectionManager.SelectionChanged, AddressOf OnSelectionManagerChanged
 

@@ -160,34 +160,9 @@ Partial Public Class Form1
     ' yazılım da dosyayı açarak içeriğini oluşturur.
     ' ========================================
     Private Sub Form1_DragDrop(sender As Object, e As DragEventArgs) Handles Me.DragDrop
-        ' Only the first dropped file is opened. Its path is recorded before loading, whatever its
-        ' type.
+        ' Only the first dropped file is opened, the way Ctrl+O opens it.
         Dim files As String() = e.Data.GetData(DataFormats.FileDrop)
-        If files.Length = 0 Then Exit Sub
-
-        Dim dosyaYolu As String = files(0)
-        Dim dosyaUzantisi As String = Path.GetExtension(dosyaYolu).ToLower()
-
-        ACILANDOSYA = dosyaYolu
-
-        ' ========================================
-        ' Kodu 8 - DXF dosyalarını da kabul et: .jalmelio2d, .sat2d veya .dxf uzantısı varsa aç
-        ' ========================================
-        If dosyaUzantisi = ".jalmelio2d" OrElse dosyaUzantisi = ".sat2d" Then
-            OpenJalmelio2dFile(dosyaYolu)
-        ElseIf dosyaUzantisi = ".dxf" Then
-            ' The result decides between the binary and the text DXF loader.
-            Dim result = IsBinaryDxfFile(dosyaYolu)
-            If result = True Then
-
-                OpenBinaryDXF(dosyaYolu)
-                Exit Sub
-            Else
-                OpenDXFFile(dosyaYolu)
-                Exit Sub
-            End If
-
-        End If
+        If files.Length > 0 Then OpenFileFromCommandLine(files(0))
     End Sub
     ' ========================================
     ' Kodu 3 - Sub: HandlePerpendicularRefSelection

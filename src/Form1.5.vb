@@ -276,14 +276,16 @@ Partial Public Class Form1
 
 
 
-    Private Sub PanelCanvas_MouseWheel(sender As Object, e As MouseEventArgs) Handles PanelCanvas.MouseWheel
+    Private Sub PanelCanvas_MouseWheel(sender As Object, e As MouseEventArgs) Handles PanelCanvas.MouseWheel, KomutSatiriTextBox.MouseWheel
         ' Only the sign of Delta is used: each wheel event zooms exactly one step, however far the
-        ' wheel turned.
-        If e.Delta = 0 Then Return
+        ' wheel turned. Mono gives the wheel to the focused control, and a move over the canvas
+        ' focuses the command box, so the pointer is read from the screen and must be on the canvas.
+        Dim p = PanelCanvas.PointToClient(Control.MousePosition)
+        If e.Delta = 0 OrElse Not PanelCanvas.ClientRectangle.Contains(p) Then Return
 
         ' The world point under the cursor is taken before the scale changes, so zooming happens
         ' around that point.
-        Dim mouseWorld = ScreenToWorld(New PointF(e.X, e.Y))
+        Dim mouseWorld = ScreenToWorld(New PointF(p.X, p.Y))
 
         If e.Delta > 0 Then
             ZoomAtPoint(mouseWorld, ZoomHizi)

@@ -436,10 +436,14 @@ Partial Public Class Form1
         ' Sadece ayarları değiştirmek için form aç
         Using hatchSettings As New HatchSettingsForm()
             hatchSettings.SelectedPattern = hatchPattern
-            hatchSettings.PatternScale = 1.0F
-            hatchSettings.PatternAngle = 45.0F
+            hatchSettings.PatternScale = currentHatchScale
+            hatchSettings.PatternAngle = currentHatchAngle
+            hatchSettings.PatternColor = currentHatchColor
             If hatchSettings.ShowDialog() = DialogResult.OK Then
                 hatchPattern = hatchSettings.SelectedPattern
+                currentHatchScale = hatchSettings.PatternScale
+                currentHatchAngle = hatchSettings.PatternAngle
+                currentHatchColor = hatchSettings.PatternColor
             End If
         End Using
     End Sub

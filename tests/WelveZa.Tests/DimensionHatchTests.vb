@@ -254,15 +254,21 @@ Public Class DimensionHatchTests
     End Sub
 
     <Fact>
-    Public Sub HatchSettingsMenuKeepsThePickedPattern()
+    Public Sub HatchSettingsMenuKeepsPatternAndScaleForTheHatchCommands()
         Dim f = NewForm()
         Try
+            AddSquareWithHole(f)
             Answering(Sub(d)
                           Ctl(Of ComboBox)(d, "cmbPattern").SelectedIndex = 2 ' SOLID
+                          Ctl(Of NumericUpDown)(d, "numScale").Value = 4D
                           Press(d, "Tamam")
                       End Sub,
                       Sub() CallPrivate(f, "HatchAyarlariToolStripMenuItem_Click", Nothing, EventArgs.Empty))
-            Assert.Equal("SOLID", CStr(GetField(f, "hatchPattern")))
+            Answering(HatchDialogOk(), Sub() Type(f, "inhatch1"))
+            Click(f, New PointF(1, 1))
+            Dim h = f.Entities.OfType(Of HatchEntity)().Single()
+            Assert.Equal("SOLID", h.HatchPattern)
+            Assert.Equal(4.0F, h.PatternScale)
         Finally
             Close(f)
         End Try

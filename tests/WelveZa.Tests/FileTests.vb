@@ -180,6 +180,25 @@ Public Class FileTests
     End Sub
 
     <Fact>
+    Public Sub ADroppedBinaryDxfAsksFirstAndReplacesTheDrawing()
+        Dim dir = TempDir()
+        Dim bin = Path.Combine(dir, "b.dxf")
+        WriteBinaryDxf(bin)
+        Dim f = NewForm()
+        Try
+            DrawLine(f, New PointF(20, 20), New PointF(30, 20))
+            Dim drop As New DragEventArgs(New DataObject(DataFormats.FileDrop, {bin}), 0, 0, 0, DragDropEffects.All, DragDropEffects.Copy)
+            Dim seen = Answering(Sub(d) Press(d, "Yes"), Sub() CallPrivate(f, "Form1_DragDrop", f, drop))
+            Assert.Equal("Dosya Aç", seen.Single().Split(":"c)(0))
+            Assert.Equal(3, f.Entities.Count)
+            Assert.Contains(bin, f.Text)
+        Finally
+            Close(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AFileNamedOnTheCommandLineOpensWhenTheFormIsShown()
         Dim dir = TempDir()
         Dim sat = Path.Combine(dir, "e.sat2d")

@@ -455,7 +455,8 @@ Public Class LayerViewTests
             Dim seen = Answering(Sub(d) Press(d, "Kapat"),
                                  Sub() CallPrivate(f, "WelveZaHakkındaToolStripMenuItem_Click", Nothing, EventArgs.Empty))
             Dim about = Assert.Single(seen)
-            Assert.Contains("Ver. " & Form1.YAZILIMSURUMU, about)
+            Assert.Contains(Form1.YAZILIMSURUMU, about)
+            Assert.DoesNotContain("Ver. " & Form1.YAZILIMSURUMU, about)
             Assert.Contains(f.LisansEposta, about)
         Finally
             Close(f)

@@ -58,6 +58,24 @@ Public Class SelectionTests
     End Sub
 
     <Fact>
+    Public Sub PreviousSelectionBringsBackOnlyWhatIsStillDrawn()
+        Dim f = NewForm()
+        Try
+            Add(f, New LineEntity(New PointF(1, 1), New PointF(3, 1)))
+            Dim b = Add(f, New LineEntity(New PointF(1, 3), New PointF(3, 3)))
+            Drag(f, New PointF(0, 5), New PointF(5, 0))
+            Click(f, New PointF(1.5F, 1))
+            PressKey(f, Keys.Delete)
+            Type(f, "ps")
+            Assert.Empty(Selected(f))
+            Type(f, "ps")
+            Assert.Equal(New List(Of Entity) From {b}, Selected(f))
+        Finally
+            Close(f)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EndpointSnapPutsTheLineStartOnAnotherLinesEnd()
         Dim f = NewForm()
         Try
