@@ -230,16 +230,7 @@ Partial Public Class Form1
 
     ''' <summary>Line trim — fillet ile aynı mantık.</summary>
     Private Function TrimLineAtPickSide(line As LineEntity, P As PointF, pick As PointF, T As PointF) As LineEntity
-        Dim ds = (line.StartPoint.X - P.X) * (pick.X - P.X) + (line.StartPoint.Y - P.Y) * (pick.Y - P.Y)
-        Dim de = (line.EndPoint.X - P.X) * (pick.X - P.X) + (line.EndPoint.Y - P.Y) * (pick.Y - P.Y)
-        Dim newS As PointF, newE As PointF
-        ' The endpoint on the corner side (lower ds/de, measured from P toward the pick) is
-        ' replaced by T and the other endpoint is kept. A result shorter than 0.0001 is dropped.
-        If ds < de Then newS = T : newE = line.EndPoint Else newS = line.StartPoint : newE = T
-        If CalculateDistance(newS, newE) < 0.0001F Then Return Nothing
-        Return New LineEntity(newS, newE) With {
-            .Layer = line.Layer, .Color = line.Color,
-            .LineType = line.LineType, .LineWeight = line.LineWeight}
+        Return TrimLineToPoint(line, P, pick, T)
     End Function
 
 #End Region

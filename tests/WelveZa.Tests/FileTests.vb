@@ -43,7 +43,7 @@ Public Class FileTests
         Answering(FileDialogAnswer(filePath), Sub() PressKey(f, Keys.Control Or Keys.O))
     End Sub
 
-    ''' <summary>An ASCII DXF in the given encoding: code page 1254 as older Turkish AutoCAD writes it, or UTF-8.</summary>
+    ''' <summary>An ASCII DXF in the given encoding: code page 1254 as older Turkish CAD programs write it, or UTF-8.</summary>
     Private Shared Sub WriteAsciiDxf(filePath As String, enc As Encoding)
         Dim pairs = {"0", "SECTION", "2", "TABLES", "0", "TABLE", "2", "LAYER",
                      "0", "LAYER", "2", "Kapı", "62", "3", "0", "ENDTAB", "0", "ENDSEC",
@@ -175,29 +175,13 @@ Public Class FileTests
             CallPrivate(f, "Form1_DragEnter", f, refused)
             Assert.Equal(DragDropEffects.None, refused.Effect)
 
-            CallPrivate(f, "Form1_DragDrop", f, accepted)
+            ' A dropped file opens as Ctrl+O opens it: unsaved work is asked about, the drawing replaced
+            DrawLine(f, New PointF(20, 20), New PointF(30, 20))
+            Dim seen = Answering(Sub(d) Press(d, "Yes"), Sub() CallPrivate(f, "Form1_DragDrop", f, accepted))
+            Assert.Equal("Dosya Aç", seen.Single().Split(":"c)(0))
             Assert.Equal(3, f.Entities.Count)
             Assert.Equal(Turkce, f.Entities.OfType(Of TextEntity)().Single().TextString)
             Assert.Contains(dxf, f.Text)
-        Finally
-            Close(f)
-            Directory.Delete(dir, True)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub ADroppedBinaryDxfAsksFirstAndReplacesTheDrawing()
-        Dim dir = TempDir()
-        Dim bin = Path.Combine(dir, "b.dxf")
-        WriteBinaryDxf(bin)
-        Dim f = NewForm()
-        Try
-            DrawLine(f, New PointF(20, 20), New PointF(30, 20))
-            Dim drop As New DragEventArgs(New DataObject(DataFormats.FileDrop, {bin}), 0, 0, 0, DragDropEffects.All, DragDropEffects.Copy)
-            Dim seen = Answering(Sub(d) Press(d, "Yes"), Sub() CallPrivate(f, "Form1_DragDrop", f, drop))
-            Assert.Equal("Dosya Aç", seen.Single().Split(":"c)(0))
-            Assert.Equal(3, f.Entities.Count)
-            Assert.Contains(bin, f.Text)
         Finally
             Close(f)
             Directory.Delete(dir, True)
