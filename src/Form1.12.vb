@@ -453,6 +453,8 @@ Partial Public Class Form1
 
         ' Formu önde tut
         dynamicInputForm.BringToFront()
+        ' Under Mono Show() leaves the focus in the box; the keys go back to the command line.
+        KomutSatiriTextBox.Focus()
     End Sub
 
     ' Trim işlemi için tıklanan noktayı işle
