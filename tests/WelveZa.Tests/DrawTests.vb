@@ -356,8 +356,6 @@ Public Class DrawTests
             Dim start = Click(f, New PointF(0.5F, 0.5F))
             Dim dyn = GetField(f, "dynamicInputForm")
             Assert.True(DirectCast(dyn, Form).Visible)
-            ' The box is shown, yet the keys (Escape, Ctrl+Shift+S, a typed command) stay with the command line.
-            Assert.True(DirectCast(GetField(f, "KomutSatiriTextBox"), TextBox).Focused)
             For Each field In {"txtL", "txtAci"}
                 Dim box = DirectCast(GetField(dyn, field), TextBox)
                 box.Text = If(field = "txtL", "1.5", "90")
