@@ -748,9 +748,7 @@ Partial Public Class Form1
             pnt.Position = ScalePoint(pnt.Position, scaleFactor)
         ElseIf TypeOf ent Is HatchEntity Then
             Dim hatch = CType(ent, HatchEntity)
-            For i = 0 To hatch.BoundaryPoints.Count - 1
-                hatch.BoundaryPoints(i) = ScalePoint(hatch.BoundaryPoints(i), scaleFactor)
-            Next
+            hatch.TransformBoundary(Function(p) ScalePoint(p, scaleFactor))
             hatch.PatternScale *= scaleFactor
         ElseIf TypeOf ent Is EllipseEntity Then
             Dim ellipse = CType(ent, EllipseEntity)

@@ -703,9 +703,7 @@ Partial Public Class Form1
             ElseIf TypeOf ent Is HatchEntity Then
 
                 Dim hatch = DirectCast(ent, HatchEntity)
-                For i As Integer = 0 To hatch.BoundaryPoints.Count - 1
-                    hatch.BoundaryPoints(i) = New PointF(hatch.BoundaryPoints(i).X + deltaX, hatch.BoundaryPoints(i).Y + deltaY)
-                Next
+                hatch.TransformBoundary(Function(p) New PointF(p.X + deltaX, p.Y + deltaY))
 
             ElseIf TypeOf ent Is PointEntity Then
 

@@ -134,13 +134,7 @@ Partial Public Class Form1
             spline.InvalidateCache()
         ElseIf TypeOf ent Is HatchEntity Then
             Dim hatch = CType(ent, HatchEntity)
-            If hatch.BoundaryPoints IsNot Nothing Then
-                Dim rotated As New Collections.Generic.List(Of PointF)(hatch.BoundaryPoints.Count)
-                For Each pt In hatch.BoundaryPoints
-                    rotated.Add(RotatePoint(pt, basePoint, radians))
-                Next
-                hatch.BoundaryPoints = rotated
-            End If
+            hatch.TransformBoundary(Function(pt) RotatePoint(pt, basePoint, radians))
             ' Hatch pattern angle'ı güncelle
             hatch.PatternAngle = NormalizeAngle(hatch.PatternAngle + angle)
 
@@ -270,13 +264,7 @@ Partial Public Class Form1
 
         ElseIf TypeOf ent Is HatchEntity Then
             Dim hatch = CType(ent, HatchEntity)
-            If hatch.BoundaryPoints IsNot Nothing AndAlso hatch.BoundaryPoints.Count > 0 Then
-                Dim rotated As New List(Of PointF)(hatch.BoundaryPoints.Count)
-                For Each pt In hatch.BoundaryPoints
-                    rotated.Add(RotatePoint(pt, basePoint, radians))
-                Next
-                hatch.BoundaryPoints = rotated
-            End If
+            hatch.TransformBoundary(Function(pt) RotatePoint(pt, basePoint, radians))
             hatch.PatternAngle = NormalizeAngle(hatch.PatternAngle + angle)
 
         ElseIf TypeOf ent Is LinearDimensionEntity Then
@@ -404,14 +392,7 @@ Partial Public Class Form1
 
         ElseIf TypeOf ent Is HatchEntity Then
             Dim hatch = CType(ent, HatchEntity)
-            ' BoundaryPoints screen-space: döndür
-            If hatch.BoundaryPoints IsNot Nothing AndAlso hatch.BoundaryPoints.Count > 0 Then
-                Dim rotated As New Collections.Generic.List(Of PointF)(hatch.BoundaryPoints.Count)
-                For Each pt In hatch.BoundaryPoints
-                    rotated.Add(RotatePoint(pt, basePoint, radians))
-                Next
-                hatch.BoundaryPoints = rotated
-            End If
+            hatch.TransformBoundary(Function(pt) RotatePoint(pt, basePoint, radians))
             ' Pattern angle'ı da güncelle
             hatch.PatternAngle = NormalizeAngle(hatch.PatternAngle + angle)
 

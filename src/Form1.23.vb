@@ -295,15 +295,18 @@ Partial Public Class Form1
 
             ElseIf TypeOf ent Is HatchEntity Then
                 Dim hatch As HatchEntity = CType(ent, HatchEntity)
-                If hatch.BoundaryPoints IsNot Nothing AndAlso hatch.BoundaryPoints.Count >= 3 Then
-                    Dim boundaryPoints = hatch.BoundaryPoints.Select(Function(p) map(p)).ToArray()
+                ' Every loop goes in one path; its alternate fill leaves the islands empty.
+                Using boundaryPath As New Drawing2D.GraphicsPath()
+                    For Each boundaryLoop In hatch.GetActiveLoops().Where(Function(l) l.Count >= 3)
+                        boundaryPath.AddPolygon(boundaryLoop.Select(Function(p) map(p)).ToArray())
+                    Next
                     ' Alpha 80 of 255 makes the fill translucent. The outline is drawn after the
                     ' fill so the fill cannot cover it.
                     Using brush As New SolidBrush(Color.FromArgb(80, printColor))
-                        g.FillPolygon(brush, boundaryPoints)
+                        g.FillPath(brush, boundaryPath)
                     End Using
-                    g.DrawPolygon(printPen, boundaryPoints)
-                End If
+                    g.DrawPath(printPen, boundaryPath)
+                End Using
 
             ElseIf TypeOf ent Is PointEntity Then
                 Dim pointEnt As PointEntity = CType(ent, PointEntity)

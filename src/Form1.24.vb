@@ -526,9 +526,7 @@ Partial Public Class Form1
             End If
         ElseIf TypeOf ent Is HatchEntity Then
             Dim h = CType(ent, HatchEntity)
-            For i = 0 To h.BoundaryPoints.Count - 1
-                h.BoundaryPoints(i) = New PointF(h.BoundaryPoints(i).X + deltaX, h.BoundaryPoints(i).Y + deltaY)
-            Next
+            h.TransformBoundary(Function(p) New PointF(p.X + deltaX, p.Y + deltaY))
         ElseIf TypeOf ent Is PointEntity Then
             Dim pte = CType(ent, PointEntity)
             pte.Position = New PointF(pte.Position.X + deltaX, pte.Position.Y + deltaY)

@@ -269,9 +269,7 @@ Partial Public Class Form1
 
         ElseIf TypeOf ent Is HatchEntity Then
             Dim hatch As HatchEntity = DirectCast(ent, HatchEntity)
-            For i As Integer = 0 To hatch.BoundaryPoints.Count - 1
-                hatch.BoundaryPoints(i) = ScalePointAbout(hatch.BoundaryPoints(i), basePoint, factor)
-            Next
+            hatch.TransformBoundary(Function(p) ScalePointAbout(p, basePoint, factor))
             hatch.PatternScale *= factor
 
         ElseIf TypeOf ent Is LinearDimensionEntity Then
@@ -612,16 +610,14 @@ Partial Public Class Form1
             ' changed.
             Dim hatch As HatchEntity = DirectCast(ent, HatchEntity)
             Dim allInside = True
-            For Each pt As PointF In hatch.BoundaryPoints
+            For Each pt As PointF In hatch.GetActiveLoops().SelectMany(Function(l) l)
                 If Not selectionRect.Contains(pt) Then
                     allInside = False
                     Exit For
                 End If
             Next
             If allInside Then
-                For i As Integer = 0 To hatch.BoundaryPoints.Count - 1
-                    hatch.BoundaryPoints(i) = New PointF(hatch.BoundaryPoints(i).X + dx, hatch.BoundaryPoints(i).Y + dy)
-                Next
+                hatch.TransformBoundary(Function(p) New PointF(p.X + dx, p.Y + dy))
                 changed = True
             End If
 

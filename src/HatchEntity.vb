@@ -36,7 +36,7 @@ Public Class HatchEntity
         Me.PatternAngle = 45.0F
     End Sub
 
-    Private Function GetActiveLoops() As List(Of List(Of PointF))
+    Friend Function GetActiveLoops() As List(Of List(Of PointF))
         ' When no loops are set, BoundaryPoints serves as a single loop, but only with at
         ' least 3 points.
         If Me.BoundaryLoops IsNot Nothing AndAlso Me.BoundaryLoops.Count > 0 Then Return Me.BoundaryLoops
@@ -44,6 +44,22 @@ Public Class HatchEntity
         If Me.BoundaryPoints IsNot Nothing AndAlso Me.BoundaryPoints.Count >= 3 Then singleLoop.Add(Me.BoundaryPoints)
         Return singleLoop
     End Function
+
+    ''' <summary>
+    ''' Puts every point of every loop, and of BoundaryPoints when it is not one of them, through
+    ''' map in place, so loop 0 and BoundaryPoints stay one list.
+    ''' </summary>
+    Public Sub TransformBoundary(ByVal map As Func(Of PointF, PointF))
+        Dim lists As New List(Of List(Of PointF))(Me.BoundaryLoops)
+        If Not lists.Contains(Me.BoundaryPoints) Then lists.Add(Me.BoundaryPoints)
+        For Each pts In lists
+            If pts Is Nothing Then Continue For
+            For i As Integer = 0 To pts.Count - 1
+                pts(i) = map(pts(i))
+            Next
+        Next
+        InvalidateBoundsCache()
+    End Sub
 
 #Region "Draw"
 

@@ -482,9 +482,7 @@ Public Class MirrorOperation
             End If
         ElseIf TypeOf ent Is HatchEntity Then
             Dim h = DirectCast(ent, HatchEntity)
-            For i = 0 To h.BoundaryPoints.Count - 1
-                h.BoundaryPoints(i) = New PointF(h.BoundaryPoints(i).X + dx, h.BoundaryPoints(i).Y + dy)
-            Next
+            h.TransformBoundary(Function(p) New PointF(p.X + dx, p.Y + dy))
         End If
     End Sub
 
@@ -632,16 +630,14 @@ Public Class MirrorOperation
     ''' Mirrors a hatch entity across the specified line.
     ''' </summary>
     Private Shared Function MirrorHatch(hatch As HatchEntity, mirrorLineStart As PointF, mirrorLineEnd As PointF) As HatchEntity
-        ' Mirror all boundary points
-        Dim mirroredBoundaryPoints As New List(Of PointF)
-        For Each boundaryPoint In hatch.BoundaryPoints
-            ' Boundary points keep their order, and the pattern name, scale and angle are copied
-            ' unchanged.
-            mirroredBoundaryPoints.Add(MirrorPoint(boundaryPoint, mirrorLineStart, mirrorLineEnd))
-        Next
+        ' Mirror all boundary points of every loop, on a copy of the loops
+        ' Boundary points keep their order, and the pattern name, scale and angle are copied
+        ' unchanged.
+        Dim mirrored = CType(hatch.Clone(), HatchEntity)
+        mirrored.TransformBoundary(Function(p) MirrorPoint(p, mirrorLineStart, mirrorLineEnd))
 
         ' Create mirrored hatch object with the same properties.
-        Return New HatchEntity(mirroredBoundaryPoints) With {
+        Return New HatchEntity(mirrored.BoundaryLoops) With {
             .Layer = hatch.Layer,
             .Color = hatch.Color,
             .LineType = hatch.LineType,

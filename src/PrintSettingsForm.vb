@@ -875,13 +875,17 @@ Public Class PrintSettingsForm
 
             ElseIf TypeOf ent Is HatchEntity Then
                 Dim h As HatchEntity = CType(ent, HatchEntity)
-                If h.BoundaryPoints.Count < 3 Then Return
-                Dim pts() As PointF = h.BoundaryPoints.Select(map).ToArray()
-                ' Fills at alpha 80 of the print colour, then draws the outline at full strength.
-                Using hbr As New SolidBrush(Color.FromArgb(80, col))
-                    g.FillPolygon(hbr, pts)
+                ' Every loop goes in one path; its alternate fill leaves the islands empty.
+                Using boundaryPath As New Drawing2D.GraphicsPath()
+                    For Each boundaryLoop In h.GetActiveLoops().Where(Function(l) l.Count >= 3)
+                        boundaryPath.AddPolygon(boundaryLoop.Select(map).ToArray())
+                    Next
+                    ' Fills at alpha 80 of the print colour, then draws the outline at full strength.
+                    Using hbr As New SolidBrush(Color.FromArgb(80, col))
+                        g.FillPath(hbr, boundaryPath)
+                    End Using
+                    g.DrawPath(drawPen, boundaryPath)
                 End Using
-                g.DrawPolygon(drawPen, pts)
 
             Else
                 ' Other entity types are drawn as their cached bounding box.

@@ -254,6 +254,42 @@ Public Class DimensionHatchTests
     End Sub
 
     <Fact>
+    Public Sub RotateTurnsAHatchWithItsOutlineKeptOneList()
+        Dim f = NewForm()
+        Try
+            Add(f, New HatchEntity(New List(Of PointF) From {New PointF(0, 0), New PointF(4, 0), New PointF(4, 3)}) With {.Layer = "0"})
+            Click(f, New PointF(3, 1))
+            Type(f, "ro")
+            Click(f, New PointF(0, 0))
+            Type(f, "90")
+            Dim h = f.Entities.OfType(Of HatchEntity)().Single()
+            Assert.Same(h.BoundaryPoints, h.BoundaryLoops(0))
+            Near(New PointF(0, 4), h.BoundaryLoops(0)(1), 0.05F)
+        Finally
+            Close(f)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MoveCarriesTheHatchIslandWithTheOutline()
+        Dim f = NewForm()
+        Try
+            AddSquareWithHole(f)
+            Answering(HatchDialogOk(), Sub() Type(f, "inhatch2"))
+            Click(f, New PointF(1, 1))
+            CallPrivate(f, "SelectAllEntities")
+            Type(f, "move")
+            Click(f, New PointF(0, 0))
+            Click(f, New PointF(1, 0.5F))
+            Dim h = f.Entities.OfType(Of HatchEntity)().Single()
+            Assert.True(h.IsPointOnEntity(New PointF(4.5F, 4.2F), 0)) ' the old hole is filled
+            Assert.False(h.IsPointOnEntity(New PointF(6.5F, 6.2F), 0)) ' the moved hole is empty
+        Finally
+            Close(f)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub HatchSettingsMenuKeepsPatternAndScaleForTheHatchCommands()
         Dim f = NewForm()
         Try
