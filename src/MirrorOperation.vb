@@ -630,14 +630,12 @@ Public Class MirrorOperation
     ''' Mirrors a hatch entity across the specified line.
     ''' </summary>
     Private Shared Function MirrorHatch(hatch As HatchEntity, mirrorLineStart As PointF, mirrorLineEnd As PointF) As HatchEntity
-        ' Mirror all boundary points of every loop, on a copy of the loops
+        ' Mirror all boundary points of every loop
+        Dim mirroredLoops = hatch.GetActiveLoops().Select(Function(l) l.Select(Function(p) MirrorPoint(p, mirrorLineStart, mirrorLineEnd)).ToList()).ToList()
+
         ' Boundary points keep their order, and the pattern name, scale and angle are copied
         ' unchanged.
-        Dim mirrored = CType(hatch.Clone(), HatchEntity)
-        mirrored.TransformBoundary(Function(p) MirrorPoint(p, mirrorLineStart, mirrorLineEnd))
-
-        ' Create mirrored hatch object with the same properties.
-        Return New HatchEntity(mirrored.BoundaryLoops) With {
+        Return New HatchEntity(mirroredLoops) With {
             .Layer = hatch.Layer,
             .Color = hatch.Color,
             .LineType = hatch.LineType,
