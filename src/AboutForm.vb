@@ -17,7 +17,7 @@ Public Class AboutForm
         LblOwnerVal.Text = My.Forms.Form1.LisansEposta
         ' Replaces the designer placeholder text with the running runtime's version.
         LblFrameworkVal.Text = ".NET " & Environment.Version.ToString()
-        LblBuild.Text = "Build: " & Date.Now.ToString("yyyyMMdd")
+        LblBuild.Text = "Build: " & System.IO.File.GetLastWriteTime(Application.ExecutablePath).ToString("yyyyMMdd")
         LblFrameworkBottom.Text = System.Runtime.InteropServices.RuntimeInformation.FrameworkDescription
         LblCopyright.Text = $"© {Date.Now.Year} WelveZa. Tüm hakları saklıdır."
     End Sub
