@@ -125,7 +125,7 @@ Public Class AlignedDimensionEntity
 
         Dim activeTextStyle As TextStyle = Nothing
         Dim dimStyle = ResolveDimensionStyle(activeTextStyle)
-        Dim textHeightPx As Single = Math.Max(1.0F, dimStyle.TextHeightM * zoomLevel)
+        Dim textHeightPx As Single = Math.Max(6.0F, dimStyle.TextHeightM * zoomLevel)
         Dim textFontFamily As String = If(activeTextStyle IsNot Nothing, activeTextStyle.FontFamily, "Arial")
         Dim textFontStyle As FontStyle = If(activeTextStyle IsNot Nothing, activeTextStyle.FontStyle, FontStyle.Regular)
         Dim gapPx As Single = dimStyle.TextGapM * zoomLevel
@@ -162,9 +162,13 @@ Public Class AlignedDimensionEntity
             If dimStyle.TextVerticalAlignment = "Bottom" Then verticalDirection = -1.0F
             If dimStyle.TextVerticalAlignment = "Center" Then verticalDirection = 0.0F
             Dim verticalOffsetPx As Single = (CSng(textSize.Height) * 0.5F + gapPx) * verticalDirection
+            Dim textHalfProj As Single = (textSize.Width * Math.Abs(screenDirX) + textSize.Height * Math.Abs(screenDirY)) * 0.5F + gapPx
+            Dim horizontalOffsetPx As Single = 0.0F
+            If dimStyle.TextHorizontalAlignment = "Left" Then horizontalOffsetPx = textHalfProj
+            If dimStyle.TextHorizontalAlignment = "Right" Then horizontalOffsetPx = -textHalfProj
             midPointScreen = New PointF(
-                baseCenterX + sPerpX * verticalOffsetPx,
-                baseCenterY + sPerpY * verticalOffsetPx)
+                baseCenterX + sPerpX * verticalOffsetPx + screenDirX * horizontalOffsetPx,
+                baseCenterY + sPerpY * verticalOffsetPx + screenDirY * horizontalOffsetPx)
         End If
 
         Return New RectangleF(
@@ -366,7 +370,7 @@ Public Class AlignedDimensionEntity
             Dim rotationAngle As Single = CSng(Math.Atan2(dirY, dirX) * 180.0 / Math.PI)
             ' The text follows the dimension direction, and angles between 90 and 270 degrees
             ' are turned by 180 so the string does not render upside down.
-            If rotationAngle > 90 AndAlso rotationAngle < 270 Then rotationAngle -= 180
+            If rotationAngle > 90 OrElse rotationAngle < -90 Then rotationAngle += If(rotationAngle > 0, -180, 180)
             g.RotateTransform(rotationAngle)
             g.DrawString(displayText, textFont, textBrush, -textSize.Width * 0.5F, -textSize.Height * 0.5F)
         Finally
@@ -424,6 +428,7 @@ Public Class AlignedDimensionEntity
     ''' </summary>
     Public Overrides Function Clone() As Entity
         Dim clonedDimension As New AlignedDimensionEntity(ScreenStart, ScreenEnd)
+        clonedDimension.ScreenEnd = ScreenEnd
         clonedDimension.Layer = Layer
         clonedDimension.Color = Color
         clonedDimension.LineType = LineType

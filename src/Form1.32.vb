@@ -214,6 +214,7 @@ Partial Public Class Form1
                 ' The initial offset of 0.15 is only for the preview. The real offset is set from
                 ' the third click.
                 PreviewEntity = New AlignedDimensionEntity(dimAlignedStart, dimAlignedEnd) With {
+                    .ScreenEnd = dimAlignedEnd,
                     .Layer = LayerManagerRef.AktifKatman.Name,
                     .Color = "ByLayer",
                     .LineType = "ByLayer",

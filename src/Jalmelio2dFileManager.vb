@@ -549,6 +549,7 @@ Public Class Jalmelio2dFileManager
                 Case "AlignedDimensionEntity"
                     Dim al = New AlignedDimensionEntity(New PointF(getF("ScreenStartX"), getF("ScreenStartY")),
                                                  New PointF(getF("ScreenEndX"), getF("ScreenEndY")))
+                    al.ScreenEnd = New PointF(getF("ScreenEndX"), getF("ScreenEndY"))
                     If ae.Data?.ContainsKey("Offset") Then al.DimensionLineOffset = getF("Offset")
                     Dim th = getF("TextHeight")
                     If th > 0.0F Then al.TextHeight = th

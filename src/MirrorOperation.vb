@@ -679,6 +679,7 @@ Public Class MirrorOperation
 
         ' Create mirrored dimension with same properties
         Return New AlignedDimensionEntity(mirroredStart, mirroredEnd) With {
+            .ScreenEnd = mirroredEnd,
             .Layer = dimEnt.Layer,
             .Color = dimEnt.Color,
             .LineType = dimEnt.LineType,
