@@ -762,8 +762,14 @@ Public Class AngularDimensionEntity
         End If
 
         ' 2. Verify if hovering close to any connecting extension lines
-        If IsPointNearLine(point, VertexPoint, Ray1Point, tolerance) Then Return True
-        If IsPointNearLine(point, VertexPoint, Ray2Point, tolerance) Then Return True
+        ' Extension lines exist only where the arc lies beyond the ray point, running from the
+        ' ray point out to the arc.
+        Dim a1Rad = GetRay1AngleDeg() * (Math.PI / 180.0)
+        Dim arcPt1 = New PointF(VertexPoint.X + CSng(Math.Cos(a1Rad)) * ArcRadius, VertexPoint.Y + CSng(Math.Sin(a1Rad)) * ArcRadius)
+        If ArcRadius > CalculateDistance(VertexPoint, Ray1Point) + 0.001F AndAlso IsPointNearLine(point, Ray1Point, arcPt1, tolerance) Then Return True
+        Dim a2Rad = GetRay2AngleDeg() * (Math.PI / 180.0)
+        Dim arcPt2 = New PointF(VertexPoint.X + CSng(Math.Cos(a2Rad)) * ArcRadius, VertexPoint.Y + CSng(Math.Sin(a2Rad)) * ArcRadius)
+        If ArcRadius > CalculateDistance(VertexPoint, Ray2Point) + 0.001F AndAlso IsPointNearLine(point, Ray2Point, arcPt2, tolerance) Then Return True
 
         Return False
     End Function
