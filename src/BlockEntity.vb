@@ -110,16 +110,21 @@ Public Class BlockEntity
         If blockDef Is Nothing OrElse blockDef.Entities Is Nothing Then Return Nothing
 
         Dim built = New List(Of Entity)(blockDef.Entities.Count)
-        ' Example: insertion (100, 50) and base point (10, 10) give offset (90, 40). Only a
-        ' translation is applied here; ScaleX, ScaleY and Rotation are not used.
-        Dim blkOffset As New PointF(
-            InsertionPoint.X - blockDef.BasePoint.X,
-            InsertionPoint.Y - blockDef.BasePoint.Y)
+        ' Each clone is moved so the base point sits at the origin, then scaled, rotated and
+        ' placed at the insertion point, as Explode does.
+        Dim blkOffset As New PointF(-blockDef.BasePoint.X, -blockDef.BasePoint.Y)
+        Dim sx As Single = If(Math.Abs(ScaleX) < 0.0001F, 1.0F, ScaleX)
+        Dim sy As Single = If(Math.Abs(ScaleY) < 0.0001F, 1.0F, ScaleY)
+        Dim uniformScale As Single = Math.Max(Math.Abs(sx), Math.Abs(sy))
+        Dim angleRad As Double = Rotation * Math.PI / 180.0
+        Dim cosA As Single = CSng(Math.Cos(angleRad))
+        Dim sinA As Single = CSng(Math.Sin(angleRad))
         For Each ent In blockDef.Entities
             If ent Is Nothing Then Continue For
             ' The definition's entities are shared, so only clones are moved.
             Dim clone = ent.Clone()
             OffsetClonedEntity(clone, blkOffset)
+            ApplyBlockTransformToClonedEntity(clone, sx, sy, cosA, sinA, uniformScale)
             built.Add(clone)
         Next
         _cachedFallbackEntities = built
@@ -132,19 +137,14 @@ Public Class BlockEntity
         Dim hasEntities As Boolean = Entities IsNot Nothing AndAlso Entities.Count > 0
         Dim entList = Entities
         Dim blkOffset = PointF.Empty
-        ' This path reads the definition entities directly and adds the offset per box, so no
-        ' clones are built.
+        ' The offset stays zero: inline entities are in world coordinates and the fallback
+        ' path uses the placed clones built for Draw.
         If Not hasEntities Then
             ' Fallback for entities without BlockManager registration.
             Dim bd = BlockManager.GetBlock(BlockName)
             If bd IsNot Nothing AndAlso bd.Entities IsNot Nothing AndAlso bd.Entities.Count > 0 Then
-                entList = bd.Entities
-                ' Compute the block-to-world offset.
-                ' Entity vertices are in local block coordinates (block origin at 0,0).
-                ' The INSERT's position maps to the block definition base point.
-                blkOffset = New PointF(
-                    InsertionPoint.X - bd.BasePoint.X,
-                    InsertionPoint.Y - bd.BasePoint.Y)
+                ' The placed clones already carry the insertion, scale and rotation.
+                entList = GetOrBuildFallbackEntities()
             End If
         End If
         ' An empty result makes Draw skip its culling test.
@@ -156,8 +156,8 @@ Public Class BlockEntity
         For Each ent In entList
             If ent Is Nothing Then Continue For
             Dim entBbox = ent.GetCachedBoundingBox()
-            ' Children with an empty box add nothing to the extent.
-            If entBbox.IsEmpty Then Continue For
+            ' Children with no box add nothing; a zero-width or zero-height box still counts.
+            If entBbox.Equals(RectangleF.Empty) Then Continue For
             ' Translate entity bbox from block-local world coords to world coords.
             Dim worldLeft = entBbox.Left + blkOffset.X
             Dim worldTop = entBbox.Top + blkOffset.Y
@@ -499,6 +499,56 @@ Public Class BlockEntity
                 ' The control points changed, so data derived from them must be rebuilt.
                 sp.InvalidateCache()
             End If
+        ElseIf TypeOf ent Is RectangleEntity Then
+            Dim r = DirectCast(ent, RectangleEntity)
+            Dim c1 = transformPoint(New PointF(r.WorldRect.Left, r.WorldRect.Top))
+            Dim c2 = transformPoint(New PointF(r.WorldRect.Right, r.WorldRect.Top))
+            Dim c3 = transformPoint(New PointF(r.WorldRect.Right, r.WorldRect.Bottom))
+            Dim c4 = transformPoint(New PointF(r.WorldRect.Left, r.WorldRect.Bottom))
+            Dim rMinX = Math.Min(Math.Min(c1.X, c2.X), Math.Min(c3.X, c4.X))
+            Dim rMinY = Math.Min(Math.Min(c1.Y, c2.Y), Math.Min(c3.Y, c4.Y))
+            Dim rMaxX = Math.Max(Math.Max(c1.X, c2.X), Math.Max(c3.X, c4.X))
+            Dim rMaxY = Math.Max(Math.Max(c1.Y, c2.Y), Math.Max(c3.Y, c4.Y))
+            r.WorldRect = RectangleF.FromLTRB(rMinX, rMinY, rMaxX, rMaxY)
+        ElseIf TypeOf ent Is EllipseEntity Then
+            Dim el = DirectCast(ent, EllipseEntity)
+            el.CenterPoint = transformPoint(el.CenterPoint)
+            el.MajorAxisEndPoint = transformPoint(el.MajorAxisEndPoint)
+        ElseIf TypeOf ent Is HatchEntity Then
+            Dim h = DirectCast(ent, HatchEntity)
+            If h.BoundaryPoints IsNot Nothing Then
+                For i As Integer = 0 To h.BoundaryPoints.Count - 1
+                    h.BoundaryPoints(i) = transformPoint(h.BoundaryPoints(i))
+                Next
+            End If
+            If h.BoundaryLoops IsNot Nothing Then
+                For Each lp In h.BoundaryLoops
+                    If lp Is Nothing OrElse ReferenceEquals(lp, h.BoundaryPoints) Then Continue For
+                    For i As Integer = 0 To lp.Count - 1
+                        lp(i) = transformPoint(lp(i))
+                    Next
+                Next
+            End If
+        ElseIf TypeOf ent Is LinearDimensionEntity Then
+            Dim ld = DirectCast(ent, LinearDimensionEntity)
+            ld.StartPoint = transformPoint(ld.StartPoint)
+            ld.EndPoint = transformPoint(ld.EndPoint)
+        ElseIf TypeOf ent Is AlignedDimensionEntity Then
+            Dim ad = DirectCast(ent, AlignedDimensionEntity)
+            ad.ScreenStart = transformPoint(ad.ScreenStart)
+            ad.ScreenEnd = transformPoint(ad.ScreenEnd)
+        ElseIf TypeOf ent Is BlockEntity Then
+            Dim nb = DirectCast(ent, BlockEntity)
+            nb.InsertionPoint = transformPoint(nb.InsertionPoint)
+            nb.ScaleX *= sx
+            nb.ScaleY *= sy
+            nb.Rotation = (nb.Rotation + Rotation) Mod 360.0F
+            If nb.Entities IsNot Nothing Then
+                For Each child In nb.Entities
+                    ApplyBlockTransformToClonedEntity(child, sx, sy, cosA, sinA, uniformScale)
+                Next
+            End If
+            nb.InvalidateBlockCache()
         End If
     End Sub
 End Class

@@ -247,7 +247,7 @@ Public Class BlockReference
             Dim ent = ents(i)
             If ent Is Nothing Then Continue For
             Dim bounds = ent.GetCachedBoundingBox()
-            If bounds.IsEmpty Then Continue For
+            If bounds.Equals(RectangleF.Empty) Then Continue For
             If bounds.Left < minX Then minX = bounds.Left
             If bounds.Top < minY Then minY = bounds.Top
             If bounds.Right > maxX Then maxX = bounds.Right
