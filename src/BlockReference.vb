@@ -126,8 +126,23 @@ Public Class BlockReference
             arc.Radius *= uniformScale
             ' VB Mod keeps the sign, so -30 stays -30, while 350 + 20 becomes 10. Angles may
             ' end up negative.
-            arc.StartAngle = (arc.StartAngle + Rotation) Mod 360
-            arc.EndAngle = (arc.EndAngle + Rotation) Mod 360
+            Dim startA = arc.StartAngle
+            Dim endA = arc.EndAngle
+            If ScaleX < 0 Then
+                startA = 180 - startA
+                endA = 180 - endA
+            End If
+            If ScaleY < 0 Then
+                startA = -startA
+                endA = -endA
+            End If
+            If (ScaleX < 0) Xor (ScaleY < 0) Then
+                Dim tmpA = startA
+                startA = endA
+                endA = tmpA
+            End If
+            arc.StartAngle = (startA + Rotation) Mod 360
+            arc.EndAngle = (endA + Rotation) Mod 360
 
         ElseIf TypeOf cloned Is PolylineEntity Then
             Dim poly = DirectCast(cloned, PolylineEntity)
@@ -404,6 +419,20 @@ Public Class BlockReference
 
             Dim clone = child.Clone()
             If clone Is Nothing Then Continue For
+            If TypeOf clone Is RectangleEntity AndAlso Rotation Mod 90 <> 0 Then
+                Dim rc = DirectCast(clone, RectangleEntity)
+                clone = New PolylineEntity(New List(Of PointF)(4) From {
+                    New PointF(rc.WorldRect.Left, rc.WorldRect.Top),
+                    New PointF(rc.WorldRect.Right, rc.WorldRect.Top),
+                    New PointF(rc.WorldRect.Right, rc.WorldRect.Bottom),
+                    New PointF(rc.WorldRect.Left, rc.WorldRect.Bottom)
+                }, True) With {
+                    .Layer = rc.Layer,
+                    .Color = rc.Color,
+                    .LineType = rc.LineType,
+                    .LineWeight = rc.LineWeight
+                }
+            End If
 
             TransformExplodedChild(clone, baseOffset, autoCadSX, autoCadSY, cosA, sinA, uniformScale)
             ' Children with no layer or on layer "0" (compared ignoring case) take this
@@ -456,8 +485,23 @@ Public Class BlockReference
             Dim arc = DirectCast(ent, ArcEntity)
             arc.CenterPoint = TransformExplodedPoint(arc.CenterPoint, originOffset, sx, sy, cosA, sinA)
             arc.Radius *= uniformScale
-            arc.StartAngle = (arc.StartAngle + Me.Rotation) Mod 360
-            arc.EndAngle = (arc.EndAngle + Me.Rotation) Mod 360
+            Dim startA = arc.StartAngle
+            Dim endA = arc.EndAngle
+            If sx < 0 Then
+                startA = 180 - startA
+                endA = 180 - endA
+            End If
+            If sy < 0 Then
+                startA = -startA
+                endA = -endA
+            End If
+            If (sx < 0) Xor (sy < 0) Then
+                Dim tmpA = startA
+                startA = endA
+                endA = tmpA
+            End If
+            arc.StartAngle = (startA + Me.Rotation) Mod 360
+            arc.EndAngle = (endA + Me.Rotation) Mod 360
 
         ElseIf TypeOf ent Is PolylineEntity Then
             Dim pl = DirectCast(ent, PolylineEntity)
