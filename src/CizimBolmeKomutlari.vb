@@ -112,9 +112,11 @@ Public Module CizimBolmeKomutlari
                     ' H,C,D,A,B,H; the loop to Count-2 skips the repeated A.
                     Dim rot As New List(Of PointF)()
                     rot.Add(hp.Point)
-                    For i = hp.SegIndex + 1 To pts.Count - 2 : rot.Add(pts(i)) : Next
+                    Dim rotStart = hp.SegIndex + 1
+                    If Distance(hp.Point, pts(rotStart)) <= 0.0001F Then rotStart += 1
+                    For i = rotStart To pts.Count - 2 : rot.Add(pts(i)) : Next
                     For i = 0 To hp.SegIndex : rot.Add(pts(i)) : Next
-                    rot.Add(hp.Point)
+                    If Distance(rot(rot.Count - 1), hp.Point) > 0.0001F Then rot.Add(hp.Point)
                     If rot.Count >= 2 Then
                         Dim rp = New PolylineEntity(rot, False) : rp.IsClosed = False
                         CopyStyle(pl, rp) : results.Add(rp)
