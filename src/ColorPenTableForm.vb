@@ -57,7 +57,7 @@ Public Class ColorPenTableForm
         Me.Controls.Add(cboNewColor)
 
         Me.Controls.Add(New Label With {.Text = "mm:", .Location = New Point(250, 425), .AutoSize = True})
-        txtNewWeight = New TextBox With {.Location = New Point(285, 422), .Size = New Size(60, 25), .Text = "0.25"}
+        txtNewWeight = New TextBox With {.Location = New Point(285, 422), .Size = New Size(60, 25), .Text = (0.25F).ToString("F2")}
         Me.Controls.Add(txtNewWeight)
 
         btnAdd = New Button With {.Text = "Ekle/Güncelle", .Location = New Point(350, 420), .Size = New Size(82, 28)}
