@@ -78,7 +78,7 @@ Public Class DXFBinaryImporter
                     Select Case code
                         ' String values are null-terminated. Every string, including layer and
                         ' style names, gets its Turkish escapes repaired at this point.
-                        Case 0 To 9, 100, 102, 105, 999
+                        Case 0 To 9, 100, 102, 105, 300 To 309, 320 To 369, 390 To 399, 410 To 419, 430 To 439, 470 To 481, 999, 1000 To 1003, 1005 To 1009
                             Dim strBytes As New List(Of Byte)
                             Dim b As Byte = reader.ReadByte()
                             While b <> 0
@@ -90,18 +90,25 @@ Public Class DXFBinaryImporter
 
                         ' Doubles are stored as invariant-culture text, so ParseSingle reads
                         ' them back the same way whatever the UI culture is.
-                        Case 10 To 59, 140 To 149
+                        Case 10 To 59, 110 To 149, 210 To 239, 460 To 469, 1010 To 1059
                             value = reader.ReadDouble().ToString(CultureInfo.InvariantCulture)
 
-                        Case 60 To 79
+                        Case 60 To 79, 170 To 179, 270 To 279, 370 To 389, 400 To 409, 1060 To 1070
                             value = reader.ReadInt16().ToString(CultureInfo.InvariantCulture)
 
-                        Case 90 To 99
+                        Case 90 To 99, 420 To 429, 440 To 459, 1071
                             value = reader.ReadInt32().ToString(CultureInfo.InvariantCulture)
 
-                        ' Codes 280–289 take a single byte on disk.
-                        Case 280 To 289
+                        ' Codes 280–299 take a single byte on disk.
+                        Case 280 To 299
                             value = reader.ReadByte().ToString(CultureInfo.InvariantCulture)
+
+                        Case 160 To 169
+                            value = reader.ReadInt64().ToString(CultureInfo.InvariantCulture)
+
+                        ' Binary chunks carry a one-byte length before their bytes.
+                        Case 310 To 319, 1004
+                            value = BitConverter.ToString(reader.ReadBytes(reader.ReadByte())).Replace("-", "")
                         Case Else
                             ' The value width of an unhandled code is unknown, so the stream
                             ' cannot be realigned. Parsing stops here, keeps every pair read
@@ -121,6 +128,7 @@ Public Class DXFBinaryImporter
         Dim inTablesSection As Boolean = False
         Dim inLayerTable As Boolean = False
         Dim layerData As New Dictionary(Of Integer, String)()
+        Dim layerRecordOpen As Boolean = False
 
         Dim i As Integer = 0
         While i < pairs.Count
@@ -152,6 +160,7 @@ Public Class DXFBinaryImporter
             If inTablesSection AndAlso pair.Code = 0 AndAlso pair.Value = "TABLE" Then
                 If i + 1 < pairs.Count AndAlso pairs(i + 1).Code = 2 Then
                     inLayerTable = (pairs(i + 1).Value = "LAYER")
+                    layerRecordOpen = False
                 End If
                 i += 2
                 Continue While
@@ -167,11 +176,12 @@ Public Class DXFBinaryImporter
                 If pair.Value = "ENDTAB" Then
                     inLayerTable = False
                 End If
+                layerRecordOpen = (pair.Value = "LAYER")
                 i += 1
                 Continue While
             End If
 
-            If inLayerTable AndAlso pair.Code <> 0 Then
+            If inLayerTable AndAlso layerRecordOpen AndAlso pair.Code <> 0 Then
                 ' Within one record, a repeated code overwrites the earlier value.
                 layerData(pair.Code) = pair.Value
             End If
@@ -422,8 +432,15 @@ Public Class DXFBinaryImporter
                     Return CreateArc(pairs, startIdx, endIdx, layerManager)
                 Case "CIRCLE"
                     Return CreateCircle(pairs, startIdx, endIdx, layerManager)
-                Case "TEXT", "MTEXT"
+                Case "TEXT"
                     Return CreateText(pairs, startIdx, endIdx, layerManager, textStyles)
+                Case "MTEXT"
+                    ' Codes 11/21 of MTEXT hold a direction vector, not an alignment point.
+                    Dim mtextPairs As New List(Of DxfPair)()
+                    For k As Integer = startIdx To endIdx - 1
+                        If pairs(k).Code <> 11 AndAlso pairs(k).Code <> 21 Then mtextPairs.Add(pairs(k))
+                    Next
+                    Return CreateText(mtextPairs, 0, mtextPairs.Count, layerManager, textStyles)
                 Case "ELLIPSE"
                     Return CreateEllipse(pairs, startIdx, endIdx, layerManager)
                 Case "SPLINE"
@@ -516,6 +533,7 @@ Public Class DXFBinaryImporter
         Dim inVertex As Boolean = False
         Dim currentX As Single? = Nothing
         Dim currentY As Single? = Nothing
+        Dim isClosed As Boolean = False
 
         For i As Integer = s To e - 1
             Dim p As DxfPair = pairs(i)
@@ -524,6 +542,8 @@ Public Class DXFBinaryImporter
             ' ignored.
             If p.Code = 8 AndAlso Not inVertex Then
                 layerName = p.Value
+            ElseIf p.Code = 70 AndAlso Not inVertex Then
+                If (Integer.Parse(p.Value, CultureInfo.InvariantCulture) And 1) = 1 Then isClosed = True
             ElseIf p.Code = 0 AndAlso p.Value.ToUpper() = "VERTEX" Then
                 inVertex = True
                 If currentX.HasValue AndAlso currentY.HasValue Then
@@ -553,6 +573,9 @@ Public Class DXFBinaryImporter
         End If
 
         If points.Count < 2 Then Return Nothing
+        If isClosed AndAlso points.Count >= 3 Then
+            points.Add(points(0))
+        End If
         Dim targetLayer As Layer = GetOrCreateLayer(layerName, layerManager)
         Return New PolylineEntity(points, False) With {
             .Layer = targetLayer.Name,
@@ -627,6 +650,7 @@ Public Class DXFBinaryImporter
         Dim hJust As Integer = 0, vJust As Integer = 0
         Dim styleName As String = "STANDARD"
         Dim fontName As String = "Arial"
+        Dim leadingText As String = ""
 
         For i As Integer = s To e - 1
             Dim p As DxfPair = pairs(i)
@@ -636,12 +660,11 @@ Public Class DXFBinaryImporter
                 Case 11 : x2 = ParseSingle(p.Value) : hasSecondPoint = True
                 Case 21 : y2 = ParseSingle(p.Value) : hasSecondPoint = True
                 Case 40 : height = ParseSingle(p.Value)
-                Case 1 : content = FixTurkishCharacters(p.Value)
+                Case 1 : content = FixTurkishCharacters(leadingText & p.Value)
                 Case 8 : layerName = p.Value
                 Case 7 : styleName = p.Value
-                ' Code 3 only fills content when an earlier code 1 left it empty. The "Text"
-                ' default otherwise keeps it from being used.
-                Case 3 : If String.IsNullOrEmpty(content) Then content = FixTurkishCharacters(p.Value)
+                ' Code 3 chunks are collected in order and placed before the code 1 text.
+                Case 3 : leadingText &= p.Value
                 Case 50 : rotation = ParseSingle(p.Value)
                 Case 72 : Integer.TryParse(p.Value, hJust)
                 Case 73 : Integer.TryParse(p.Value, vJust)
