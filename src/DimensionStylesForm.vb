@@ -199,14 +199,14 @@ Public Class DimensionStylesForm
         If _suankiStil.IsReadOnly Then Exit Sub
 
         ' Değişim anlık uygulanır: her alanın TextChanged/SelectedIndexChanged handler'ı bu fonksiyonu çağırır.
-        _suankiStil.TextHeightM = DisplayToM(ParsePositive(TxtTextHeight.Text, 1.0E-5F, 0.0025F))
-        _suankiStil.ArrowSizeM = DisplayToM(ParsePositive(TxtArrowSize.Text, 1.0E-5F, 0.0025F))
+        _suankiStil.TextHeightM = DisplayToM(ParsePositive(TxtTextHeight.Text, 1.0E-5F, MToDisplay(0.0025F)))
+        _suankiStil.ArrowSizeM = DisplayToM(ParsePositive(TxtArrowSize.Text, 1.0E-5F, MToDisplay(0.0025F)))
         ' Metin boşluğu: 0 olabilir (negatif olamaz). "0" girilmişse 0 kabul et.
-        Dim textGapVal As Single = ParsePositive(TxtTextGap.Text, 0.0F, 0.0008F)
+        Dim textGapVal As Single = ParsePositive(TxtTextGap.Text, 0.0F, MToDisplay(0.0008F))
         If TxtTextGap.Text.Trim() = "0" Then textGapVal = 0.0F
         _suankiStil.TextGapM = DisplayToM(textGapVal)
-        _suankiStil.ExtLineGapM = DisplayToM(ParsePositive(TxtExtGap.Text, 0.0F, 0.000625F))
-        _suankiStil.ExtLineExtendM = DisplayToM(ParsePositive(TxtExtExtend.Text, 0.0F, 0.00125F))
+        _suankiStil.ExtLineGapM = DisplayToM(ParsePositive(TxtExtGap.Text, 0.0F, MToDisplay(0.000625F)))
+        _suankiStil.ExtLineExtendM = DisplayToM(ParsePositive(TxtExtExtend.Text, 0.0F, MToDisplay(0.00125F)))
         _suankiStil.Scale = ParsePositive(TxtScale.Text, 0.0001F, 1.0F)
         Dim prec As Integer
         ' Precision is left unchanged when nothing is selected.
@@ -237,6 +237,7 @@ Public Class DimensionStylesForm
         If _suankiStil Is Nothing OrElse _suankiStil.IsReadOnly Then Exit Sub
         Dim neu = TxtStyleName.Text.Trim()
         If String.IsNullOrEmpty(neu) Then Exit Sub
+        If neu = _suankiStil.Name Then Exit Sub
 
         _suankiStil.Name = neu
         ' Rebuilding the list is what refreshes the renamed item's text. Selecting the same index
