@@ -18,6 +18,7 @@ Public Class DimensionTextEditor
     ''' moment, in world units.
     ''' </summary>
     Private _pos1, _yaziPos1 As PointF
+    Private _originalOverride As PointF? = Nothing
 
     'HIT TEST (ölçü metnini seçme)
     Public Function HitTest(worldPoint As PointF,
@@ -94,6 +95,8 @@ Public Class DimensionTextEditor
             currentOverride = DirectCast(dimEntity, AngularDimensionEntity).TextPositionOverride
         End If
 
+        _originalOverride = currentOverride
+
         ' An existing override is the start position, so a second drag continues from where the
         ' first left the text.
         If currentOverride.HasValue Then
@@ -166,13 +169,13 @@ Public Class DimensionTextEditor
     Public Sub CancelDrag()
         If ActiveEntity Is Nothing Then Return
 
-        ' Cancel clears the override, so the text returns to its automatic placement.
+        ' Cancel restores the override held before the drag, so the text returns to where it stood.
         If TypeOf ActiveEntity Is LinearDimensionEntity Then
-            DirectCast(ActiveEntity, LinearDimensionEntity).TextPositionOverride = Nothing
+            DirectCast(ActiveEntity, LinearDimensionEntity).TextPositionOverride = _originalOverride
         ElseIf TypeOf ActiveEntity Is AlignedDimensionEntity Then
-            DirectCast(ActiveEntity, AlignedDimensionEntity).TextPositionOverride = Nothing
+            DirectCast(ActiveEntity, AlignedDimensionEntity).TextPositionOverride = _originalOverride
         ElseIf TypeOf ActiveEntity Is AngularDimensionEntity Then
-            DirectCast(ActiveEntity, AngularDimensionEntity).TextPositionOverride = Nothing
+            DirectCast(ActiveEntity, AngularDimensionEntity).TextPositionOverride = _originalOverride
         End If
 
         ActiveEntity.InvalidateBoundsCache()
