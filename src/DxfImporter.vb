@@ -296,6 +296,7 @@ Public Class DxfImporter
         If Not TryGetSection(sections, "TABLES", startIdx, endIdx) Then Return
 
         Dim inLayerTable As Boolean = False
+        Dim inLayerRecord As Boolean = False
         Dim currentLayerData As New Dictionary(Of Integer, String)
 
         Dim i As Integer = startIdx
@@ -316,6 +317,7 @@ Public Class DxfImporter
                 Else
                     inLayerTable = False
                 End If
+                inLayerRecord = False
                 ' Skips the TABLE pair and the pair after it, which normally holds the table name.
                 i += 2  ' TABLE + tablo adı atlanır
 
@@ -330,6 +332,7 @@ Public Class DxfImporter
 
             ElseIf inLayerTable AndAlso p.Code = 0 AndAlso String.Equals(p.Value, "LAYER", StringComparison.OrdinalIgnoreCase) Then
                 ' Yeni katman başlıyor, önceki katmanı kaydet
+                inLayerRecord = True
                 If currentLayerData.Count > 0 Then
                     CreateLayerFromData(currentLayerData, layerManager)
                     currentLayerData.Clear()
@@ -337,7 +340,7 @@ Public Class DxfImporter
                 i += 1
 
             Else
-                If inLayerTable AndAlso p.Code <> 0 Then
+                If inLayerTable AndAlso inLayerRecord AndAlso p.Code <> 0 Then
                     ' Fields are keyed by group code, so a repeated code in one record keeps only
                     ' its last value.
                     currentLayerData(p.Code) = p.Value
@@ -595,7 +598,8 @@ Public Class DxfImporter
                 Case "INSERT" : Return CreateInsert(pairs, startIdx, endIdx, layerManager, blockDefs)
                 Case "HATCH" : Return CreateHatch(pairs, startIdx, endIdx, layerManager)
                 Case "MLINE" : Return CreateMline(pairs, startIdx, endIdx, layerManager)
-                Case "3DFACE", "SOLID", "TRACE" : Return CreateSolid(pairs, startIdx, endIdx, layerManager)
+                Case "3DFACE" : Return CreateSolid(pairs, startIdx, endIdx, layerManager)
+                Case "SOLID", "TRACE" : Return OrderSolidCorners(CreateSolid(pairs, startIdx, endIdx, layerManager))
                 Case "XLINE", "RAY" : Return CreateXLine(pairs, startIdx, endIdx, layerManager)
                 Case "POINT" : Return CreatePoint(pairs, startIdx, endIdx, layerManager)
                 Case "DIMENSION" : Return CreateDimensionFallback(pairs, startIdx, endIdx, layerManager, textStyles, blockDefs)
@@ -1006,7 +1010,7 @@ Public Class DxfImporter
         ' Sagitta: bulge times half the chord. For bulge 1 over a chord of 2 it is 1, which equals
         ' the radius, so the centre lands on the chord midpoint.
         Dim height As Double = Math.Abs(CDbl(bulge)) * (chord / 2D)
-        Dim d As Double = radius - height
+        Dim d As Double = Math.Abs(radius - height)
         Dim mx As Double = (CDbl(p1.X) + CDbl(p2.X)) / 2D
         Dim my As Double = (CDbl(p1.Y) + CDbl(p2.Y)) / 2D
         Dim ux As Double = -dy / chord
@@ -1139,6 +1143,16 @@ Public Class DxfImporter
         ent.LineWeight = GetLineWeightFromDxfCode(lwCode)
         ent.LineWeightIsByLayer = (lwCode = -3 OrElse lwCode = -1)
         ent.IsClosed = True
+        Return ent
+    End Function
+
+    Private Shared Function OrderSolidCorners(ByVal ent As PolylineEntity) As PolylineEntity
+        ' SOLID and TRACE outline their four corners in 1-2-4-3 order.
+        If ent IsNot Nothing AndAlso ent.Points.Count = 5 Then
+            Dim t As PointF = ent.Points(2)
+            ent.Points(2) = ent.Points(3)
+            ent.Points(3) = t
+        End If
         Return ent
     End Function
 
@@ -1968,6 +1982,11 @@ Public Class DxfImporter
         ElseIf TypeOf ent Is BlockEntity Then
             Dim blk As BlockEntity = DirectCast(ent, BlockEntity)
             blk.InsertionPoint = New PointF(blk.InsertionPoint.X + offset.X, blk.InsertionPoint.Y + offset.Y)
+            If blk.Entities IsNot Nothing Then
+                For Each childEnt As Entity In blk.Entities
+                    OffsetEntity(childEnt, offset)
+                Next
+            End If
         End If
     End Sub
 
@@ -2086,7 +2105,7 @@ Public Class DxfImporter
         End Select
     End Function
 
-    Private Shared ReadOnly RegexNewLine As New Regex("\\P", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+    Private Shared ReadOnly RegexNewLine As New Regex("\\P", RegexOptions.Compiled)
     Private Shared ReadOnly RegexFontMatch As New Regex("\\f([^|;]+)(\|[^;]*)?;", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
     Private Shared ReadOnly RegexFontStrip As New Regex("\\f[^;]*;", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
     ''' <summary>
@@ -2118,8 +2137,8 @@ Public Class DxfImporter
         r = RegexFontStrip.Replace(r, "")
         r = RegexFmtCode.Replace(r, "")
         r = RegexStack.Replace(r, "")
-        r = RegexFormatFlags.Replace(r, "")
         r = RegexParagraph.Replace(r, "")
+        r = RegexFormatFlags.Replace(r, "")
         ' "\~" becomes an ordinary space.
         r = RegexTilde.Replace(r, " ")
         r = RegexBackslash.Replace(r, "\")
@@ -2177,8 +2196,9 @@ Public Class DxfImporter
             If scaleX < 0 Xor scaleY < 0 Then
                 ' Example: an arc from 0° to 90° with scaleX −1 and no rotation becomes 90° to
                 ' 180°. Start and end swap so that the sweep stays counter-clockwise.
-                Dim newStart As Single = NormalizeAngle(180.0F - a.EndAngle + rotationDeg)
-                Dim newEnd As Single = NormalizeAngle(180.0F - a.StartAngle + rotationDeg)
+                Dim mirrorBase As Single = If(scaleX < 0, 180.0F, 0.0F)
+                Dim newStart As Single = NormalizeAngle(mirrorBase - a.EndAngle + rotationDeg)
+                Dim newEnd As Single = NormalizeAngle(mirrorBase - a.StartAngle + rotationDeg)
                 a.StartAngle = newStart
                 a.EndAngle = newEnd
             Else
@@ -2264,10 +2284,10 @@ Public Class DxfImporter
             bl.ScaleX *= scaleX
             bl.ScaleY *= scaleY
             bl.Rotation = NormalizeAngle(bl.Rotation + rotationDeg)
-            ' İç entity'leri de transform et ((0,0) noktası, aynı ölçek ve dönüşle)
+            ' İç entity'leri de transform et (aynı ekleme noktası, ölçek ve dönüşle)
             If bl.Entities IsNot Nothing Then
                 For Each childEnt As Entity In bl.Entities
-                    TransformEntity(childEnt, New PointF(0, 0), scaleX, scaleY, rotationDeg)
+                    TransformEntity(childEnt, insertionPt, scaleX, scaleY, rotationDeg)
                 Next
             End If
         End If
