@@ -359,6 +359,7 @@ Public Class DynamicInputForm
 
     ' Form komut tipini ayarlamak için metot
     Public Sub SetCommandType(commandType As String)
+        currentCommandType = commandType.ToLower()
         ' Tüm form görselliğini ayarla
         ApplyCommandSpecificSettings(commandType.ToLower())
         ' Each new command starts with every field unlocked.
