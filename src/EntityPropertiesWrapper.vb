@@ -485,8 +485,9 @@ Public Class EntityPropertiesWrapper
                 With CType(_entity, PolylineEntity)
                     If .Points.Count > 0 Then
                         ' The point is written back through the indexer because PointF is a
-                        ' structure. Bounds are not cleared by this setter.
+                        ' structure. The cached bounds are cleared afterwards.
                         .Points(0) = New PointF(value, .Points(0).Y)
+                        .InvalidateBoundsCache()
                     End If
                 End With
             End If
@@ -511,6 +512,7 @@ Public Class EntityPropertiesWrapper
                 With CType(_entity, PolylineEntity)
                     If .Points.Count > 0 Then
                         .Points(0) = New PointF(.Points(0).X, value)
+                        .InvalidateBoundsCache()
                     End If
                 End With
             End If
@@ -535,6 +537,7 @@ Public Class EntityPropertiesWrapper
                 With CType(_entity, PolylineEntity)
                     If .Points.Count > 1 Then
                         .Points(.Points.Count - 1) = New PointF(value, .Points(.Points.Count - 1).Y)
+                        .InvalidateBoundsCache()
                     End If
                 End With
             End If
@@ -559,6 +562,7 @@ Public Class EntityPropertiesWrapper
                 With CType(_entity, PolylineEntity)
                     If .Points.Count > 1 Then
                         .Points(.Points.Count - 1) = New PointF(.Points(.Points.Count - 1).X, value)
+                        .InvalidateBoundsCache()
                     End If
                 End With
             End If

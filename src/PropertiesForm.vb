@@ -77,6 +77,10 @@ Partial Public Class PropertiesForm
         ' edits the entity but nothing is refreshed.
         If Me.Owner IsNot Nothing AndAlso TypeOf Me.Owner Is Form1 Then
             Dim mainForm = CType(Me.Owner, Form1)
+            ' The grid's setters move geometry without clearing the cached bounds.
+            For Each ent In selectedEntities
+                ent.InvalidateBoundsCache()
+            Next
             mainForm.MarkSpatialGridDirty()
             mainForm.SaveState()
             mainForm.SyncLayerComboBoxWithManager()
