@@ -29,14 +29,19 @@ Public Class ExtendEntity
 
     Public Overrides Sub Draw(g As Graphics, layerManager As LayerManager)
         ' Özel çizim gerekmez, uzatılmış entity çizilecek
-        If ExtendedEntity IsNot Nothing Then ExtendedEntity.Draw(g, layerManager)
+        If ExtendedEntity IsNot Nothing Then ExtendedEntity.Draw(g, layerManager) Else OriginalEntity.Draw(g, layerManager)
 
     End Sub
 
     Public Overrides Function Clone() As Entity
         ' Each part is cloned separately. ExtensionPoint is a structure, so the clone gets its own
         ' copy.
-        Return New ExtendEntity(OriginalEntity.Clone(), If(ExtendedEntity IsNot Nothing, ExtendedEntity.Clone(), Nothing), BoundaryEntity.Clone(), ExtensionPoint)
+        Dim copy As New ExtendEntity(OriginalEntity.Clone(), If(ExtendedEntity IsNot Nothing, ExtendedEntity.Clone(), Nothing), BoundaryEntity.Clone(), ExtensionPoint)
+        copy.Layer = Me.Layer
+        copy.Color = Me.Color
+        copy.LineType = Me.LineType
+        copy.LineWeight = Me.LineWeight
+        Return copy
     End Function
 
     Public Overrides Function GetBoundingBox() As RectangleF
