@@ -271,8 +271,9 @@ Public Class ExtendOperation
         Dim u As Single = ((boundaryStart.X - startPoint.X) * directionVector.Y - (boundaryStart.Y - startPoint.Y) * directionVector.X) / denominator
 
         ' Check if intersection is within boundary line segment and in the direction we want to extend
-        ' We allow intersection anywhere along the infinite line in the chosen direction (t >= 0)
-        If u >= 0 AndAlso u <= 1 AndAlso t >= 0 Then
+        ' We allow intersection anywhere along the infinite line beyond the moved endpoint
+        ' (t >= 0 for start, t >= 1 for end, since t is measured from the start point)
+        If u >= 0 AndAlso u <= 1 AndAlso t >= If(direction = "start", 0.0F, 1.0F) Then
             Return New PointF(startPoint.X + t * directionVector.X, startPoint.Y + t * directionVector.Y)
         End If
 
@@ -442,8 +443,8 @@ Public Class ExtendOperation
             ' For start extension, we want the point to be "before" the start point (negative projection)
             Return dotProduct < 0
         Else
-            ' For end extension, we want the point to lie along the line direction (positive projection)
-            Return dotProduct > 0
+            ' For end extension, we want the point to be "after" the end point (projection past the line length)
+            Return dotProduct > lineVector.X * lineVector.X + lineVector.Y * lineVector.Y
         End If
     End Function
 
