@@ -88,7 +88,9 @@ Public Class FloodFillBoundaryDetector
 
         For Each line As LineSegmentWCS In boundaryLines
             Dim intersection As PointF? = GetLineIntersection(rayLine.P1, rayLine.P2, line.P1, line.P2)
-            If intersection.HasValue Then
+            ' Count a segment only when its ends lie on opposite sides of the ray (half-open in Y),
+            ' so a shared vertex on the ray is counted once, or not at all at a peak.
+            If intersection.HasValue AndAlso ((line.P1.Y > testPoint.Y) <> (line.P2.Y > testPoint.Y)) Then
                 intersectionCount += 1
                 intersectionPoints.Add(intersection.Value)
             End If
