@@ -276,9 +276,9 @@ Partial Public Class Form1
         PanelCanvas.Cursor = Cursors.Default
         ' This also refreshes the status text and cursor through SetCurrentCommand. CurrentCommand
         ' is cleared again further down after the command-specific resets.
-        SetCurrentCommand("")
         IsDrawing = False
         PreviewEntity = Nothing
+        SetCurrentCommand("")
         polylinePoints.Clear()
         copyBaseStage = 0
         copyBasePoint = PointF.Empty
@@ -444,7 +444,6 @@ Partial Public Class Form1
                 KomutAdiToolStripStatusLabel1.Text = "Eşit Böl (Divide) - Bölünecek nesneyi seçin"
         End Select
 
-        PanelCanvas.Cursor = Cursors.Cross
     End Sub
     Public Function CalculateDistance(p1 As PointF, p2 As PointF) As Single
 
