@@ -89,12 +89,12 @@ Partial Public Class Form1
         For Each ent In Entities
             If ent IsNot Nothing AndAlso ent.IsVisible Then
                 If LayerManagerRef IsNot Nothing AndAlso Not LayerManagerRef.CanDrawEntity(ent) Then Continue For
-                ' RectangleF.IsEmpty is true when width or height is zero or less, so a
-                ' zero-thickness box, such as that of an exactly horizontal line, is left out
-                ' below along with NaN, infinite or far-off boxes.
+                ' A box is kept when at least one side is positive, so a zero-thickness box,
+                ' such as that of an exactly horizontal line, still counts; NaN, infinite or
+                ' far-off boxes are left out below.
                 Dim bounds = ent.GetCachedBoundingBox()
                 ' Geçerlilik filtresi: NaN, Infinity, aşırı büyük değerler
-                If Not bounds.IsEmpty AndAlso
+                If (bounds.Width > 0 OrElse bounds.Height > 0) AndAlso
                    Not Single.IsNaN(bounds.Width) AndAlso Not Single.IsNaN(bounds.Height) AndAlso
                    Not Single.IsInfinity(bounds.Width) AndAlso Not Single.IsInfinity(bounds.Height) AndAlso
                    Math.Abs(bounds.Left) < 100000000 AndAlso Math.Abs(bounds.Top) < 100000000 Then
@@ -363,16 +363,19 @@ Partial Public Class Form1
         Dim r1 As RectangleF = rect1.WorldRect
         Dim r2 As RectangleF = rect2.WorldRect
 
-        ' Returns the corners of the overlap region, not outline crossings. Example: (0,0,10,10)
-        ' and (5,5,10,10) overlap in (5,5,5,5), giving (5,5), (10,5), (10,10) and (5,10). Only
-        ' (10,5) and (5,10) lie where the outlines cross. Rectangles that only touch give a
+        ' Returns the points where the two outlines cross. Example: (0,0,10,10) and
+        ' (5,5,10,10) give (10,5) and (5,10). Rectangles that only touch give a
         ' zero-size overlap, which counts as empty, so nothing is returned.
         Dim intersectionRect As RectangleF = RectangleF.Intersect(r1, r2)
         If Not intersectionRect.IsEmpty Then
-            intersections.Add(New PointF(intersectionRect.Left, intersectionRect.Top))
-            intersections.Add(New PointF(intersectionRect.Right, intersectionRect.Top))
-            intersections.Add(New PointF(intersectionRect.Right, intersectionRect.Bottom))
-            intersections.Add(New PointF(intersectionRect.Left, intersectionRect.Bottom))
+            Dim c1 As PointF() = {New PointF(r1.Left, r1.Top), New PointF(r1.Right, r1.Top), New PointF(r1.Right, r1.Bottom), New PointF(r1.Left, r1.Bottom)}
+            Dim c2 As PointF() = {New PointF(r2.Left, r2.Top), New PointF(r2.Right, r2.Top), New PointF(r2.Right, r2.Bottom), New PointF(r2.Left, r2.Bottom)}
+            For i As Integer = 0 To 3
+                For j As Integer = 0 To 3
+                    Dim p As PointF? = GetLineLineIntersection(c1(i), c1((i + 1) Mod 4), c2(j), c2((j + 1) Mod 4))
+                    If p.HasValue Then intersections.Add(p.Value)
+                Next
+            Next
         End If
 
         Return intersections
@@ -622,6 +625,7 @@ Partial Public Class Form1
             SelectedEntities.Remove(hatch)
             SelectedEntities.Add(newHatch)
         End If
+        MarkSpatialGridDirty()
     End Sub
 
     Friend Function SelectEntitiesAtPoint(ByVal worldPoint As PointF) As List(Of Entity)

@@ -554,7 +554,7 @@ Partial Public Class Form1
 
         For Each entity In SelectedEntities
             Dim bb = entity.GetCachedBoundingBox()
-            If Not bb.IsEmpty Then
+            If bb.Width > 0 OrElse bb.Height > 0 Then
                 minX = Math.Min(minX, bb.Left)
                 minY = Math.Min(minY, bb.Top)
                 maxX = Math.Max(maxX, bb.Right)

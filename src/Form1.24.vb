@@ -286,7 +286,7 @@ Partial Public Class Form1
         For Each ent In ents
             If ent Is Nothing Then Continue For
             Dim bounds = ent.GetCachedBoundingBox()
-            If bounds.IsEmpty Then Continue For
+            If bounds.Width <= 0 AndAlso bounds.Height <= 0 Then Continue For
 
             minX = Math.Min(minX, bounds.Left)
             ' RectangleF.Top is the smallest Y, so this yields the corner with the smallest X and
