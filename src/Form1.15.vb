@@ -438,10 +438,10 @@ Partial Public Class Form1
 
         ' Gelişmiş zoom compensation ile tolerance hesaplama
         Dim baseTolerance = 15.0F / zoomLevel
-        ' Tolerance is in world units: 15 / zoomLevel, never above 5. Zoom 1 gives 15, which is
-        ' capped to 5, and zoom 10 gives 1.5. A zoomLevel of 0 gives Single infinity, which the
-        ' cap also turns into 5.
-        Dim tolerance = Math.Min(baseTolerance, 5.0F)
+        ' Tolerance is in world units: 15 / zoomLevel, so it stays about 15 px on screen. Zoom 1
+        ' gives 15, and zoom 10 gives 1.5. A zoomLevel of 0 gives Single infinity, which is
+        ' turned into 5.
+        Dim tolerance = If(Single.IsInfinity(baseTolerance), 5.0F, baseTolerance)
 
         ' SpatialGrid ile sadece yakındaki entity'leri al
         Dim nearbyEnts = _spatialGrid.QueryNear(worldPoint, tolerance)
