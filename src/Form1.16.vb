@@ -113,7 +113,7 @@ Partial Public Class Form1
         ' ===== GRIP MODE KEY HANDLING =====
 
         ' Grip drag'i iptal et
-        If isGripDragging AndAlso gripOriginalEntity IsNot Nothing Then
+        If (e.KeyCode = Keys.Escape OrElse (e.Control AndAlso e.KeyCode = Keys.N)) AndAlso isGripDragging AndAlso gripOriginalEntity IsNot Nothing Then
             ' Orijinal konuma geri dön
             If TypeOf gripOriginalEntity Is LineEntity AndAlso TypeOf gripEntity Is LineEntity Then
                 Dim origLine = CType(gripOriginalEntity, LineEntity)
@@ -654,7 +654,7 @@ Partial Public Class Form1
 
             ' In the boundary stage, Enter needs at least one selected boundary to move on. With
             ' none, the whole command ends.
-            If CurrentCommand.ToLower() = "trim" AndAlso Not isTrimCuttingStage Then
+            If CurrentCommand.ToLower() = "trim" AndAlso Not isTrimCuttingStage AndAlso _trimCmd Is Nothing Then
                 ' TRIM komutu boundary seçim aşamasındaysa, Enter ile cutting stage'e geç
                 If SelectedEntities.Count > 0 Then
                     isTrimCuttingStage = True
@@ -740,7 +740,7 @@ Partial Public Class Form1
             End If
 
             ' DYNAMIC INPUT: Komut aktifken ENTER'ı yut
-            If Not String.IsNullOrEmpty(CurrentCommand) Then
+            If Not String.IsNullOrEmpty(CurrentCommand) AndAlso Not (CurrentCommand.ToLower() = "trim" AndAlso _trimCmd IsNot Nothing) Then
                 e.Handled = True
                 e.SuppressKeyPress = True
                 Exit Sub
