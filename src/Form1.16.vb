@@ -240,7 +240,7 @@ Partial Public Class Form1
         End If
 
         ' ===== DELETE TUŞU: SEÇİLİ NESNELERİ SİL =====
-        If e.KeyCode = Keys.Delete Then
+        If e.KeyCode = Keys.Delete AndAlso Not (KomutSatiriTextBox.Focused AndAlso KomutSatiriTextBox.TextLength > 0) Then
             DeleteSelectedEntities()
             e.Handled = True
             e.SuppressKeyPress = True

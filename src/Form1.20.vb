@@ -180,9 +180,10 @@ Partial Public Class Form1
                 Redo()
                 Return True
 
-            ' Returning True consumes the key, so Delete runs Erase even while the command-line
-            ' text box has focus.
+            ' Returning True consumes the key. While the command-line text box has focus and text,
+            ' Delete goes to the text box instead of running Erase.
             Case Keys.Delete ' DELETE tuşu - Erase komutunu çalıştır
+                If KomutSatiriTextBox.Focused AndAlso KomutSatiriTextBox.TextLength > 0 Then Return MyBase.ProcessCmdKey(msg, keyData)
                 ExecuteEraseCommand()
                 Return True
 
@@ -511,6 +512,7 @@ Partial Public Class Form1
         End If
 
         ' 5. UI güncelle
+        SaveState()
         PanelCanvas.Invalidate()
 
         ' 6. Panoyu aktif et
