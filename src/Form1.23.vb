@@ -602,28 +602,28 @@ Partial Public Class Form1
 
         ' Milimetre cinsinden lineWeight → DXF birimine (mm * 100) çevir
         Dim code As Integer = CInt(lineWeight * 100)
-        If code <= 5 Then Return -3
-        If code <= 9 Then Return 5
-        If code <= 13 Then Return 9
-        If code <= 15 Then Return 13
-        If code <= 18 Then Return 15
-        If code <= 20 Then Return 18
-        If code <= 25 Then Return 20
-        If code <= 30 Then Return 25
-        If code <= 35 Then Return 30
-        If code <= 40 Then Return 35
-        If code <= 50 Then Return 40
-        If code <= 53 Then Return 50
-        If code <= 60 Then Return 53
-        If code <= 70 Then Return 60
-        If code <= 80 Then Return 70
-        If code <= 90 Then Return 80
-        If code <= 100 Then Return 90
-        If code <= 106 Then Return 100
-        If code <= 120 Then Return 106
-        If code <= 140 Then Return 120
-        If code <= 158 Then Return 140
-        If code <= 200 Then Return 158
+        If code < 5 Then Return -3
+        If code < 9 Then Return 5
+        If code < 13 Then Return 9
+        If code < 15 Then Return 13
+        If code < 18 Then Return 15
+        If code < 20 Then Return 18
+        If code < 25 Then Return 20
+        If code < 30 Then Return 25
+        If code < 35 Then Return 30
+        If code < 40 Then Return 35
+        If code < 50 Then Return 40
+        If code < 53 Then Return 50
+        If code < 60 Then Return 53
+        If code < 70 Then Return 60
+        If code < 80 Then Return 70
+        If code < 90 Then Return 80
+        If code < 100 Then Return 90
+        If code < 106 Then Return 100
+        If code < 120 Then Return 106
+        If code < 140 Then Return 120
+        If code < 158 Then Return 140
+        If code < 200 Then Return 158
         Return 200
     End Function
 
