@@ -280,8 +280,10 @@ Partial Public Class Form1
                 End Using
 
                 ' Etiket yazısı
-                g.DrawString(label, labelFont, New SolidBrush(highlightColor),
-                         labelX + 2, labelY + 1)
+                Using labelTextBrush As New SolidBrush(highlightColor)
+                    g.DrawString(label, labelFont, labelTextBrush,
+                             labelX + 2, labelY + 1)
+                End Using
             End Using
         End If
 
