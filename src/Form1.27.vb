@@ -193,7 +193,7 @@ Partial Public Class Form1
 
     ' Ana sistem renklerini kontrol et
     Private Function IsMainColorName(name As String) As Boolean
-        Select Case name.ToLower()
+        Select Case name.ToLowerInvariant()
             Case "red", "yellow", "green", "cyan", "blue", "magenta", "white", "black", "gray", "grey", "orange", "purple",
              "lightgray", "lightgrey", "darkgray", "darkgrey"
                 Return True
@@ -203,7 +203,7 @@ Partial Public Class Form1
     End Function
 
     Private Function GetTurkishColorName(name As String) As String
-        Select Case name.ToLower()
+        Select Case name.ToLowerInvariant()
             Case "bylayer" : Return "Katman Rengi"
             Case "byblock" : Return "Blok Rengi"
             Case "red" : Return "Kırmızı"
@@ -306,7 +306,7 @@ Partial Public Class Form1
     End Sub
 
     Private Function IsStandardLineType(name As String) As Boolean
-        Select Case name.ToLower()
+        Select Case name.ToLowerInvariant()
             ' "continuous", "dashed" and "dotted" are also accepted, so entity line types with
             ' those names get the standard layout even though they are not in the fixed list.
             Case "bylayer", "byblock", "solid", "continuous", "dash", "dashed", "dot", "dotted", "dashdot", "dashdotdot"

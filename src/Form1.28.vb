@@ -22,7 +22,7 @@ Partial Public Class Form1
     ''' Unknown names are returned unchanged, so custom line types still show their own name.
     ''' </summary>
     Private Function GetTurkishLineTypeName(name As String) As String
-        Select Case name.ToLower()
+        Select Case name.ToLowerInvariant()
             Case "bylayer"
                 Return "Katman Çizgisi"
             Case "byblock"
@@ -46,7 +46,7 @@ Partial Public Class Form1
     ''' ByLayer, ByBlock and any unknown name all fall back to a solid pen.
     ''' </summary>
     Private Function GetDashStyleFromName(name As String) As DashStyle
-        Select Case name.ToLower()
+        Select Case name.ToLowerInvariant()
             Case "bylayer", "byblock", "solid", "continuous"
                 Return DashStyle.Solid
             Case "dash", "dashed"

@@ -637,7 +637,7 @@ Partial Public Class Form1
 
         ' Matching ignores case and surrounding spaces. Null, empty and unknown names all become
         ' BYLAYER.
-        Select Case lineType.ToLower.Trim
+        Select Case lineType.ToLowerInvariant().Trim()
             Case "bylayer" : Return "BYLAYER"
             Case "byblock" : Return "BYBLOCK"
             Case "continuous", "solid" : Return "CONTINUOUS"
