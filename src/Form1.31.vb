@@ -40,6 +40,7 @@ Partial Public Class Form1
             System.Diagnostics.Debug.WriteLine($"[INHATCH1 CLICK1] Toplam boundry: {allLoops.Count}")
 
             ' TÜM boundry'lerden HatchEntity'leri oluştur
+            Dim addedCount As Integer = 0
             For Each [loop] In allLoops
                 ' Loops with fewer than three points cannot enclose an area and are skipped
                 ' without a message.
@@ -53,13 +54,14 @@ Partial Public Class Form1
                     .PatternAngle = 45
                 }
                     Entities.Add(hatch)
+                    addedCount += 1
                 End If
             Next
 
             ' A single saved state covers every hatch added by this click.
             SaveState()
             PanelCanvas.Invalidate()
-            KomutAdiToolStripStatusLabel1.Text = $"{allLoops.Count} boyama oluşturuldu"
+            KomutAdiToolStripStatusLabel1.Text = $"{addedCount} boyama oluşturuldu"
         Else
             KomutAdiToolStripStatusLabel1.Text = "Hiç kapalı alan bulunamadı!"
         End If
