@@ -385,16 +385,29 @@ Partial Public Class Form1
 
         ' Ana bağlam menüsü oluştur
         Dim contextMenu As New ContextMenuStrip()
+        Dim menuFont As New Font("Segoe UI", 9.5F)
+        Dim boldFont As Font = Nothing
 
         ' Font ayarla
-        contextMenu.Font = New Font("Segoe UI", 9.5F)
+        contextMenu.Font = menuFont
+
+        ' Menü kapandıktan sonra menüyü ve yazı tiplerini serbest bırak
+        AddHandler contextMenu.Closed,
+            Sub(s, ev)
+                Me.BeginInvoke(New Action(Sub()
+                                              contextMenu.Dispose()
+                                              menuFont.Dispose()
+                                              If boldFont IsNot Nothing Then boldFont.Dispose()
+                                          End Sub))
+            End Sub
 
         ' --- DİNAMİK MENÜ ---
 
         ' Ölçü nesnesi ise "Ölçü Yazısı Düzenle" seçeneği
         If isDimension Then
             Dim dimEditItem As New ToolStripMenuItem("Ölçü Yazısı Düzenle...")
-            dimEditItem.Font = New Font(contextMenu.Font, FontStyle.Bold)
+            boldFont = New Font(menuFont, FontStyle.Bold)
+            dimEditItem.Font = boldFont
             dimEditItem.ForeColor = Color.DarkBlue
             ' The lambda captures singleEntity as it was when the menu was built, not the
             ' selection at click time.
@@ -498,9 +511,12 @@ Partial Public Class Form1
 
         Dim userInput As String = InputBox(prompt, "Ölçü Yazısı Düzenle", currentOverride)
 
-        ' Cancel and empty input are told apart only by this check. An empty string goes on to
-        ' clear the override.
+        ' InputBox returns an empty string for both Cancel and empty input, so clearing an
+        ' existing override is confirmed first. A confirmed empty string goes on to clear it.
         If userInput Is Nothing Then Return
+        If userInput.Length = 0 AndAlso Not String.IsNullOrEmpty(currentOverride) AndAlso
+           MessageBox.Show("Ölçü yazısı otomatik değere döndürülsün mü?", "Ölçü Yazısı Düzenle",
+                           MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
 
         ' Kullanıcı girişini normalleştir
         Dim newText As String = _dimTextEditor.NormalizeUserInput(userInput)
