@@ -774,8 +774,11 @@ Partial Public Class Form1
 
         Dim kullaniciTextBox As String = InputBox(promptMessage, "Ölçü Yazısını Düzenle", currentText)
 
-        ' Kullanıcı Cancel'a bastıysa iptal et
+        ' InputBox returns an empty string for Cancel too, so clearing an override is confirmed first.
         If kullaniciTextBox Is Nothing Then Return
+        If kullaniciTextBox.Length = 0 AndAlso currentText.Length > 0 AndAlso
+           MessageBox.Show("Ölçü yazısı otomatik değere döndürülsün mü?", "Ölçü Yazısını Düzenle",
+                           MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
 
         ' Değişiklik yoksa hiçbir şey yapma
         If kullaniciTextBox = currentText Then Return
@@ -814,6 +817,9 @@ Partial Public Class Form1
 
         Dim kullaniciTextBox As String = InputBox(promptMessage, "Hizalı Ölçü Yazısını Düzenle", currentText)
         If kullaniciTextBox Is Nothing Then Return
+        If kullaniciTextBox.Length = 0 AndAlso currentText.Length > 0 AndAlso
+           MessageBox.Show("Ölçü yazısı otomatik değere döndürülsün mü?", "Hizalı Ölçü Yazısını Düzenle",
+                           MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
         If kullaniciTextBox = currentText Then Return
         ' Text that is empty after trimming clears the override, the same rule as for linear
         ' dimensions.
