@@ -109,6 +109,8 @@ Partial Public Class Form1
                 If guncellemeKontrol IsNot Nothing Then
                     Dim deger As String = guncellemeKontrol.ToString().Trim()
                     If deger.Equals("E", StringComparison.OrdinalIgnoreCase) Then
+                        WelveZaReg.Close()
+                        binReg.Close()
                         Return True
                     End If
                 End If
@@ -131,6 +133,7 @@ Partial Public Class Form1
             ' The key is only opened, never created, so the toggle needs the key to exist already.
             If WelveZaReg Is Nothing Then
                 MessageBox.Show("Registry anahtarı bulunamadı.", "Hata", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                binReg.Close()
                 Return
             End If
 
@@ -198,7 +201,7 @@ Partial Public Class Form1
         ' A remembered path whose file no longer exists is treated like an unsaved drawing and
         ' goes through the dialog.
         If String.IsNullOrEmpty(ACILANDOSYA) OrElse Not File.Exists(ACILANDOSYA) Then
-            Dim dialog As New SaveFileDialog()
+            Using dialog As New SaveFileDialog()
             dialog.Title = "Çizimi Kaydet"
             dialog.Filter = "WelveZa Çizim Dosyası (*.jalmelio2d)|*.jalmelio2d|Sıkıştırılmış WelveZa Çizim Dosyası (*.sat2d)|*.sat2d|DXF Dosyası (*.dxf)|*.dxf"
             dialog.FilterIndex = 1
@@ -230,6 +233,7 @@ Partial Public Class Form1
             Else
                 Return
             End If
+            End Using
         Else
             Dim ext = IO.Path.GetExtension(ACILANDOSYA).ToLower()
             If ext = ".dxf" Then
