@@ -247,6 +247,7 @@ Partial Public Class Form1
 
         endRad = endRad Mod (2 * Math.PI)
         If endRad < 0 Then endRad += (2 * Math.PI)
+        If (ellipse.EndAngle - ellipse.StartAngle) Mod 360.0F = 0 Then endRad = startRad + (2 * Math.PI)
 
         writer.WriteLine("41")
         writer.WriteLine(SafeFormat(CSng(startRad)))
@@ -656,27 +657,27 @@ Partial Public Class Form1
         ' lineWeight is scaled by 100 and rounded by CInt, so 0.35 becomes 35. Results at or below
         ' 5 give -3, the format's default lineweight. Anything above 200 is capped at 200.
         If targetWeight <= 5 Then Return -3
-        If targetWeight <= 9 Then Return 5
-        If targetWeight <= 13 Then Return 9
-        If targetWeight <= 15 Then Return 13
-        If targetWeight <= 18 Then Return 15
-        If targetWeight <= 20 Then Return 18
-        If targetWeight <= 25 Then Return 20
-        If targetWeight <= 30 Then Return 25
-        If targetWeight <= 35 Then Return 30
-        If targetWeight <= 40 Then Return 35
-        If targetWeight <= 50 Then Return 40
-        If targetWeight <= 53 Then Return 50
-        If targetWeight <= 60 Then Return 53
-        If targetWeight <= 70 Then Return 60
-        If targetWeight <= 80 Then Return 70
-        If targetWeight <= 90 Then Return 80
-        If targetWeight <= 100 Then Return 90
-        If targetWeight <= 106 Then Return 100
-        If targetWeight <= 120 Then Return 106
-        If targetWeight <= 140 Then Return 120
-        If targetWeight <= 158 Then Return 140
-        If targetWeight <= 200 Then Return 158
+        If targetWeight <= 9 Then Return 9
+        If targetWeight <= 13 Then Return 13
+        If targetWeight <= 15 Then Return 15
+        If targetWeight <= 18 Then Return 18
+        If targetWeight <= 20 Then Return 20
+        If targetWeight <= 25 Then Return 25
+        If targetWeight <= 30 Then Return 30
+        If targetWeight <= 35 Then Return 35
+        If targetWeight <= 40 Then Return 40
+        If targetWeight <= 50 Then Return 50
+        If targetWeight <= 53 Then Return 53
+        If targetWeight <= 60 Then Return 60
+        If targetWeight <= 70 Then Return 70
+        If targetWeight <= 80 Then Return 80
+        If targetWeight <= 90 Then Return 90
+        If targetWeight <= 100 Then Return 100
+        If targetWeight <= 106 Then Return 106
+        If targetWeight <= 120 Then Return 120
+        If targetWeight <= 140 Then Return 140
+        If targetWeight <= 158 Then Return 158
+        If targetWeight <= 200 Then Return 200
 
         Return 200 ' Maximum allowed
     End Function
