@@ -380,10 +380,12 @@ Partial Public Class Form1
         Dim fm As String = If(String.IsNullOrEmpty(dimEnt.TextOverride), length.ToString("F2", System.Globalization.CultureInfo.InvariantCulture), dimEnt.TextOverride)
         ' Calculate text angle
         Dim angle As Single = CSng(Math.Atan2(uy, ux) * 180.0 / Math.PI)
-        ' Math.Atan2 returns -180 to 180 degrees, so only angles above 90 are turned, and they are
-        ' turned by 180 to keep the text readable. For example, 135 becomes -45.
-        If angle > 90 AndAlso angle < 270 Then
+        ' Math.Atan2 returns -180 to 180 degrees, so angles above 90 or below -90 are turned, and
+        ' they are turned by 180 to keep the text readable. For example, 135 becomes -45.
+        If angle > 90 Then
             angle -= 180
+        ElseIf angle < -90 Then
+            angle += 180
         End If
 
         ' Write text
