@@ -25,7 +25,8 @@ Public Module GeometryDefinitions
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            Return X.GetHashCode() Xor Y.GetHashCode()
+            ' Equals uses a tolerance, so points that compare equal must share one hash code.
+            Return 0
         End Function
     End Structure
 
