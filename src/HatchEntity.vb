@@ -261,7 +261,7 @@ Public Class HatchEntity
             loopCopy.Add(c)
         Next
         Return New HatchEntity(loopCopy) With {.Layer = Me.Layer, .Color = Me.Color,
-                                               .LineType = Me.LineType, .LineWeight = Me.LineWeight, .LineWeightIsByLayer = Me.LineWeightIsByLayer,
+                                               .LineType = Me.LineType, .LineWeight = Me.LineWeight, .LineWeightIsByLayer = Me.LineWeightIsByLayer, .LineTypeScale = Me.LineTypeScale,
                                                .IsVisible = Me.IsVisible, .IsSelected = Me.IsSelected,
                                                .HatchPattern = Me.HatchPattern,
                                                .PatternScale = Me.PatternScale,
