@@ -184,6 +184,7 @@ Partial Public Class Form1
         Next
 
         g.Clip = savedClip
+        savedClip.Dispose()
 
         ' Hafif gri çerçeve (ince çizgi)
         Using borderPen As New Pen(Color.LightGray, 0.5F)

@@ -110,6 +110,7 @@ Public Class HatchSettingsForm
             End If
 
             g.Clip = oldClip
+            oldClip.Dispose()
         End Using
 
         Using p As New Pen(Color.Gray, 1)

@@ -784,6 +784,7 @@ Public Class PrintSettingsForm
 
         ' Clip geri al
         g.Clip = oldClip
+        oldClip.Dispose()
 
         ' ── Bilgi etiketi ──
         Dim areaInfo As String
@@ -1129,6 +1130,7 @@ Public Class PrintSettingsForm
         Next
 
         g.Clip = oldClip
+        oldClip.Dispose()
 
         ' Sayfa sınırı
         Using pn As New Pen(Color.LightGray, 0.5F)
