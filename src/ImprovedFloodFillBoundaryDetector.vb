@@ -92,17 +92,24 @@ Public Class ImprovedFloodFillBoundaryDetector
         ' Nothing.
         Dim maxSteps As Integer = 10000 ' Sonsuz döngüyü önle
 
+        ' The click lies inside the area, so walk right from it until an edge is reached.
+        Dim approachSteps As Integer = 0
+        While approachSteps < maxSteps AndAlso Not IsPointOnAnyEntity(currentPoint, entities, stepSize / 2)
+            currentPoint = New PointF(currentPoint.X + stepSize, currentPoint.Y)
+            approachSteps += 1
+        End While
+
         ' Boundary tracing algoritması
         For step_itr As Integer = 0 To maxSteps - 1
             ' Mevcut noktayı sınıra ekle
             boundary.Add(currentPoint)
 
             ' Sonraki nokta aranır
-            Dim nextPoint As PointF = GetNextBoundaryPoint(currentPoint, stepSize, entities)
+            Dim nextPoint As PointF = GetNextUnvisitedBoundaryPoint(currentPoint, stepSize, entities, boundary)
 
             ' Either case leaves the loop and returns Nothing; only the closing test below
             ' returns a boundary.
-            If nextPoint = PointF.Empty OrElse boundary.Contains(nextPoint) Then
+            If nextPoint = currentPoint OrElse (boundary.Contains(nextPoint) AndAlso Not (boundary.Count > 2 AndAlso nextPoint = boundary(0))) Then
                 ' Yeni nokta bulunamadı ya da döngü tespit edildi
                 Exit For
             End If
@@ -140,14 +147,14 @@ Public Class ImprovedFloodFillBoundaryDetector
 
         ' t is the crossing's position along the segment and u its position along the ray. Ray
         ' (0,0)-(10,0) and segment (5,-1)-(5,1) give d = -20, t = 0.5 and u = 0.5, which is
-        ' the crossing at x = 5. Both ends of t are inclusive, so a ray through a vertex
-        ' shared by two segments counts once for each segment.
+        ' the crossing at x = 5. A segment counts only when exactly one of its ends lies above
+        ' the ray, so a vertex shared by two segments that the boundary passes through counts once.
         Dim t = ((rayEnd.X - rayStart.X) * (lineStart.Y - rayStart.Y) - (rayEnd.Y - rayStart.Y) * (lineStart.X - rayStart.X)) / d
         Dim u = ((lineEnd.X - lineStart.X) * (lineStart.Y - rayStart.Y) - (lineEnd.Y - lineStart.Y) * (lineStart.X - rayStart.X)) / d
 
         ' t, [0,1] aralığında olmalı (çizgi üzerinde)
         ' u, pozitif olmalı (ışının başlangıç noktasından ileri doğru)
-        Return (t >= 0 AndAlso t <= 1 AndAlso u >= 0)
+        Return (t >= 0 AndAlso t <= 1 AndAlso u >= 0 AndAlso (lineStart.Y > rayStart.Y) <> (lineEnd.Y > rayStart.Y))
     End Function
 
     ''' <summary>
@@ -155,7 +162,7 @@ Public Class ImprovedFloodFillBoundaryDetector
     ''' </summary>
     Private Shared Function GetNextBoundaryPoint(currentPoint As PointF, stepSize As Single, entities As List(Of Entity)) As PointF
         ' Dört yönde kontrol et (önce sağa, sonra diğer yönlere)
-        Dim directions(8) As PointF
+        Dim directions(3) As PointF
         ' These four candidates are all stepSize away, so the strict < below keeps the
         ' earliest of them that touches an entity: right, left, +Y, then -Y.
         directions(0) = New PointF(currentPoint.X + stepSize, currentPoint.Y)
@@ -165,7 +172,7 @@ Public Class ImprovedFloodFillBoundaryDetector
 
         ' Her yön için en yakın çizgi parçasını bul
         Dim closestDist As Single = Single.MaxValue
-        Dim closestPoint As PointF = PointF.Empty
+        Dim closestPoint As PointF = currentPoint
 
         ' A candidate counts when it is within stepSize/2 (0.25 units) of any entity.
         For Each candidate In directions
@@ -179,9 +186,34 @@ Public Class ImprovedFloodFillBoundaryDetector
             End If
         Next
 
-        ' PointF.Empty means that no candidate touched an entity; TraceBoundary treats it as a
-        ' dead end.
+        ' Returning currentPoint means that no candidate touched an entity; TraceBoundary treats
+        ' it as a dead end.
         Return closestPoint
+    End Function
+
+    ''' <summary>
+    ''' Mevcut noktadan, henüz ziyaret edilmemiş sonraki sınır noktasını bulur
+    ''' </summary>
+    Private Shared Function GetNextUnvisitedBoundaryPoint(currentPoint As PointF, stepSize As Single, entities As List(Of Entity), boundary As List(Of PointF)) As PointF
+        Dim candidates() As PointF = {
+            New PointF(currentPoint.X + stepSize, currentPoint.Y),
+            New PointF(currentPoint.X - stepSize, currentPoint.Y),
+            New PointF(currentPoint.X, currentPoint.Y + stepSize),
+            New PointF(currentPoint.X, currentPoint.Y - stepSize)}
+        ' Unvisited candidates on an entity come first; once more than two points are
+        ' recorded, a step back to the first point closes the loop.
+        For Each candidate In candidates
+            If IsPointOnAnyEntity(candidate, entities, stepSize / 2) AndAlso
+                Not boundary.Exists(Function(p) CalculateDistance(p, candidate) < stepSize / 2) Then
+                Return candidate
+            End If
+        Next
+        For Each candidate In candidates
+            If boundary.Count > 2 AndAlso CalculateDistance(candidate, boundary(0)) < stepSize / 2 Then
+                Return candidate
+            End If
+        Next
+        Return GetNextBoundaryPoint(currentPoint, stepSize, entities)
     End Function
 
     ''' <summary>
