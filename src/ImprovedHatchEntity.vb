@@ -102,14 +102,17 @@ Public Class ImprovedHatchEntity
         ' PatternScale 1 the lines are 5 units apart.
         Dim radians As Single = angle * Math.PI / 180.0
 
+        Dim center As PointF = GetCenter(bounds)
+        Dim halfDiag As Single = CSng(Math.Sqrt(bounds.Width * bounds.Width + bounds.Height * bounds.Height) / 2)
+        Dim count As Integer = If(spacing = 0, 0, CInt(Math.Ceiling(halfDiag / Math.Abs(spacing))))
+
         ' Çizgiler
-        For i = -20 To 20
+        For i = -count To count
             ' Orijinal çizgi
-            Dim startPt As PointF = New PointF(bounds.Left - bounds.Width, bounds.Top + i * spacing)
-            ' This draws 41 lines with offsets from Top - 20*spacing to Top + 20*spacing (-100
-            ' to +100 at scale 1). Each line is three box widths long, so it still spans the
-            ' box after rotation.
-            Dim endPt As PointF = New PointF(bounds.Right + bounds.Width, bounds.Top + i * spacing)
+            Dim startPt As PointF = New PointF(center.X - halfDiag, center.Y + i * spacing)
+            ' Lines are offset from the box centre up to half the box diagonal each way. Each
+            ' line is one box diagonal long, so it still spans the box after rotation.
+            Dim endPt As PointF = New PointF(center.X + halfDiag, center.Y + i * spacing)
 
             ' Açı uygula
             Dim rotatedStart As PointF = RotatePoint(startPt, GetCenter(bounds), radians)
@@ -180,15 +183,15 @@ Public Class ImprovedHatchEntity
 
     ' Varlığı kopyalar
     Public Overrides Function Clone() As Entity
-        ' The point list is copied, so the clone's boundary is independent. HatchColor is not
-        ' set here, so the clone keeps Color.Blue from the constructor.
+        ' The point list is copied, so the clone's boundary is independent.
         Return New ImprovedHatchEntity(New List(Of PointF)(BoundaryPoints)) With {
             .Layer = Me.Layer,
             .Color = Me.Color,
             .LineType = Me.LineType,
             .HatchPattern = Me.HatchPattern,
             .PatternScale = Me.PatternScale,
-            .PatternAngle = Me.PatternAngle
+            .PatternAngle = Me.PatternAngle,
+            .HatchColor = Me.HatchColor
         }
     End Function
 
