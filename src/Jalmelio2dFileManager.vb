@@ -351,6 +351,9 @@ Public Class Jalmelio2dFileManager
             Else
                 SkippedCounts(entType) = 1
             End If
+            If SkippedLog.Count < 20 Then
+                SkippedLog.Add($"{entType} (Layer={ent.Layer}): {ex.Message}")
+            End If
             Return Nothing
         End Try
 
