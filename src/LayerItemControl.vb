@@ -11,6 +11,7 @@ Public Class LayerItemControl
 
     Private _layer As Layer
     Private _layerManager As LayerManager
+    Private _nameFont As Font
 
     ''' <summary>
     ''' Katman
@@ -173,6 +174,8 @@ Public Class LayerItemControl
             Me.BackColor = Color.White
             lblName.Font = New Font(lblName.Font, FontStyle.Regular)
         End If
+        If _nameFont IsNot Nothing AndAlso _nameFont IsNot lblName.Font Then _nameFont.Dispose()
+        _nameFont = lblName.Font
 
         picEye.Invalidate()
         picLock.Invalidate()
