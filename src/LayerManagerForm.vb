@@ -2,6 +2,7 @@ Public Class LayerManagerForm
     Private ReadOnly layerManager As LayerManager
     Private ReadOnly mainForm As Form1
     Private isUpdating As Boolean = False
+    Private ReadOnly aktifSatirFont As New Font("Segoe UI", 9, FontStyle.Bold)
 
     Public Sub New(layerMgr As LayerManager, parent As Form1)
         InitializeComponent()
@@ -43,7 +44,7 @@ Public Class LayerManagerForm
 
             ' Aktif katmanı kalın göster
             If isActive Then
-                row.DefaultCellStyle.Font = New Font("Segoe UI", 9, FontStyle.Bold)
+                row.DefaultCellStyle.Font = aktifSatirFont
             End If
 
             ' Layer referansını sakla
@@ -323,6 +324,10 @@ Public Class LayerManagerForm
 
     Private Sub DgvLayers_SelectionChanged(sender As Object, e As EventArgs) Handles dgvLayers.SelectionChanged
         UpdateStatusLabel()
+    End Sub
+
+    Private Sub LayerManagerForm_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+        aktifSatirFont.Dispose()
     End Sub
 
 End Class
