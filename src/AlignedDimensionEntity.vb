@@ -433,6 +433,7 @@ Public Class AlignedDimensionEntity
         clonedDimension.Color = Color
         clonedDimension.LineType = LineType
         clonedDimension.LineWeight = LineWeight
+        clonedDimension.LineWeightIsByLayer = LineWeightIsByLayer
         clonedDimension.IsVisible = IsVisible
         clonedDimension.IsSelected = IsSelected
         clonedDimension.DimensionLineOffset = DimensionLineOffset

@@ -278,10 +278,10 @@ Public Class LinearDimensionEntity
             If dimStyle.TextVerticalAlignment = "Bottom" Then sideWeight = -1.0F
             If dimStyle.TextVerticalAlignment = "Center" Then sideWeight = 0.0F
             Dim horizWeight As Single = 0.0F
-            ' Here Left/Right shift by half the measured text width, while Draw shifts by
-            ' gapHalf.
-            If dimStyle.TextHorizontalAlignment = "Left" Then horizWeight = textSize.Width * 0.5F
-            If dimStyle.TextHorizontalAlignment = "Right" Then horizWeight = -textSize.Width * 0.5F
+            ' Left/Right shift by the same capped gapHalf as Draw.
+            Dim gapHalf As Single = Math.Min((textSize.Width * Math.Abs(ux) + textSize.Height * Math.Abs(uy)) * 0.5F + screenTextGap, slenPx * 0.45F)
+            If dimStyle.TextHorizontalAlignment = "Left" Then horizWeight = gapHalf
+            If dimStyle.TextHorizontalAlignment = "Right" Then horizWeight = -gapHalf
 
             ' Perpendicular offset = half the text height plus the text gap.
             Dim effectiveHalfH As Single = textSize.Height * 0.5F + screenTextGap
@@ -549,6 +549,7 @@ Public Class LinearDimensionEntity
             .Color = Color,
             .LineType = LineType,
             .LineWeight = LineWeight,
+            .LineWeightIsByLayer = LineWeightIsByLayer,
             .DimensionLineOffset = DimensionLineOffset,
             .TextOverride = TextOverride,
             .TextHeight = TextHeight,

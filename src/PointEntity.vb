@@ -96,6 +96,7 @@ Public Class PointEntity
             .Color = Me.Color,
             .LineType = Me.LineType,
             .LineWeight = Me.LineWeight,
+            .LineWeightIsByLayer = Me.LineWeightIsByLayer,
             .IsSelected = Me.IsSelected
         }
         cloned.InvalidateBoundsCache() ' Ensure bounds are recalculated for the clone
