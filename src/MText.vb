@@ -86,7 +86,8 @@ Public Class MTextEntity
                     ' uses. Otherwise the two would disagree on the layout.
                     If wrapWidth > 4.0F Then
                         Dim wrapSize As SizeF = measureG.MeasureString(TextString, font, CInt(Math.Ceiling(wrapWidth)), sf)
-                        wrapSize.Height *= Me.LineSpacingFactor
+                        ' Wrapped text is drawn by DrawString at the font's own line spacing, so the
+                        ' height is kept as measured.
                         ' The width is never less than the column width, so alignment uses the
                         ' full column even for short text.
                         Return New SizeF(Math.Max(wrapSize.Width, wrapWidth), wrapSize.Height)
@@ -307,8 +308,9 @@ Public Class MTextEntity
         End Select
 
         ' World Y grows upward here, because later lines step down by subtracting lineHeight. Top
-        ' alignments keep Position.Y as the first anchor. With totalHeight 9, Middle starts at
-        ' Position.Y + 4.5 and Bottom at Position.Y + 9, then steps down 3 per line.
+        ' alignments keep Position.Y as the top edge of the block. With totalHeight 9, the top edge
+        ' is Position.Y + 4.5 for Middle and Position.Y + 9 for Bottom. The first line's bottom
+        ' anchor sits one line below the top edge, then steps down 3 per line.
         Dim baseY As Single = Me.Position.Y
         Select Case Me.Alignment
             Case TextEntity.TextAlignment.MiddleLeft, TextEntity.TextAlignment.MiddleCenter, TextEntity.TextAlignment.MiddleRight
@@ -319,7 +321,7 @@ Public Class MTextEntity
                 Exit Select
         End Select
 
-        Dim yAnchor As Single = baseY
+        Dim yAnchor As Single = baseY - lineHeight
         result.Capacity = lines.Length
         For i As Integer = 0 To lines.Length - 1
             ' Only Y changes between lines. Rotation is copied to each line but is not applied to
