@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Windows.Forms.DataVisualization.Charting
 
@@ -260,7 +261,7 @@ Public Class MemoryMonitorForm
                 sw.WriteLine("Timestamp,Managed_MB,WorkingSet_MB,Private_MB,Entities,Undo,Redo,Handles,GC0,GC1,GC2")
                 For Each s In _samples
                     sw.WriteLine($"{s.Timestamp:yyyy-MM-dd HH:mm:ss.fff}," &
-                                 $"{s.TotalMB:F2},{s.WorkingSetMB:F2},{s.PrivateMB:F2}," &
+                                 $"{s.TotalMB.ToString("F2", CultureInfo.InvariantCulture)},{s.WorkingSetMB.ToString("F2", CultureInfo.InvariantCulture)},{s.PrivateMB.ToString("F2", CultureInfo.InvariantCulture)}," &
                                  $"{s.EntityCount},{s.UndoCount},{s.RedoCount},{s.HandleCount}," &
                                  $"{s.Gen0},{s.Gen1},{s.Gen2}")
                 Next
