@@ -49,7 +49,7 @@ Public Class MultilineSettingsForm
 
         ' Offset Distance validasyonu
         Dim offsetValue As Single
-        If Not Single.TryParse(txtOffset.Text.Replace(","c, "."c), offsetValue) Then
+        If Not Single.TryParse(txtOffset.Text.Replace(","c, "."c), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, offsetValue) Then
             MessageBox.Show("Çizgiler arası geçerli bir sayı olmalıdır!", "Hata",
                            MessageBoxButtons.OK, MessageBoxIcon.Error)
             txtOffset.Focus()
