@@ -45,7 +45,7 @@ Partial Class MultilineTextForm
         Me.txtContent.Multiline = True
         Me.txtContent.Name = "txtContent"
         Me.txtContent.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
-        Me.txtContent.Size = New System.Drawing.Size(633, 211)
+        Me.txtContent.Size = New System.Drawing.Size(692, 211)
         Me.txtContent.TabIndex = 0
         '
         'PanelBottom
@@ -61,7 +61,7 @@ Partial Class MultilineTextForm
         Me.PanelBottom.Dock = System.Windows.Forms.DockStyle.Bottom
         Me.PanelBottom.Location = New System.Drawing.Point(0, 211)
         Me.PanelBottom.Name = "PanelBottom"
-        Me.PanelBottom.Size = New System.Drawing.Size(633, 50)
+        Me.PanelBottom.Size = New System.Drawing.Size(692, 50)
         Me.PanelBottom.TabIndex = 1
         '
         'lblFont
@@ -146,7 +146,7 @@ Partial Class MultilineTextForm
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(7.0!, 15.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(633, 261)
+        Me.ClientSize = New System.Drawing.Size(692, 261)
         Me.Controls.Add(Me.txtContent)
         Me.Controls.Add(Me.PanelBottom)
         Me.MaximizeBox = False
