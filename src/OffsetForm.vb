@@ -114,7 +114,7 @@ Public Class OffsetForm
         End If
 
         ' Only allow one decimal point
-        If e.KeyChar = "."c AndAlso txtDistance.Text.Contains(".") Then
+        If e.KeyChar = "."c AndAlso txtDistance.Text.Remove(txtDistance.SelectionStart, txtDistance.SelectionLength).Contains(".") Then
             e.Handled = True
         End If
     End Sub
