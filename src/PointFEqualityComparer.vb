@@ -14,7 +14,8 @@ Public Class PointFEqualityComparer
     End Function
 
     Public Overloads Function GetHashCode(obj As PointF) As Integer Implements IEqualityComparer(Of PointF).GetHashCode
-        ' Combining hash codes of X and Y
-        Return obj.X.GetHashCode() Xor obj.Y.GetHashCode()
+        ' Tolerance-based equality cannot be mapped to distinct buckets consistently,
+        ' so all points share one hash code and Equals decides
+        Return 0
     End Function
 End Class
