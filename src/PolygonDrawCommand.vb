@@ -163,7 +163,7 @@ Public Class PolygonDrawCommand
                     targetSides = ClampSides(If(Me.Sides >= 3, Me.Sides, 6))
                 ElseIf validNum Then
                     ' Math.Round rounds halves to even: 4.6 gives 5, and 4.5 gives 4.
-                    targetSides = CInt(Math.Round(valNum))
+                    targetSides = CInt(Math.Round(Math.Max(-1.0F, Math.Min(valNum, 1025.0F))))
                 Else
                     Return New ActionResult With {
                         .Handled = True,
