@@ -18,9 +18,39 @@ Public Class PolygonEntity
     ''' </summary>
     Private Shared ReadOnly _highlightDashPattern As Single() = {4.0F, 3.0F}
     Public Property IsPreview As Boolean = False
+    Private _centerPoint As PointF
+    Private _rotationAngle As Single = 0.0F
+    Private _isInscribed As Boolean = True
+
     Public Property CenterPoint As PointF
-    Public Property RotationAngle As Single = 0.0F
-    Public Property IsInscribed As Boolean = True
+        Get
+            Return _centerPoint
+        End Get
+        Set(value As PointF)
+            _centerPoint = value
+            InvalidateBoundsCache()
+        End Set
+    End Property
+
+    Public Property RotationAngle As Single
+        Get
+            Return _rotationAngle
+        End Get
+        Set(value As Single)
+            _rotationAngle = value
+            InvalidateBoundsCache()
+        End Set
+    End Property
+
+    Public Property IsInscribed As Boolean
+        Get
+            Return _isInscribed
+        End Get
+        Set(value As Boolean)
+            _isInscribed = value
+            InvalidateBoundsCache()
+        End Set
+    End Property
 
     Public Property Sides As Integer
         Get
