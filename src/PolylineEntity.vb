@@ -235,7 +235,7 @@ Public Class PolylineEntity
 
     Public Overrides Function Clone() As Entity
         ' The False passed here does not carry through, because IsClosed is copied afterwards.
-        Dim cloned As New PolylineEntity(New List(Of PointF)(Me.Points), False)
+        Dim cloned As New PolylineEntity(New List(Of PointF)(If(Me.Points, New List(Of PointF))), False)
         cloned.Layer = Me.Layer
         cloned.Color = Me.Color
         cloned.LineType = Me.LineType
