@@ -514,7 +514,7 @@ Public Class PrintSettingsForm
             ' Önce seçili kağıt boyutunu ve yönü PrintDocument'e uygula
             Dim selectedPaper = GetSelectedPaper()
             Dim yatay = rdoLandscape.Checked
-            doc.DefaultPageSettings.PaperSize = New System.Drawing.Printing.PaperSize(selectedPaper.PaperName, If(yatay, selectedPaper.Height, selectedPaper.Width), If(yatay, selectedPaper.Width, selectedPaper.Height))
+            doc.DefaultPageSettings.PaperSize = New System.Drawing.Printing.PaperSize(selectedPaper.PaperName, selectedPaper.Width, selectedPaper.Height)
             doc.DefaultPageSettings.Landscape = yatay
 
             Using psd As New PageSetupDialog()
@@ -617,12 +617,30 @@ Public Class PrintSettingsForm
     '  ÖNİZLEME ÇİZİMİ
     ' ══════════════════════════════════════════════════════════
     Private Sub UpdatePreview()
+        SyncPrintStyleFromControls()
         If previewPanel IsNot Nothing AndAlso Not previewPanel.IsDisposed Then
             ' Refresh paints at once rather than waiting for a later paint message.
             previewPanel.Invalidate()
             previewPanel.Refresh()
         End If
         UpdateInfoLabel()
+    End Sub
+
+    Private Sub SyncPrintStyleFromControls()
+        If rdoWeightByColor.Checked Then
+            LineWeightSource = "color"
+        ElseIf rdoWeightMonochrome.Checked Then
+            LineWeightSource = "mono"
+        Else
+            LineWeightSource = "layer"
+        End If
+        If rdoMonoMode.Checked Then
+            ColorMode = "mono"
+        ElseIf rdoGrayscaleMode.Checked Then
+            ColorMode = "grayscale"
+        Else
+            ColorMode = "color"
+        End If
     End Sub
 
     Private Sub UpdateInfoLabel()
@@ -726,7 +744,9 @@ Public Class PrintSettingsForm
             If rdoWindow.Checked AndAlso SelectedWindowArea.IsEmpty Then msg = "Önce 'Alan Seç...' ile bir pencere çizin"
             Using brText As New SolidBrush(Color.Gray)
                 Dim sf As New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
-                g.DrawString(msg, New Font("Segoe UI", 12), brText, New RectangleF(pageX, pageY, pageW, pageH), sf)
+                Using msgFont As New Font("Segoe UI", 12)
+                    g.DrawString(msg, msgFont, brText, New RectangleF(pageX, pageY, pageW, pageH), sf)
+                End Using
             End Using
             Return
         End If
@@ -806,7 +826,7 @@ Public Class PrintSettingsForm
             Case Else : areaInfo &= " • KATMAN"
         End Select
         Using lblBr As New SolidBrush(Color.FromArgb(220, Color.WhiteSmoke))
-            Dim lblFont As New Font("Segoe UI", 8, FontStyle.Bold)
+            Using lblFont As New Font("Segoe UI", 8, FontStyle.Bold)
             Dim sz = g.MeasureString(areaInfo, lblFont)
             Dim lblRect As New RectangleF(pageX + 4, pageY + 4, sz.Width + 8, sz.Height + 4)
             g.FillRectangle(lblBr, lblRect)
@@ -814,6 +834,7 @@ Public Class PrintSettingsForm
                 g.DrawRectangle(lblPn, lblRect.X, lblRect.Y, lblRect.Width, lblRect.Height)
             End Using
             g.DrawString(areaInfo, lblFont, Brushes.Black, lblRect.X + 4, lblRect.Y + 2)
+            End Using
         End Using
     End Sub
 
@@ -871,7 +892,9 @@ Public Class PrintSettingsForm
                 Dim pos = map(t.Position)
                 Using textBrush As New SolidBrush(col)
                     ' Text uses a fixed 6 pt font, independent of the content scale.
-                    g.DrawString(t.TextString, New Font("Arial", 6), textBrush, pos)
+                    Using textFont As New Font("Arial", 6)
+                        g.DrawString(t.TextString, textFont, textBrush, pos)
+                    End Using
                 End Using
 
             ElseIf TypeOf ent Is HatchEntity Then
@@ -1015,7 +1038,7 @@ Public Class PrintSettingsForm
     ' ══════════════════════════════════════════════════════════
     Private Sub btnPreview_Click(sender As Object, e As EventArgs) Handles btnPreview.Click
         ' ApplySettingsToProperties must run before ShowFullPreview, because rendering reads
-        ' ColorMode and LineWeightSource and only that method updates them.
+        ' ColorMode and LineWeightSource and that method brings them up to date.
         UpdatePreview()
         ApplySettingsToProperties()
         ShowFullPreview()
@@ -1046,7 +1069,7 @@ Public Class PrintSettingsForm
 
                 Dim ps = GetSelectedPaper()
                 Dim isLandscape = rdoLandscape.Checked
-                Dim paper As New System.Drawing.Printing.PaperSize(ps.PaperName, If(isLandscape, ps.Height, ps.Width), If(isLandscape, ps.Width, ps.Height))
+                Dim paper As New System.Drawing.Printing.PaperSize(ps.PaperName, ps.Width, ps.Height)
                 doc.DefaultPageSettings.PaperSize = paper
                 doc.DefaultPageSettings.Landscape = isLandscape
                 doc.DefaultPageSettings.Margins = New Printing.Margins(20, 20, 20, 20)
@@ -1242,8 +1265,8 @@ Public Class PrintSettingsForm
     ''' </summary>
     Public Sub PreselectPrintStyle(weightSource As String, colorMode As String)
         ' Neither argument may be Nothing, since ToLower is called on both. Unknown values select
-        ' layer weights and colour mode. Only the radio buttons change here; the properties follow
-        ' at the next ApplySettingsToProperties.
+        ' layer weights and colour mode. The radio buttons change here; the properties follow
+        ' through UpdatePreview below.
         If rdoWeightByColor IsNot Nothing Then
             Select Case weightSource.ToLower()
                 Case "color" : rdoWeightByColor.Checked = True
