@@ -269,6 +269,20 @@ Public Class PurgeManager
             End If
         Next
 
+        ' Blok tanımları içindeki iç içe blok referanslarını da ekle
+        For Each kvp In BlockManager.Blocks
+            If kvp.Value Is Nothing OrElse kvp.Value.Entities Is Nothing Then Continue For
+            For Each bEnt As Entity In kvp.Value.Entities
+                If TypeOf bEnt Is BlockReference Then
+                    Dim nbr As BlockReference = CType(bEnt, BlockReference)
+                    If Not String.IsNullOrEmpty(nbr.BlockName) Then usedBlockNames.Add(nbr.BlockName)
+                ElseIf TypeOf bEnt Is BlockEntity Then
+                    Dim nbe As BlockEntity = CType(bEnt, BlockEntity)
+                    If Not String.IsNullOrEmpty(nbe.BlockName) Then usedBlockNames.Add(nbe.BlockName)
+                End If
+            Next
+        Next
+
         ' Temizlenecek blokları belirle
         Dim toRemove As New List(Of String)
         For Each blockName In BlockManager.Blocks.Keys.ToList()

@@ -143,6 +143,15 @@ Public Module PurgeManager
             End If
         Next
 
+        ' Blok tanımları içindeki iç içe blok referanslarını da ekle
+        For Each kvp In BlockManager.Blocks
+            If kvp.Value Is Nothing OrElse kvp.Value.Entities Is Nothing Then Continue For
+            For Each bEnt As Entity In kvp.Value.Entities
+                Dim nbr = TryCast(bEnt, BlockReference)
+                If nbr IsNot Nothing AndAlso Not String.IsNullOrEmpty(nbr.BlockName) Then [set].Add(nbr.BlockName)
+            Next
+        Next
+
         Return [set]
     End Function
 
