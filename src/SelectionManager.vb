@@ -330,7 +330,7 @@ Public Class SelectionManager
                 Dim numericValue As Single
                 ' The invariant culture is tried first so "0.25" parses everywhere. The current
                 ' culture is the fallback.
-                If Single.TryParse(value, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, numericValue) OrElse Single.TryParse(value, numericValue) Then
+                If Single.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, numericValue) OrElse Single.TryParse(value, numericValue) Then
                     ' The tolerance absorbs Single rounding. A value of 0.25 matches 0.2505 but
                     ' not 0.252.
                     Return Math.Abs(ent.LineWeight - numericValue) < 0.001F
