@@ -580,15 +580,14 @@ Private Function IsCircleInRect(c As CircleEntity, rect As RectangleF, isWindow 
 End Function
 
 ''' <summary>
-''' Checks if a segment's endpoints lie on opposite sides of the circle boundary.
+''' Checks if a segment crosses or touches the circle boundary.
 ''' </summary>
 Private Shared Function SegmentIntersectsCircleBoundary(p1 As PointF, p2 As PointF, center As PointF, radius As Single) As Boolean
-    ' Only the endpoints are compared with the radius, so an edge with both ends outside the
-    ' circle that cuts through it as a chord returns False. The sampling loop in
-    ' IsCircleInRect covers that case.
+    ' An edge with both ends outside the circle still crosses it when it passes within the
+    ' radius of the centre, cutting through it as a chord.
     Dim d1 = Dist(p1, center) - radius
     Dim d2 = Dist(p2, center) - radius
-    If d1 > 0 AndAlso d2 > 0 Then Return False
+    If d1 > 0 AndAlso d2 > 0 Then Return DistanceToSegment(center, p1, p2) <= radius
     If d1 < 0 AndAlso d2 < 0 Then Return False
     ' A corner lying on the circle within 0.0001 counts as touching.
     If Math.Abs(d1) < 0.0001F OrElse Math.Abs(d2) < 0.0001F Then Return True
