@@ -264,6 +264,7 @@ Public Class TextEntity
     ''' ÇÖZÜM 2: Flyweight pattern - tek graphics instance
     ''' </summary>
     Private Shared _measureGraphics As Graphics = Nothing
+    Private Shared _measureBitmap As Bitmap = Nothing
     Private Shared ReadOnly _measureLock As New Object()
 
     ''' <summary>
@@ -293,8 +294,9 @@ Public Class TextEntity
                 Try
                     ' The bitmap only backs the Graphics used for measurement; its pixels are
                     ' never read.
-                    Dim bmp As New Bitmap(1, 1)
-                    _measureGraphics = Graphics.FromImage(bmp)
+                    If _measureBitmap IsNot Nothing Then _measureBitmap.Dispose()
+                    _measureBitmap = New Bitmap(1, 1)
+                    _measureGraphics = Graphics.FromImage(_measureBitmap)
                     _measureGraphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
                 Catch
                     _measureGraphics = Nothing
@@ -814,6 +816,10 @@ Public Class TextEntity
                 Catch
                 End Try
                 _measureGraphics = Nothing
+            End If
+            If _measureBitmap IsNot Nothing Then
+                _measureBitmap.Dispose()
+                _measureBitmap = Nothing
             End If
         End SyncLock
 
