@@ -105,7 +105,7 @@ Public Class TextStyleManagerForm
                 ' are dropped.
                 If String.IsNullOrWhiteSpace(styleName) Then Return
 
-                If TextStyleManager.Instance.GetStyleByName(styleName) IsNot Nothing Then
+                If TextStyleManager.Instance.GetStyleByName(styleName.Trim()) IsNot Nothing Then
                     MessageBox.Show("Bu isimde bir stil zaten var.", "Hata",
                                     MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return
