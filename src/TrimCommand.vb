@@ -10,8 +10,8 @@ Public Class TrimCommand
     End Sub
 
     ''' <summary>
-    ''' The boundary list is built once when the command starts. Pieces created by later trims are
-    ''' not added to it, so they do not act as cutters until Start runs again.
+    ''' The boundary list is built once when the command starts. Trimmed entities leave it and the
+    ''' pieces that replace them join it, so only geometry that still exists acts as a cutter.
     ''' </summary>
     Public Sub Start()
         _boundaries.Clear()
@@ -80,16 +80,14 @@ Public Class TrimCommand
         Dim nearest As Entity = Nothing
         Dim minDist As Single = Single.MaxValue
         For Each e As Entity In validTypes
-            ' Elips için sınırına olan mesafe, diğerleri için sınır kutusu merkezine olan mesafe
+            ' Her nesne için kendi sınırına olan mesafe
             Dim dist As Single
             If TypeOf e Is EllipseEntity Then
                 dist = DistanceToEllipseBoundary(CType(e, EllipseEntity), trimPoint)
             Else
-                Dim bb = e.GetCachedBoundingBox()
-                ' Shapes other than ellipses are ranked by the distance from the click to their
-                ' bounding-box centre, not to the shape itself. An ellipse is ranked by the
-                ' distance to its outline.
-                dist = _host.CalculateDistance(trimPoint, New PointF(bb.X + bb.Width / 2, bb.Y + bb.Height / 2))
+                ' Shapes other than ellipses are ranked by the distance from the click to their own
+                ' outline. An ellipse is ranked by the distance to its outline too.
+                dist = DistanceToEntityOutline(e, trimPoint)
             End If
             If dist < minDist Then
                 minDist = dist
@@ -103,6 +101,7 @@ Public Class TrimCommand
 
         ' Nesnenin tipine göre kesme işlemini yap
         Dim trimmed As Boolean = False
+        Dim countBefore As Integer = _host.Entities.Count
 
         ' Select Case True runs the first Case whose TypeOf test is true.
         Select Case True
@@ -125,6 +124,10 @@ Public Class TrimCommand
         ' SaveState, cache invalidation and repaint happen only after a change. A failed trim
         ' leaves state and status as they were.
         If trimmed Then
+            _boundaries.Remove(nearest)
+            For k As Integer = countBefore - 1 To _host.Entities.Count - 1
+                _boundaries.Add(_host.Entities(k))
+            Next
             ' Geometri değişti, önbellekleri dirty yap
             _host.SaveState()
             _host.MarkSpatialGridDirty()
@@ -177,6 +180,41 @@ Public Class TrimCommand
         Return CType(Math.Sqrt(minDistSq), Single)
     End Function
 
+    ' Tıklanan noktanın nesnenin kendi çizgisine olan mesafesi (elips hariç)
+    Private Function DistanceToEntityOutline(e As Entity, pt As PointF) As Single
+        Dim segs As List(Of LineEntity)
+        If TypeOf e Is LineEntity Then
+            Dim l = CType(e, LineEntity)
+            Return CSng(_host.DistanceToSegment(pt, l.StartPoint, l.EndPoint))
+        ElseIf TypeOf e Is CircleEntity Then
+            Dim c = CType(e, CircleEntity)
+            Return CSng(Math.Abs(CSng(_host.CalculateDistance(pt, c.CenterPoint)) - c.Radius))
+        ElseIf TypeOf e Is ArcEntity Then
+            Dim ar = CType(e, ArcEntity)
+            If IsAngleOnArc(_host.CalculateAngle(ar.CenterPoint, pt), ar.StartAngle, ar.EndAngle) Then
+                Return CSng(Math.Abs(CSng(_host.CalculateDistance(pt, ar.CenterPoint)) - ar.Radius))
+            End If
+            Dim sr = ar.StartAngle * Math.PI / 180.0
+            Dim er = ar.EndAngle * Math.PI / 180.0
+            Dim sp As New PointF(ar.CenterPoint.X + ar.Radius * CSng(Math.Cos(sr)), ar.CenterPoint.Y + ar.Radius * CSng(Math.Sin(sr)))
+            Dim ep As New PointF(ar.CenterPoint.X + ar.Radius * CSng(Math.Cos(er)), ar.CenterPoint.Y + ar.Radius * CSng(Math.Sin(er)))
+            Return Math.Min(CSng(_host.CalculateDistance(pt, sp)), CSng(_host.CalculateDistance(pt, ep)))
+        ElseIf TypeOf e Is RectangleEntity Then
+            segs = RectangleToLines(CType(e, RectangleEntity))
+        ElseIf TypeOf e Is PolygonEntity Then
+            segs = PolygonToLines(CType(e, PolygonEntity))
+        ElseIf TypeOf e Is PolylineEntity Then
+            segs = PolylineToLines(CType(e, PolylineEntity))
+        Else
+            Return Single.MaxValue
+        End If
+        Dim best As Single = Single.MaxValue
+        For Each s In segs
+            best = Math.Min(best, CSng(_host.DistanceToSegment(pt, s.StartPoint, s.EndPoint)))
+        Next
+        Return best
+    End Function
+
     ''' <summary>İki doğru parçasının kesişim noktasını bulur.</summary>
     Private Function GetLineLineIntersection(p1 As PointF, p2 As PointF,
                                              p3 As PointF, p4 As PointF) As PointF?
@@ -190,7 +228,7 @@ Public Class TrimCommand
         Dim ub = ((p3.X - p1.X) * (p2.Y - p1.Y) - (p3.Y - p1.Y) * (p2.X - p1.X)) / denom
 
         ' Yalnızca her iki doğru parçasının da iç tarafında olan kesişimleri al
-        If ua >= 0 AndAlso ua <= 1 AndAlso ub >= 0 AndAlso ub <= 1 Then
+        If ua >= -0.0001F AndAlso ua <= 1.0001F AndAlso ub >= -0.0001F AndAlso ub <= 1.0001F Then
             Return New PointF(p1.X + ua * (p2.X - p1.X), p1.Y + ua * (p2.Y - p1.Y))
         End If
 
@@ -1052,7 +1090,7 @@ Public Class TrimCommand
         arcIntersections.Add(arcEndAngle)
 
         ' Duplicates ve sırala
-        arcIntersections = arcIntersections.Distinct().OrderBy(Function(x) x).ToList()
+        arcIntersections = arcIntersections.Distinct().OrderBy(Function(x) ((x - arcStartAngle) Mod 360.0F + 360.0F) Mod 360.0F).ToList()
 
         ' Eğer yeterli kesişim noktası yoksa trimleme yapma
         If arcIntersections.Count < 2 Then Return False
@@ -1068,6 +1106,7 @@ Public Class TrimCommand
         For i As Integer = 0 To arcIntersections.Count - 2
             Dim ang1 = arcIntersections(i)
             Dim ang2 = arcIntersections(i + 1)
+            If ang2 < ang1 Then ang2 += 360.0F
 
             ' Tıklanan açısını kontrol et (wrap-around da dikkate alarak)
             Dim testAngle = clickAngle
@@ -1140,14 +1179,15 @@ Public Class TrimCommand
 
         ' Yinelenen kesişimleri kaldır
         edgeIntersections = DeduplicatePoints(edgeIntersections, 0.001F)
+        If edgeIntersections.Count = 0 Then Return False
 
         ' Orijinal dikdörtgeni kaldır
         _host.Entities.Remove(rect)
 
         ' Her kenarı işle
         For i As Integer = 0 To 3
-            ' When the clicked edge has no crossings, it falls to the Else branch. The rectangle
-            ' is still replaced by four separate lines and True is returned.
+            ' The clicked edge always has crossings here, so only the other edges reach the Else
+            ' branch.
             If i = clickedEdgeIdx AndAlso edgeIntersections.Count > 0 Then
                 ' Tıklanan kenar: kesişimlerle böl
                 Dim edgePts As New List(Of PointF) From {rectLines(i).StartPoint}
@@ -1177,7 +1217,7 @@ Public Class TrimCommand
                     End If
                 Next
             Else
-                ' Diğer kenarlar (ve kesişimsiz tıklanan kenar) aynen kalsın
+                ' Diğer kenarlar aynen kalsın
                 _host.Entities.Add(New LineEntity(rectLines(i).StartPoint, rectLines(i).EndPoint) With {
                     .Layer = rect.Layer, .Color = rect.Color,
                     .LineType = rect.LineType, .LineWeight = rect.LineWeight
@@ -1226,7 +1266,7 @@ Public Class TrimCommand
         Next
 
         edgeIntersections = DeduplicatePoints(edgeIntersections, 0.001F)
-        ' Unlike the rectangle, a polygon with no crossing on the clicked edge is left unchanged.
+        ' As with the rectangle, a polygon with no crossing on the clicked edge is left unchanged.
         ' The check comes before any removal.
         If edgeIntersections.Count = 0 Then Return False
 
