@@ -115,13 +115,13 @@ Partial Public Class Form1
 
         ' Başlangıç ve bitiş noktası ~ camgöbeği dolgu
         Using b As New SolidBrush(Color.Cyan)
-            g.FillRectangle(b, StartScreen.X - 3.5F, StartScreen.Y - 3.5F, 7, 7)
-            g.FillRectangle(b, EndScreen.X - 3.5F, EndScreen.Y - 3.5F, 7, 7)
+            g.FillRectangle(b, StartScreen.X - GRIP_SIZE / 2, StartScreen.Y - GRIP_SIZE / 2, GRIP_SIZE, GRIP_SIZE)
+            g.FillRectangle(b, EndScreen.X - GRIP_SIZE / 2, EndScreen.Y - GRIP_SIZE / 2, GRIP_SIZE, GRIP_SIZE)
         End Using
         ' mavi cerceve
         Using p As New Pen(Color.Blue, 1)
-            g.DrawRectangle(p, StartScreen.X - 3.5F, StartScreen.Y - 3.5F, 7, 7)
-            g.DrawRectangle(p, EndScreen.X - 3.5F, EndScreen.Y - 3.5F, 7, 7)
+            g.DrawRectangle(p, StartScreen.X - GRIP_SIZE / 2, StartScreen.Y - GRIP_SIZE / 2, GRIP_SIZE, GRIP_SIZE)
+            g.DrawRectangle(p, EndScreen.X - GRIP_SIZE / 2, EndScreen.Y - GRIP_SIZE / 2, GRIP_SIZE, GRIP_SIZE)
         End Using
 
     End Sub
@@ -154,12 +154,12 @@ Partial Public Class Form1
         Dim s As PointF = WorldToScreen(worldPoint)
 
         ' Basit piksel toleransı (ör: 8 px)
-        If CalculateDistance(s, sScreen) <= 8 Then
+        If CalculateDistance(s, sScreen) <= GRIP_HIT_TOLERANCE Then
             outEntity = line
             outGripIndex = 0
             Return True
         End If
-        If CalculateDistance(s, eScreen) <= 8 Then
+        If CalculateDistance(s, eScreen) <= GRIP_HIT_TOLERANCE Then
             outEntity = line
             outGripIndex = 1
             Return True
@@ -175,7 +175,7 @@ Partial Public Class Form1
     ''' none, or none with a finite box.
     ''' </summary>
     Private Sub RebuildSpatialGrid()
-        Dim customCellSize As Single = 5.0F
+        Dim customCellSize As Single = SPATIAL_CELL_SIZE
         If Entities IsNot Nothing AndAlso Entities.Count > 0 Then
             Dim minX As Single = Single.MaxValue
             Dim minY As Single = Single.MaxValue
@@ -251,7 +251,7 @@ Partial Public Class Form1
     Private Sub RepeatLastCommand()
         ' A repeat within 300 ms of the previous repeat is ignored, which absorbs a double
         ' keypress.
-        If (DateTime.Now - lastCommandTime).TotalMilliseconds < 300 Then Return
+        If (DateTime.Now - lastCommandTime).TotalMilliseconds < COMMAND_REPEAT_TIMEOUT_MS Then Return
         If String.IsNullOrEmpty(lastCommand) Then
             KomutAdiToolStripStatusLabel1.Text = "↻ Tekrarlanacak komut yok"
             Return

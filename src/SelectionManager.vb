@@ -82,8 +82,8 @@ Public Class SelectionManager
             _previousSelections.Clear()
             ' Pushing indices 4 down to 0 rebuilds the stack with the newest on top and drops the
             ' oldest. The count is at most 6 here because each call pushes once, so exactly one
-            ' entry is lost. The 4 must stay equal to MAX_PREVIOUS_SELECTIONS - 1.
-            For i = 4 To 0 Step -1
+            ' entry is lost.
+            For i = MAX_PREVIOUS_SELECTIONS - 1 To 0 Step -1
                 _previousSelections.Push(tempList(i))
             Next
         End If
