@@ -491,8 +491,8 @@ Public Class AngularDimensionEntity
         Dim arrowPx As Single = arrowSizeM * currentZoom
 
         ' Sanity limit sizes so overly small dimensions stay readable on screen
-        Dim noZoomTextH = Math.Max(11.0F, dimTextH)
-        Dim noZoomArrowH = Math.Max(8.0F, arrowPx)
+        Dim textHeightPx = Math.Max(11.0F, dimTextH)
+        Dim arrowHeightPx = Math.Max(8.0F, arrowPx)
         Dim textGap = (If(dimStyle IsNot Nothing, dimStyle.TextGapM, 0.0008F)) * currentZoom
 
         ' Extension line gap and extension come from the dimension style in world units,
@@ -589,9 +589,9 @@ Public Class AngularDimensionEntity
         ' The DimensionStyle decides alignment/padding around the default center.
 
         Dim dimText = GetFormattedAngleText(dimStyle)
-        Dim textFont = GdiResourceCache.GetFont(fontFam, noZoomTextH, textFontStyle)
+        Dim textFont = GdiResourceCache.GetFont(fontFam, textHeightPx, textFontStyle)
         ' Without a font, the size is estimated as 0.6 heights per character by 1.2 heights.
-        Dim tSize = If(textFont IsNot Nothing, g.MeasureString(dimText, textFont), New SizeF(dimText.Length * noZoomTextH * 0.6F, noZoomTextH * 1.2F))
+        Dim tSize = If(textFont IsNot Nothing, g.MeasureString(dimText, textFont), New SizeF(dimText.Length * textHeightPx * 0.6F, textHeightPx * 1.2F))
 
         ' Arc tangent directions (WCS) at the start and end of the arc
         Dim radTDimX As Single = CSng(-Math.Sin(startRad))
@@ -627,11 +627,11 @@ Public Class AngularDimensionEntity
 
         ' 5. TICKS
         ' Draw ticks at both ends of the arc
-        DrawIntegralTick(g, col, basePenWidth, arc1StartPix, dx1, dy1, noZoomArrowH)
-        DrawIntegralTick(g, col, basePenWidth, arc2EndPix, dx2, dy2, noZoomArrowH)
+        DrawIntegralTick(g, col, basePenWidth, arc1StartPix, dx1, dy1, arrowHeightPx)
+        DrawIntegralTick(g, col, basePenWidth, arc2EndPix, dx2, dy2, arrowHeightPx)
 
         ' 6. TEXT INSCRIPTION Drawing (rotated transformation keeps glyphs upright)
-        If noZoomTextH < 3.0F OrElse textFont Is Nothing Then Return
+        If textHeightPx < 3.0F OrElse textFont Is Nothing Then Return
 
         ' Text outside the arc, on the bisector direction, rotated
         ' along the arc tangent to follow the arc curvature.
@@ -656,7 +656,7 @@ Public Class AngularDimensionEntity
         If TextPositionOverride.HasValue Then
             textScreenPos = WorldToScreen(TextPositionOverride.Value)
         Else
-            textScreenPos = GetStyledTextCenterScreen(midArcScreen, dimStyle, tSize, noZoomTextH, textGap, textRotDegBase)
+            textScreenPos = GetStyledTextCenterScreen(midArcScreen, dimStyle, tSize, textHeightPx, textGap, textRotDegBase)
         End If
 
         ' Render with translated and rotated graphics state
@@ -892,8 +892,8 @@ Public Class AngularDimensionEntity
         Dim dimStyle = ResolveDimensionStyle(ts)
 
         Dim textHeightM = If(dimStyle IsNot Nothing, dimStyle.TextHeightM, TextHeight)
-        Dim payloadTextHScr = textHeightM * zoomLevel
-        Dim noZoomTextH = Math.Max(11.0F, payloadTextHScr)
+        Dim scaledTextHeightPx = textHeightM * zoomLevel
+        Dim textHeightPx = Math.Max(11.0F, scaledTextHeightPx)
         Dim gapM = If(dimStyle IsNot Nothing, dimStyle.TextGapM, 0.0008F)
         Dim gapPx = gapM * zoomLevel
 
@@ -901,7 +901,7 @@ Public Class AngularDimensionEntity
         Dim fontFam = If(ts IsNot Nothing, ts.FontFamily, "Arial")
         Dim textFontStyle = If(ts IsNot Nothing, ts.FontStyle, FontStyle.Regular)
         Dim dimText = GetFormattedAngleText(dimStyle)
-        Dim textFont = GdiResourceCache.GetFont(fontFam, noZoomTextH, textFontStyle)
+        Dim textFont = GdiResourceCache.GetFont(fontFam, textHeightPx, textFontStyle)
         Dim tSize As SizeF
 
         ' Measurement uses the shared graphics, then a temporary 1x1 bitmap, then an estimate
@@ -916,7 +916,7 @@ Public Class AngularDimensionEntity
                 End Using
             End Using
         Else
-            tSize = New SizeF(Math.Max(20.0F, dimText.Length * noZoomTextH * 0.6F), Math.Max(12.0F, noZoomTextH * 1.2F))
+            tSize = New SizeF(Math.Max(20.0F, dimText.Length * textHeightPx * 0.6F), Math.Max(12.0F, textHeightPx * 1.2F))
         End If
 
         ' Inscription in rotating mode following the midpoint tangent
@@ -942,7 +942,7 @@ Public Class AngularDimensionEntity
             If textRotTg < 0.0F Then textRotTg += 360.0F
             If textRotTg > 90.0F AndAlso textRotTg < 270.0F Then textRotTg -= 180.0F
 
-            textScr = GetStyledTextCenterScreen(arcCenterScr, dimStyle, tSize, noZoomTextH, gapPx, textRotTg)
+            textScr = GetStyledTextCenterScreen(arcCenterScr, dimStyle, tSize, textHeightPx, gapPx, textRotTg)
         End If
 
         Dim pad As Single = 4.0F

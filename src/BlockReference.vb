@@ -393,8 +393,8 @@ Public Class BlockReference
         ' A BlockEntity holds its own entities already placed in the drawing (or falls back to
         ' the definition itself), so its own Explode is used; transforming them here would place
         ' them twice.
-        Dim tk As BlockEntity = TryCast(Me, BlockEntity)
-        If tk IsNot Nothing Then Return tk.Explode()
+        Dim blockEnt As BlockEntity = TryCast(Me, BlockEntity)
+        If blockEnt IsNot Nothing Then Return blockEnt.Explode()
         Dim blockDef = BlockManager.GetBlock(BlockName)
         If blockDef IsNot Nothing AndAlso blockDef.Entities IsNot Nothing AndAlso blockDef.Entities.Count > 0 Then
             blockEntities = blockDef.Entities

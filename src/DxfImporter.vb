@@ -1636,22 +1636,22 @@ Public Class DxfImporter
         ' both give the bottom row below.
         If Not hasAlignPt OrElse (hJust = 0 AndAlso vJust = 0) Then Return TextEntity.TextAlignment.BottomLeft
         ' Justifications 3 and 5 are placed as left. So is any other value not listed, such as 4.
-        Dim hrp As Integer = If(hJust = 3 OrElse hJust = 5, 0, hJust)
+        Dim hAlign As Integer = If(hJust = 3 OrElse hJust = 5, 0, hJust)
         Select Case vJust
             Case 3
-                Select Case hrp
+                Select Case hAlign
                     Case 1 : Return TextEntity.TextAlignment.TopCenter
                     Case 2 : Return TextEntity.TextAlignment.TopRight
                     Case Else : Return TextEntity.TextAlignment.TopLeft
                 End Select
             Case 2
-                Select Case hrp
+                Select Case hAlign
                     Case 1 : Return TextEntity.TextAlignment.MiddleCenter
                     Case 2 : Return TextEntity.TextAlignment.MiddleRight
                     Case Else : Return TextEntity.TextAlignment.MiddleLeft
                 End Select
             Case Else
-                Select Case hrp
+                Select Case hAlign
                     Case 1 : Return TextEntity.TextAlignment.BottomCenter
                     Case 2 : Return TextEntity.TextAlignment.BottomRight
                     Case Else : Return TextEntity.TextAlignment.BottomLeft

@@ -69,17 +69,17 @@ Partial Public Class Form1
                 Return
             ElseIf scaleStage = 3 Then
                 ' Klavyeden sayı (örn 2) veya [R] referans seçeneği yazılabilir.
-                Dim lower3 As String = commandText.Trim().ToLower()
+                Dim scaleInput As String = commandText.Trim().ToLower()
                 ' The option letters are checked before the number parse, so "r" and "o" are never
                 ' read as a factor.
-                If lower3 = "r" OrElse lower3 = "ref" OrElse lower3 = "referans" Then
+                If scaleInput = "r" OrElse scaleInput = "ref" OrElse scaleInput = "referans" Then
                     scaleMode = "reference"
                     scaleStage = 4
                     KomutAdiToolStripStatusLabel1.Text = "Ölçekle (R) [1/2] - 1. noktayı tıklayın (base ile aynı X veya Y doğrultusunda)"
                     KomutSatiriTextBox.Text = ""
                     KomutSatiriTextBox.Focus()
                     Return
-                ElseIf lower3 = "o" OrElse lower3 = "oran" Then
+                ElseIf scaleInput = "o" OrElse scaleInput = "oran" Then
                     ' [O] Oran modunu aktive et
                     scaleMode = "ratio"
                     scaleStage = 7
@@ -88,12 +88,12 @@ Partial Public Class Form1
                     KomutSatiriTextBox.Focus()
                     Return
                 End If
-                Dim factor3 As Single
+                Dim scaleFactor As Single
                 ' Commas become dots so that "1,5" and "1.5" both parse as 1.5 under the invariant
                 ' culture. A grouped value such as "1,000" becomes "1.000", which is 1. Zero,
                 ' negative or non-numeric input keeps the stage at 3.
-                If Single.TryParse(lower3.Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, factor3) AndAlso factor3 > 0 Then
-                    ApplyScale(factor3)
+                If Single.TryParse(scaleInput.Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, scaleFactor) AndAlso scaleFactor > 0 Then
+                    ApplyScale(scaleFactor)
                     KomutSatiriTextBox.Text = ""
                     Return
                 Else
@@ -104,11 +104,11 @@ Partial Public Class Form1
                 End If
             ElseIf scaleStage = 7 Then
                 ' Oran modu: "pay/payda" formatında hesapla
-                Dim input7 As String = commandText.Trim().Replace(",", ".")
-                If input7.Contains("/") Then
+                Dim ratioInput As String = commandText.Trim().Replace(",", ".")
+                If ratioInput.Contains("/") Then
                     ' Exactly one slash is accepted. "1/2/3" gives three parts and falls through
                     ' to the error message.
-                    Dim parts As String() = input7.Split("/"c)
+                    Dim parts As String() = ratioInput.Split("/"c)
                     If parts.Length = 2 Then
                         Dim pay As Single, payda As Single
                         ' Both parts must be positive, which also keeps the division below away
@@ -140,20 +140,20 @@ Partial Public Class Form1
 
         ' --- AKTİF DÖNDÜRME (ROTATE) ADIMI KONTROLÜ ---
         If CurrentCommand.ToLower() = "rotate" Then
-            Dim stdf As Single
+            Dim angleDeg As Single
             ' A number is applied as an angle in degrees only while IsEditing is set. Zero and
             ' negative values are accepted. Otherwise the input falls through to the stage prompts
             ' below.
-            If Single.TryParse(commandText.Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, stdf) Then
+            If Single.TryParse(commandText.Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, angleDeg) Then
                 If IsEditing Then
-                    RotateEntities(stdf)
+                    RotateEntities(angleDeg)
                     IsEditing = False
                     rotateStage = 0
                     rotateRefPoint = Nothing
                     PreviewEntity = Nothing
                     SaveState()
                     ResetCommand()
-                    KomutAdiToolStripStatusLabel1.Text = $"Döndürme tamamlandı - Açı: {stdf}°"
+                    KomutAdiToolStripStatusLabel1.Text = $"Döndürme tamamlandı - Açı: {angleDeg}°"
 
                     PanelCanvas.Invalidate()
                     KomutSatiriTextBox.Focus()

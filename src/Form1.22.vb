@@ -76,14 +76,14 @@ Partial Public Class Form1
             Dim Angle As Single = MiterDir.X * n1.X + MiterDir.Y * n1.Y
             ' Miter points further than 4 × offset from the vertex are replaced by a bevel. That
             ' happens when Angle < 0.25, a turn of more than about 151°.
-            Dim MaxMiterEngth As Single = 4.0F
+            Dim maxMiterLength As Single = 4.0F
 
             ' This Single division does not throw when Angle is 0. The infinite result is caught
             ' by the check below before it is used.
             Dim MiterOffset As Single = offset / Angle
 
             ' ✅ Çok fazla miter length varsa bevel'e düşür
-            If Math.Abs(Angle) < 0.0001F OrElse Math.Abs(MiterOffset) > Math.Abs(offset) * MaxMiterEngth Then
+            If Math.Abs(Angle) < 0.0001F OrElse Math.Abs(MiterOffset) > Math.Abs(offset) * maxMiterLength Then
                 ' Bevel kullan (iki nokta ekle)
                 OffsetPts.Add(New PointF(pts(i).X + n1.X * offset,
                                          pts(i).Y + n1.Y * offset))
@@ -97,10 +97,10 @@ Partial Public Class Form1
         Next
 
         ' Son nokta - son segmentin normalini kullan
-        Dim LNos As Integer = pts.Count - 1
+        Dim lastIndex As Integer = pts.Count - 1
         ' The last point moves along the last segment's normal, mirroring the first point.
-        OffsetPts.Add(New PointF(pts(LNos).X + SegmentNormals(n - 1).X * offset,
-                                  pts(LNos).Y + SegmentNormals(n - 1).Y * offset))
+        OffsetPts.Add(New PointF(pts(lastIndex).X + SegmentNormals(n - 1).X * offset,
+                                  pts(lastIndex).Y + SegmentNormals(n - 1).Y * offset))
 
         Return OffsetPts
     End Function

@@ -162,33 +162,33 @@ Partial Public Class Form1
                 copyBasePoint <> PointF.Empty Then
 
             ' ── Electronic Measurement Label — CopyBase ──────────────────────
-            Dim suLaPan As PointF = WorldToScreen(copyBasePoint)
+            Dim baseScreen As PointF = WorldToScreen(copyBasePoint)
             ' Cursor.Position is in screen coordinates. PointToClient turns it into panel pixels,
             ' so the label follows the live cursor at paint time, not the last mouse event.
-            Dim suLaHienTai As Point = PanelCanvas.PointToClient(Cursor.Position)
+            Dim cursorClient As Point = PanelCanvas.PointToClient(Cursor.Position)
 
             ' 1. Dashed blue tether line: Start_Point ──── Current_Cursor
             Using pBasePointTether As New Pen(Color.DodgerBlue, 1.5F)
                 pBasePointTether.DashStyle = Drawing2D.DashStyle.Dash
-                g.DrawLine(pBasePointTether, suLaPan, suLaHienTai)
+                g.DrawLine(pBasePointTether, baseScreen, cursorClient)
             End Using
 
             ' 2. Origin Marker: filled red square + dark red outline
             Using bBasePointOrigin As New SolidBrush(Color.Red)
-                g.FillRectangle(bBasePointOrigin, suLaPan.X - 5, suLaPan.Y - 5, 10, 10)
+                g.FillRectangle(bBasePointOrigin, baseScreen.X - 5, baseScreen.Y - 5, 10, 10)
             End Using
             Using pBasePointOrigin As New Pen(Color.DarkRed, 1.5F)
-                g.DrawRectangle(pBasePointOrigin, suLaPan.X - 5, suLaPan.Y - 5, 10, 10)
+                g.DrawRectangle(pBasePointOrigin, baseScreen.X - 5, baseScreen.Y - 5, 10, 10)
             End Using
 
             ' 3. Green crosshair at cursor position
             Using pBasePointCross As New Pen(Color.LimeGreen, 2.0F)
-                g.DrawLine(pBasePointCross, suLaHienTai.X - 6, suLaHienTai.Y, suLaHienTai.X + 6, suLaHienTai.Y)
-                g.DrawLine(pBasePointCross, suLaHienTai.X, suLaHienTai.Y - 6, suLaHienTai.X, suLaHienTai.Y + 6)
+                g.DrawLine(pBasePointCross, cursorClient.X - 6, cursorClient.Y, cursorClient.X + 6, cursorClient.Y)
+                g.DrawLine(pBasePointCross, cursorClient.X, cursorClient.Y - 6, cursorClient.X, cursorClient.Y + 6)
             End Using
 
             ' 4. ΔX / ΔY text: offset slightly, dark blue 9pt Segoe UI Bold
-            Dim diemTheGioi As PointF = ScreenToWorld(suLaHienTai)
+            Dim diemTheGioi As PointF = ScreenToWorld(cursorClient)
             ' The deltas are in world units. With base (2,3) and the cursor at world (5,1), the
             ' label reads ΔX: 3.00 ΔY: -2.00.
             Dim doLechX As Single = diemTheGioi.X - copyBasePoint.X
@@ -199,8 +199,8 @@ Partial Public Class Form1
                 Dim kichThuocVanBan As SizeF = g.MeasureString(vanBanDoLech, fBasePointInfo)
                 ' The label sits 15 px right of and 20 px below the cursor so it does not cover
                 ' the crosshair.
-                Dim viTri_X As Integer = suLaHienTai.X + 15
-                Dim viTri_Y As Integer = suLaHienTai.Y + 20
+                Dim viTri_X As Integer = cursorClient.X + 15
+                Dim viTri_Y As Integer = cursorClient.Y + 20
                 Using nenTrangMo_BasePoint As New SolidBrush(Color.FromArgb(230, Color.White))
                     ' The box is 4 px wider and 2 px taller than the text. The text is drawn at
                     ' +2,+1, which centres it inside the box.
@@ -218,35 +218,35 @@ Partial Public Class Form1
                 stretchStage = 3 AndAlso
                 stretchBasePoint <> PointF.Empty Then
 
-            Dim suLaPan As PointF = WorldToScreen(stretchBasePoint)
-            Dim suLaHienTai As Point = PanelCanvas.PointToClient(Cursor.Position)
-            Dim diemTheGioi As PointF = ScreenToWorld(New PointF(suLaHienTai.X, suLaHienTai.Y))
+            Dim baseScreen As PointF = WorldToScreen(stretchBasePoint)
+            Dim cursorClient As Point = PanelCanvas.PointToClient(Cursor.Position)
+            Dim diemTheGioi As PointF = ScreenToWorld(New PointF(cursorClient.X, cursorClient.Y))
             Dim doLechX As Single = diemTheGioi.X - stretchBasePoint.X
             Dim doLechY As Single = diemTheGioi.Y - stretchBasePoint.Y
 
             ' 1. Dashed blue tether line
             Using pTether As New Pen(Color.DodgerBlue, 1.5F)
                 pTether.DashStyle = Drawing2D.DashStyle.Dash
-                g.DrawLine(pTether, suLaPan, suLaHienTai)
+                g.DrawLine(pTether, baseScreen, cursorClient)
             End Using
             ' 2. Origin marker square
             Using bMark As New SolidBrush(Color.Red)
-                g.FillRectangle(bMark, suLaPan.X - 5, suLaPan.Y - 5, 10, 10)
+                g.FillRectangle(bMark, baseScreen.X - 5, baseScreen.Y - 5, 10, 10)
             End Using
             Using pMark As New Pen(Color.DarkRed, 1.5F)
-                g.DrawRectangle(pMark, suLaPan.X - 5, suLaPan.Y - 5, 10, 10)
+                g.DrawRectangle(pMark, baseScreen.X - 5, baseScreen.Y - 5, 10, 10)
             End Using
             ' 3. Green crosshair at cursor
             Using pCross As New Pen(Color.LimeGreen, 2.0F)
-                g.DrawLine(pCross, suLaHienTai.X - 6, suLaHienTai.Y, suLaHienTai.X + 6, suLaHienTai.Y)
-                g.DrawLine(pCross, suLaHienTai.X, suLaHienTai.Y - 6, suLaHienTai.X, suLaHienTai.Y + 6)
+                g.DrawLine(pCross, cursorClient.X - 6, cursorClient.Y, cursorClient.X + 6, cursorClient.Y)
+                g.DrawLine(pCross, cursorClient.X, cursorClient.Y - 6, cursorClient.X, cursorClient.Y + 6)
             End Using
             ' 4. Delta text
             Dim vanBanDoLech As String = $"ΔX: {doLechX:F2}  ΔY: {doLechY:F2} {GetUnitAbbreviation()}"
             Using fInfo As New Font("Segoe UI", 9, FontStyle.Bold)
                 Dim kichThuocVanBan As SizeF = g.MeasureString(vanBanDoLech, fInfo)
-                Dim viTri_X As Integer = suLaHienTai.X + 15
-                Dim viTri_Y As Integer = suLaHienTai.Y + 20
+                Dim viTri_X As Integer = cursorClient.X + 15
+                Dim viTri_Y As Integer = cursorClient.Y + 20
                 Using bBg As New SolidBrush(Color.FromArgb(230, Color.White))
                     g.FillRectangle(bBg, viTri_X, viTri_Y, kichThuocVanBan.Width + 4, kichThuocVanBan.Height + 2)
                 End Using
@@ -259,33 +259,33 @@ Partial Public Class Form1
 
         If CurrentCommand.ToLower() = "rotate" AndAlso IsEditing AndAlso EditBasePoint <> PointF.Empty Then
 
-            Dim suLaPan As PointF = WorldToScreen(EditBasePoint)
-            Dim suLaHienTai As Point = PanelCanvas.PointToClient(Cursor.Position)
+            Dim baseScreen As PointF = WorldToScreen(EditBasePoint)
+            Dim cursorClient As Point = PanelCanvas.PointToClient(Cursor.Position)
 
             ' 1. Origin Point Marker
             Using bRotateOrigin As New SolidBrush(Color.Red)
-                g.FillEllipse(bRotateOrigin, suLaPan.X - 4, suLaPan.Y - 4, 8, 8)
+                g.FillEllipse(bRotateOrigin, baseScreen.X - 4, baseScreen.Y - 4, 8, 8)
             End Using
 
             ' 1.5 Reference Point Marker + Tether Line (Stage 2 reference phase)
             If rotateStage = 2 AndAlso rotateRefPoint <> PointF.Empty Then
-                Dim suLaRef As PointF = WorldToScreen(rotateRefPoint)
+                Dim refScreen As PointF = WorldToScreen(rotateRefPoint)
                 Using pRefTether As New Pen(Color.Orange, 2.0F)
                     pRefTether.DashStyle = Drawing2D.DashStyle.Dash
-                    g.DrawLine(pRefTether, suLaPan, suLaRef)
+                    g.DrawLine(pRefTether, baseScreen, refScreen)
                 End Using
                 Using bRefDot As New SolidBrush(Color.Orange)
-                    g.FillEllipse(bRefDot, suLaRef.X - 4, suLaRef.Y - 4, 8, 8)
+                    g.FillEllipse(bRefDot, refScreen.X - 4, refScreen.Y - 4, 8, 8)
                 End Using
             End If
 
             ' 2. Dashed blue tether line: Base_Point ──── Current_Cursor
             Using pRotateTether As New Pen(Color.DodgerBlue, 1.5F)
                 pRotateTether.DashStyle = Drawing2D.DashStyle.Dash
-                g.DrawLine(pRotateTether, suLaPan, suLaHienTai)
+                g.DrawLine(pRotateTether, baseScreen, cursorClient)
             End Using
 
-            Dim diemRotateTheGioi As PointF = ScreenToWorld(suLaHienTai)
+            Dim diemRotateTheGioi As PointF = ScreenToWorld(cursorClient)
             Dim doLechGoc As Single
             If rotateStage = 2 Then
                 ' In the reference phase the label shows the turn from the reference direction.
@@ -302,8 +302,8 @@ Partial Public Class Form1
             Dim vanBanGoc As String = String.Format("{0:F1}°", doLechGoc)
             Using fRotateAngle As New Font("Segoe UI", 9, FontStyle.Bold)
                 Dim kichThuocVanBan As SizeF = g.MeasureString(vanBanGoc, fRotateAngle)
-                Dim viTri_X As Integer = suLaHienTai.X + 15
-                Dim viTri_Y As Integer = suLaHienTai.Y + 20
+                Dim viTri_X As Integer = cursorClient.X + 15
+                Dim viTri_Y As Integer = cursorClient.Y + 20
                 Using nenTrangMo_Rotate As New SolidBrush(Color.FromArgb(230, Color.White))
                     ' Here the padding is 6 px with the text at +3, which leaves a wider margin
                     ' than the delta labels.
