@@ -1,6 +1,6 @@
 Imports System.Timers
 Imports Microsoft.VisualBasic.CompilerServices
-Imports WinForms.DataVisualization.Charting
+Imports System.Windows.Forms.DataVisualization.Charting
 Imports System.Drawing.Printing
 Imports System.Runtime.InteropServices
 
