@@ -206,7 +206,7 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Chamfer — v2: LineEntity sınıfı kullanıyor.
+    ''' Chamfer: LineEntity sınıfı kullanıyor.
     ''' </summary>
     Private Sub ApplyChamfer(line1 As LineEntity, line2 As LineEntity, pick1 As PointF, pick2 As PointF, d1 As Single, d2 As Single)
         Dim isect = GetLineLineInfiniteIntersection(line1.StartPoint, line1.EndPoint, line2.StartPoint, line2.EndPoint)

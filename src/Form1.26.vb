@@ -495,7 +495,7 @@ Partial Public Class Form1
     End Function
 
     ' ------------------------------------------------------------------------------------
-    ' Katman Sistemi Refactoru : Shared layer management methods
+    ' Katman Sistemi: Shared layer management methods
     ' ------------------------------------------------------------------------------------
     Private Sub ResetLayerManager()
         ' Mevcut TÜM katmanları temizle
@@ -509,7 +509,7 @@ Partial Public Class Form1
         ' 0 katmanını ekle
         LayerManagerRef.AddLayer(New Layer("0", Color.Black, 0.25F, "Solid")) 'Layer0 isimleri görünsün diye düzeltildi : WelveZa 26.6
 
-        ' YENİ: Test katmanları
+        ' Test katmanları
         LayerManagerRef.AddLayer(New Layer("Duvar", Color.Green, 0.4F, "Solid"))
         LayerManagerRef.AddLayer(New Layer("Kapı", Color.Yellow, 0.3F, "Solid"))
         LayerManagerRef.AddLayer(New Layer("Kolon", Color.Blue, 0.6F, "Solid"))
@@ -585,7 +585,7 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' ADIM 1: SelectionManager ve SelectionService'i başlat - Otomatik Layer validation ile
+    ''' SelectionManager ve SelectionService'i başlat - Otomatik Layer validation ile
     ''' </summary>
 
     Private Sub InitializeSelectionInfrastructure()
@@ -627,7 +627,7 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' ========================================================================
-    ''' YENİ: Komut durumunu kontrol et - Seçim fazında mıyız?
+    ''' Komut durumunu kontrol et - Seçim fazında mıyız?
     ''' ========================================================================
     ''' <param name="cmd">Kontrol edilecek komut adı</param>
     ''' <returns>True eğer seçim fazındayız (tek tıklama/pencere seçimi bekliyoruz)</returns>

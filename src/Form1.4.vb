@@ -223,7 +223,7 @@ Partial Public Class Form1
             Dim cmdLower As String = (If(CurrentCommand, "")).ToLower()
 
             If cmdLower = "dimcontinue" AndAlso dimContinueStage = 1 Then
-                ' NEW: Ölçü değeri seçildiğinde (Preview için)
+                ' Ölçü değeri seçildiğinde (Preview için)
                 Dim contDelta As Single
                 If dimContinueSource IsNot Nothing Then
                     Dim srcDimInfo = dimContinueSource.GetDimensionLinePosition()
@@ -314,7 +314,7 @@ Partial Public Class Form1
                 ' Create composite preview
                 PreviewEntity = New CompositeEntity(pastePreviewEntities)
 
-                ' ✅ FIXED: Dynamic Input tracking - use WCS coordinates consistently
+                ' Dynamic Input tracking - use WCS coordinates consistently
                 StatusLabelX.Text = String.Format("X: {0:F2} {1}", pastePoint.X, GetUnitAbbreviation())
                 StatusLabelY.Text = String.Format("Y: {0:F2} {1}", pastePoint.Y, GetUnitAbbreviation())
 
@@ -326,7 +326,7 @@ Partial Public Class Form1
             If isGripDragging AndAlso gripEntity IsNot Nothing Then
                 Dim previewPoint As PointF = snappedWorldPoint
 
-                ' ✅ FIXED: Ortho mode uygulanıyor (LINE event handler'daki ortho snapping gibi)
+                ' Ortho mode uygulanıyor (LINE event handler'daki ortho snapping gibi)
                 If IsEffectiveOrtho() Then
                     ' Bağlı noktayı belirle (start veya end)
                     Dim otherPoint As PointF
@@ -463,7 +463,7 @@ Partial Public Class Form1
 
                 PreviewEntity = New AlignedDimensionEntity(dimAlignedStart, alignedDimPoint) With {
                     .Layer = LayerManagerRef.AktifKatman.Name, .Color = "Blue", .LineType = "Dash",
-                    .DimensionLineOffset = 0.005F ' NEW: Metre birimi için optimize edilmiş
+                    .DimensionLineOffset = 0.005F ' Metre birimi için optimize edilmiş
                 }
                 PanelCanvas.Invalidate()
             End If
@@ -493,8 +493,8 @@ Partial Public Class Form1
             End If
 
             ' Preview for 2+ point drawing (including arc)
-            ' ✅ FIXED: Performance optimization - use snapped point directly if no dynamic constraints
-            ' ✅ FIXED: Dinamik input için figür önizlemesi (line, circle, arc, rectangle vb.)
+            ' Performance optimization - use snapped point directly if no dynamic constraints
+            ' Dinamik input için figür önizlemesi (line, circle, arc, rectangle vb.)
             If IsDrawing AndAlso PreviewEntity IsNot Nothing Then
                 ' Figür tipine göre ilerlet
 
@@ -519,7 +519,7 @@ Partial Public Class Form1
                     }
                 ElseIf TypeOf PreviewEntity Is CircleEntity Then
                     Dim circleEnt As CircleEntity = CType(PreviewEntity, CircleEntity)
-                    ' ✅ FIXED: Mouse pozisyonu yarıçapı kontrol etsin (dinamik input kısıtı olsa bile)
+                    ' Mouse pozisyonu yarıçapı kontrol etsin (dinamik input kısıtı olsa bile)
                     Dim radius = CalculateDistance(snappedWorldPoint, circleEnt.CenterPoint)
                     ' The radius always follows the snapped cursor. Ortho and locked values are
                     ' not applied.
@@ -546,7 +546,7 @@ Partial Public Class Form1
                         .Layer = rectEnt.Layer, .Color = rectEnt.Color,
                         .LineType = rectEnt.LineType, .LineWeight = rectEnt.LineWeight,
                         .OriginalStartPoint = rectEnt.OriginalStartPoint
-                    } ' FIXED: Layer rengini kullan
+                    } ' Layer rengini kullan
                 ElseIf TypeOf PreviewEntity Is PolylineEntity Then
                     Dim polylineEnt As PolylineEntity = CType(PreviewEntity, PolylineEntity)
                     ' For polylines, update the last segment to follow cursor
@@ -718,7 +718,7 @@ Partial Public Class Form1
                         ' Despite its name, lenSq holds the segment length, not its square.
                         Dim lenSq As Single = CSng(System.Math.Sqrt(dx * dx + dy * dy))
 
-                        ' ✅ FIXED: Mouse pozisyonuna göre dinamik varyasyon (BUG FIX: Projeksiyon yerine mutlak offset)
+                        ' Mouse pozisyonuna göre dinamik varyasyon (Projeksiyon yerine mutlak offset)
                         ' Offset her zaman ortogonal mesafedir.
 
                         If Math.Abs(dx) > Math.Abs(dy) * 2 Then
@@ -818,7 +818,7 @@ Partial Public Class Form1
                         MoveEntityForPreview(movedEntity, deltaX, deltaY)
 
 
-                        ' ✅ FIXED: Polygon için IsPreview = True set et (filled olmamak için)
+                        ' Polygon için IsPreview = True set et (filled olmamak için)
                         If TypeOf movedEntity Is PolygonEntity Then
                             ' These flags mark the moved copies as previews.
                             CType(movedEntity, PolygonEntity).IsPreview = True

@@ -15,7 +15,7 @@ Partial Public Class Form1
 
     ' --- Gerilet (Stretch) ---
 
-    ' --- Grip Düzenleme (Phase 10.5) ---
+    ' --- Grip Düzenleme ---
 
     ''' <summary>
     ''' Moves the entity in place by a world-space delta. Types not listed are left unchanged
@@ -174,7 +174,7 @@ Partial Public Class Form1
 
         Dim worldPtMU = ScreenToWorld(New PointF(e.X, e.Y))
 
-        ' --- GRIP DÜZENLEME SONLANDIRMA (Phase 10.5) ---
+        ' --- GRIP DÜZENLEME SONLANDIRMA ---
         ' Sol tık bırakıldığında ve grip sürükleme modundaysa → Bitir
         If isGripDragging AndAlso e.Button = MouseButtons.Left AndAlso gripEntity IsNot Nothing Then
             ' Grip noktasını fare konumuna taşı

@@ -200,7 +200,7 @@ Partial Public Class Form1
         ' this paste command.
         PreviewEntity = Nothing
 
-        ' --- YENİ: Baz noktasını (sol alt köşe) hesapla ve SABİTLE ---
+        ' --- Baz noktasını (sol alt köşe) hesapla ve SABİTLE ---
         pasteBasePoint = GetEntitiesBottomLeft(activeClipboard)
 
         ' Eğer başarısız olursa, varsayılan olarak ilk nesnenin noktasını kullan
