@@ -161,7 +161,7 @@ Public Class AlignedDimensionEntity
             ' distance is half the text height plus the gap.
             If dimStyle.TextVerticalAlignment = "Bottom" Then verticalDirection = -1.0F
             If dimStyle.TextVerticalAlignment = "Center" Then verticalDirection = 0.0F
-            Dim verticalOffsetPx As Single = (CSng(textSize.Height) * 0.5F + gapPx) * verticalDirection
+            Dim verticalOffsetPx As Single = (textSize.Height * 0.5F + gapPx) * verticalDirection
             Dim textHalfProj As Single = (textSize.Width * Math.Abs(screenDirX) + textSize.Height * Math.Abs(screenDirY)) * 0.5F + gapPx
             Dim horizontalOffsetPx As Single = 0.0F
             If dimStyle.TextHorizontalAlignment = "Left" Then horizontalOffsetPx = textHalfProj
@@ -174,7 +174,7 @@ Public Class AlignedDimensionEntity
         Return New RectangleF(
             midPointScreen.X - textSize.Width * 0.5F,
             midPointScreen.Y - textSize.Height * 0.5F,
-            CSng(textSize.Width), CSng(textSize.Height))
+            textSize.Width, textSize.Height)
     End Function
 
     Protected Overrides Function ComputeBoundingBox() As RectangleF
@@ -354,7 +354,7 @@ Public Class AlignedDimensionEntity
             If dimStyle.TextHorizontalAlignment = "Left" Then horizOffsetPx = textHalfProj
             If dimStyle.TextHorizontalAlignment = "Right" Then horizOffsetPx = -textHalfProj
 
-            Dim vertOffsetPx As Single = (CSng(textSize.Height) * 0.5F + gapPx) * vertDir
+            Dim vertOffsetPx As Single = (textSize.Height * 0.5F + gapPx) * vertDir
 
             midPointScreen = New PointF(
                 midPointX + perpXScreen * vertOffsetPx + dirX * horizOffsetPx,

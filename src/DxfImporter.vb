@@ -1030,7 +1030,7 @@ Public Class DxfImporter
             ' The sweep keeps its sign, so positive bulges step counter-clockwise from p1 and
             ' negative ones clockwise.
             Dim curAngle As Double = startAngle + theta * frac
-            points.Add(New PointF(CSng(cx + CDbl(radius) * Math.Cos(curAngle)), CSng(cy2 + CDbl(radius) * Math.Sin(curAngle))))
+            points.Add(New PointF(CSng(cx + radius * Math.Cos(curAngle)), CSng(cy2 + radius * Math.Sin(curAngle))))
         Next
     End Sub
 

@@ -352,10 +352,8 @@ Partial Public Class Form1
                 ' Kutuyu merkeze hizala
                 Dim rectX As Single = centerX - squareSize / 2
                 Dim rectY As Single = centerY - squareSize / 2
-                Dim rectWidth As Single = squareSize
-                Dim rectHeight As Single = squareSize
 
-                g.DrawRectangle(penBlack, rectX, rectY, rectWidth, rectHeight) ' Siyah renkte kutuyu çiz.
+                g.DrawRectangle(penBlack, rectX, rectY, squareSize, squareSize) ' Siyah renkte kutuyu çiz.
             End Using
         End Using
 

@@ -216,8 +216,7 @@ Public Class TextStyleManagerForm
 #Region "Yardımcı — basit isim sorma"
 
     Private Function AskStyleName(defaultName As String) As String
-        Dim result As String = InputBox("Stil adı:", "Yeni Yazı Stili", defaultName)
-        Return result
+        Return InputBox("Stil adı:", "Yeni Yazı Stili", defaultName)
     End Function
 
 #End Region
