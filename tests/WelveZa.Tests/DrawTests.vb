@@ -303,8 +303,14 @@ Public Class DrawTests
         Dim f = NewForm()
         Try
             f.Entities.Add(New LineEntity(New PointF(1, 1), New PointF(3, 2)) With {.Layer = "0"})
+            CallPrivate(f, "SaveState")
             CallPrivate(f, "SelectAllEntities")
             PressKey(f, Keys.Control Or Keys.Shift Or Keys.X)
+            Assert.Empty(f.Entities)
+            ' the cut is one undo step
+            PressKey(f, Keys.Control Or Keys.Z)
+            Assert.Single(f.Entities)
+            PressKey(f, Keys.Control Or Keys.Y)
             Assert.Empty(f.Entities)
             PressKey(f, Keys.Control Or Keys.Shift Or Keys.V)
             Dim p = Click(f, New PointF(5, 5))

@@ -495,6 +495,48 @@ Public Class ModifyTests
     End Sub
 
     <Fact>
+    Public Sub TrimCutsOnlyAtCrossingsThatStillExist()
+        Dim f = NewForm()
+        Try
+            ' a # of lines: H1 y=2, H2 y=0, V1 x=0, V2 x=3
+            Add(f, Line(-1, 2, 4, 2))
+            Add(f, Line(-1, 0, 4, 0))
+            Add(f, Line(0, -1, 0, 3))
+            Add(f, Line(3, -1, 3, 3))
+            Dim trim As New TrimCommand(f, DirectCast(GetField(f, "KomutAdiToolStripStatusLabel1"), ToolStripStatusLabel))
+            trim.Start()
+            trim.OnMouseDown(New PointF(-0.5F, 2), False)
+            trim.OnMouseDown(New PointF(1.5F, 2), False)
+            Dim top = Function(x As Single) f.Entities.OfType(Of LineEntity)().Where(Function(l) l.StartPoint.X = x AndAlso l.EndPoint.X = x).Max(Function(l) Math.Max(l.StartPoint.Y, l.EndPoint.Y))
+            ' H1 no longer crosses V1, so V1's top is cut at H2
+            trim.OnMouseDown(New PointF(0, 2.5F), False)
+            Assert.Equal(0.0F, top(0), 3)
+            ' the piece of H1 right of V2 still cuts V2 at y=2
+            trim.OnMouseDown(New PointF(3, 2.5F), False)
+            Assert.Equal(2.0F, top(3), 3)
+        Finally
+            Close(f)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TrimCutsAnArcThatRunsThroughZeroDegrees()
+        Dim f = NewForm()
+        Try
+            Add(f, New ArcEntity(New PointF(0, 0), 2, 300, 60))
+            Add(f, Line(0, 0, 3, 1.732F))
+            Dim trim As New TrimCommand(f, DirectCast(GetField(f, "KomutAdiToolStripStatusLabel1"), ToolStripStatusLabel))
+            trim.Start()
+            trim.OnMouseDown(New PointF(2 * CSng(Math.Cos(Math.PI / 18)), 2 * CSng(Math.Sin(Math.PI / 18))), False)
+            Dim arc = f.Entities.OfType(Of ArcEntity)().Single()
+            Assert.Equal(30.0F, arc.StartAngle, 1)
+            Assert.Equal(60.0F, arc.EndAngle, 1)
+        Finally
+            Close(f)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ExtendMovesTheEndThatReachesTheBoundary()
         Dim toRight = DirectCast(ExtendOperation.ExtendEntity(Line(0, 0, 1, 0), Line(3, -1, 3, 1), PointF.Empty), LineEntity)
         Near(New PointF(0, 0), toRight.StartPoint, 0.01F)
@@ -506,6 +548,9 @@ Public Class ModifyTests
         Assert.Equal(2.0F, Math.Max(Math.Abs(toCircle.StartPoint.X), Math.Abs(toCircle.EndPoint.X)), 3)
         Assert.Null(ExtendOperation.ExtendEntity(Line(0, 0, 1, 0), Line(0, 1, 1, 1), PointF.Empty))
         Assert.Null(ExtendOperation.ExtendEntity(New CircleEntity(New PointF(0, 0), 1), Line(3, -1, 3, 1), PointF.Empty))
+        ' a line that already crosses the boundary is not shortened to it
+        Assert.Null(ExtendOperation.ExtendEntity(Line(0, 0, 4, 0), Line(2, -1, 2, 1), PointF.Empty))
+        Assert.Null(ExtendOperation.ExtendEntity(Line(0, 0, 4, 0), New CircleEntity(New PointF(2, 0), 1), PointF.Empty))
     End Sub
 
     <Fact>
