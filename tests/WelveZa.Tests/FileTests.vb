@@ -45,7 +45,7 @@ Public Class FileTests
 
     ''' <summary>An ASCII DXF in the given encoding: code page 1254 as older Turkish CAD programs write it, or UTF-8.</summary>
     Private Shared Sub WriteAsciiDxf(filePath As String, enc As Encoding)
-        Dim pairs = {"0", "SECTION", "2", "TABLES", "0", "TABLE", "2", "LAYER",
+        Dim pairs = {"0", "SECTION", "2", "TABLES", "0", "TABLE", "2", "LAYER", "70", "1",
                      "0", "LAYER", "2", "Kapı", "62", "3", "0", "ENDTAB", "0", "ENDSEC",
                      "0", "SECTION", "2", "ENTITIES",
                      "0", "LINE", "8", "Kapı", "10", "0", "20", "0", "11", "10", "21", "0",
@@ -66,13 +66,19 @@ Public Class FileTests
             Dim d = Sub(code As Short, v As Double)
                         w.Write(code) : w.Write(v)
                     End Sub
-            s(0, "SECTION") : s(2, "TABLES") : s(0, "TABLE") : s(2, "LAYER")
-            s(0, "LAYER") : s(2, "Kırmızı") : w.Write(CShort(62)) : w.Write(CShort(1)) : s(0, "ENDTAB") : s(0, "ENDSEC")
+            Dim n = Sub(code As Short, v As Short)
+                        w.Write(code) : w.Write(v)
+                    End Sub
+            s(0, "SECTION") : s(2, "TABLES") : s(0, "TABLE") : s(2, "LAYER") : n(70, 1)
+            s(0, "LAYER") : s(2, "Kırmızı") : n(62, 1) : s(0, "ENDTAB") : s(0, "ENDSEC")
             s(0, "SECTION") : s(2, "ENTITIES")
-            s(0, "LINE") : s(8, "Kırmızı") : d(10, 0) : d(20, 0) : d(11, 4) : d(21, 3)
+            s(0, "LINE") : s(330, "1F") : s(8, "Kırmızı") : n(370, 30) : d(10, 0) : d(20, 0) : d(11, 4) : d(21, 3)
             s(0, "LWPOLYLINE") : s(8, "0") : w.Write(CShort(90)) : w.Write(3) : w.Write(CShort(70)) : w.Write(CShort(1))
             d(10, 9) : d(20, 0) : d(10, 11) : d(20, 0) : d(10, 10) : d(20, 2)
             s(0, "TEXT") : s(8, "0") : d(10, 0) : d(20, -1.5) : d(40, 0.5) : s(1, Turkce)
+            s(0, "POLYLINE") : s(8, "0") : n(66, 1) : n(70, 1)
+            s(0, "VERTEX") : d(10, 20) : d(20, 0) : s(0, "VERTEX") : d(10, 22) : d(20, 0) : s(0, "VERTEX") : d(10, 21) : d(20, 2) : s(0, "SEQEND")
+            s(0, "MTEXT") : s(8, "0") : d(10, 50) : d(20, 60) : d(40, 0.5) : d(11, 1) : d(21, 0) : s(3, "abc") : s(1, "def")
             s(0, "ENDSEC") : s(0, "EOF")
         End Using
     End Sub
@@ -326,7 +332,8 @@ Public Class FileTests
             New SplineEntity(New List(Of PointF) From {New PointF(0, 0), New PointF(1, 2), New PointF(3, 1), New PointF(4, 3)}, 3),
             New PointEntity(7, 8),
             New TextEntity(New PointF(1, 1), Turkce) With {.TextHeight = 0.4F},
-            New MTextEntity(New PointF(2, 2), "bir" & vbLf & "iki") With {.MTextWidth = 3, .LineSpacingFactor = 1.5F, .AttachmentPoint = 5}}
+            New MTextEntity(New PointF(2, 2), "bir" & vbLf & "iki") With {.MTextWidth = 3, .LineSpacingFactor = 1.5F, .AttachmentPoint = 5},
+            New AlignedDimensionEntity(New PointF(4, 3), New PointF(0, 0)) With {.ScreenEnd = New PointF(0, 0)}}
         Try
             Dim json = Path.Combine(dir, "g.jalmelio2d")
             Dim sat = Path.Combine(dir, "g.sat2d")
@@ -348,6 +355,7 @@ Public Class FileTests
                 Dim mt = DirectCast(back(11), MTextEntity)
                 Assert.Equal({3.0F, 1.5F}, {mt.MTextWidth, mt.LineSpacingFactor})
                 Assert.Equal(5, mt.AttachmentPoint)
+                Assert.Equal(New PointF(0, 0), DirectCast(back(12), AlignedDimensionEntity).ScreenEnd)
             Next
         Finally
             Directory.Delete(dir, True)
@@ -360,14 +368,15 @@ Public Class FileTests
         Dim f = NewForm()
         Try
             f.Entities.AddRange({
-                New LineEntity(New PointF(0, 0), New PointF(1, 2)) With {.Layer = "0"},
+                New LineEntity(New PointF(0, 0), New PointF(1, 2)) With {.Layer = "0", .LineWeight = 0.3F, .LineWeightIsByLayer = False},
                 New CircleEntity(New PointF(2, 2), 1.5F) With {.Layer = "0"},
                 New ArcEntity(New PointF(1, 1), 2, 10, 80) With {.Layer = "0"},
                 New EllipseEntity(New PointF(0, 0), New PointF(3, 0), 0.5F, 0, 360) With {.Layer = "0"},
                 New PolylineEntity(New List(Of PointF) From {New PointF(0, 0), New PointF(1, 0), New PointF(1, 1)}, False) With {.Layer = "0"},
                 New SplineEntity(New List(Of PointF) From {New PointF(0, 0), New PointF(1, 2), New PointF(3, 1), New PointF(4, 3)}, 3) With {.Layer = "0"},
                 New PointEntity(7, 8) With {.Layer = "0"},
-                New TextEntity(New PointF(1, 1), Turkce) With {.Layer = "0", .TextHeight = 0.4F}})
+                New TextEntity(New PointF(1, 1), Turkce) With {.Layer = "0", .TextHeight = 0.4F},
+                New EllipseEntity(New PointF(0, 0), New PointF(3, 0), 0.5F, 180, 180) With {.Layer = "0"}})
             Dim dxf = Path.Combine(dir, "h.dxf")
             Answering(Sub(d) Press(d, "OK"), Sub() CallPrivate(f, "ExportToDXF", dxf))
             Dim bytes = File.ReadAllBytes(dxf)
@@ -376,10 +385,21 @@ Public Class FileTests
 
             Dim back = DxfImporter.ImportFromDxf(dxf, New LayerManager())
             Assert.Equal({GetType(LineEntity), GetType(CircleEntity), GetType(ArcEntity), GetType(EllipseEntity),
-                          GetType(PolylineEntity), GetType(SplineEntity), GetType(PointEntity), GetType(TextEntity)},
+                          GetType(PolylineEntity), GetType(SplineEntity), GetType(PointEntity), GetType(TextEntity), GetType(EllipseEntity)},
                          back.Select(Function(e) e.GetType()))
+            Assert.Equal(0.3F, back(0).LineWeight, 3)
             Assert.Equal(1.5F, DirectCast(back(1), CircleEntity).Radius, 3)
             Assert.Equal(Turkce, DirectCast(back(7), TextEntity).TextString)
+            For Each el In {DirectCast(back(3), EllipseEntity), DirectCast(back(8), EllipseEntity)} ' full ellipses keep a full sweep
+                Assert.Equal(360.0F, el.EndAngle - el.StartAngle, 1)
+            Next
+
+            ' An aligned dimension drawn right to left exports its text upright
+            f.Entities.Add(New AlignedDimensionEntity(New PointF(12, 12), New PointF(2, 2)) With {.Layer = "0"})
+            Answering(Sub(d) Press(d, "OK"), Sub() CallPrivate(f, "ExportToDXF", dxf))
+            Dim lines = File.ReadAllLines(dxf, Encoding.GetEncoding(1254)).Select(Function(l) l.Trim()).ToList()
+            Dim textAt = lines.FindLastIndex(Function(l) l = "TEXT")
+            Assert.Equal("45", lines(lines.FindIndex(textAt, Function(l) l = "50") + 1))
         Finally
             Close(f)
             Directory.Delete(dir, True)
@@ -398,6 +418,7 @@ Public Class FileTests
                 Assert.Equal(Turkce, ents.OfType(Of TextEntity)().Single().TextString)
                 Assert.Equal("Kapı", ents.OfType(Of LineEntity)().Single().Layer)
                 Assert.Equal(Color.Green.ToArgb(), lm.GetLayerByName("Kapı").Color.ToArgb())
+                Assert.DoesNotContain(lm.Katmanlar, Function(l) l.Name.StartsWith("Layer_"))
             Next
 
             Dim bin = Path.Combine(dir, "bin.dxf")
@@ -405,9 +426,15 @@ Public Class FileTests
             Dim f = NewForm()
             Try
                 f.OpenFileFromCommandLine(bin)
-                Assert.Equal({GetType(LineEntity), GetType(PolylineEntity), GetType(TextEntity)}, f.Entities.Select(Function(e) e.GetType()))
+                Assert.Equal({GetType(LineEntity), GetType(PolylineEntity), GetType(TextEntity), GetType(PolylineEntity), GetType(TextEntity)},
+                             f.Entities.Select(Function(e) e.GetType()))
                 Assert.Equal(4, DirectCast(f.Entities(1), PolylineEntity).Points.Count) ' closed: first point repeated
+                Assert.Equal(4, DirectCast(f.Entities(3), PolylineEntity).Points.Count)
                 Assert.Equal(Turkce, DirectCast(f.Entities(2), TextEntity).TextString)
+                Dim mt = DirectCast(f.Entities(4), TextEntity)
+                Assert.Equal(New PointF(50, 60), mt.Position)
+                Assert.Equal("abcdef", mt.TextString)
+                Assert.DoesNotContain(DirectCast(GetField(f, "LayerManagerRef"), LayerManager).Katmanlar, Function(l) l.Name.StartsWith("Layer_"))
                 Assert.Equal(Color.Red.ToArgb(), DirectCast(GetField(f, "LayerManagerRef"), LayerManager).GetLayerByName("Kırmızı").Color.ToArgb())
             Finally
                 Close(f)
