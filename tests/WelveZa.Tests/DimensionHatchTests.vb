@@ -76,6 +76,9 @@ Public Class DimensionHatchTests
             Dim d = f.Entities.OfType(Of AngularDimensionEntity)().Single()
             Assert.Equal(90.0F, d.GetMeasuredAngleDeg(), 2)
             Assert.Equal("", CStr(GetField(f, "CurrentCommand")))
+            ' a click on a measured line picks only that line
+            Click(f, New PointF(1, 0))
+            Assert.Equal(New List(Of Entity) From {f.Entities(0)}, DirectCast(GetField(f, "_selectionManager"), SelectionManager).Selected.ToList())
         Finally
             Close(f)
         End Try
@@ -139,6 +142,16 @@ Public Class DimensionHatchTests
             Assert.True(d.TextPositionOverride.HasValue)
             Assert.Equal(textCentre.X + (drop.X - grab.X), d.TextPositionOverride.Value.X, 1)
             Assert.Equal(textCentre.Y + (drop.Y - grab.Y), d.TextPositionOverride.Value.Y, 1)
+
+            ' a second move cancelled with a right-click leaves the text where it was dropped
+            Dim dropped = d.TextPositionOverride.Value
+            f.GetType().GetField("_currentEditMode", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(f, Form1.EditMode.DimTextMove)
+            b = d.GetEditableTextBounds(CSng(GetField(f, "zoomLevel")))
+            grab = Click(f, f.ScreenToWorld(New PointF(b.X + b.Width / 2, b.Y + b.Height / 2)))
+            Assert.StartsWith("Ölçü yazısı tutuldu", Status(f))
+            Click(f, New PointF(grab.X + 2, grab.Y - 1), MouseButtons.Right)
+            Assert.Equal("Ölçü yazısı taşıma iptal edildi", Status(f))
+            Assert.Equal(dropped, d.TextPositionOverride)
         Finally
             Close(f)
         End Try

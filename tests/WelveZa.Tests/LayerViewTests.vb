@@ -282,6 +282,22 @@ Public Class LayerViewTests
     End Sub
 
     <Fact>
+    Public Sub ZoomExtentsFitsADrawingOfOnlyAHorizontalLine()
+        Dim f = NewForm()
+        Try
+            Dim line = AddLine(f, New PointF(500, 400), New PointF(560, 400))
+            Type(f, "ze")
+            Dim area = Ctl(Of Control)(f, "PanelCanvas").ClientRectangle
+            For Each p In {line.StartPoint, line.EndPoint}
+                Dim s = f.WorldToScreen(p)
+                Assert.True(area.Contains(CInt(s.X), CInt(s.Y)), s.ToString())
+            Next
+        Finally
+            Close(f)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ZoomWindowFitsThePickedRectangle()
         Dim f = NewForm()
         Try

@@ -236,6 +236,19 @@ Public Class ModifyTests
     End Sub
 
     <Fact>
+    Public Sub ExplodeKeepsMultilineTextLinesWhereTheyWereDrawn()
+        Dim f = NewForm()
+        Try
+            Add(f, New MTextEntity(New PointF(0, 10), "a" & vbLf & "b") With {.Alignment = TextEntity.TextAlignment.TopLeft, .TextHeight = 1, .LineSpacingFactor = 1})
+            CallPrivate(f, "SelectAllEntities")
+            Type(f, "explode")
+            Assert.Equal({9.0F, 8.0F}, f.Entities.OfType(Of TextEntity)().Select(Function(t) t.Position.Y))
+        Finally
+            Close(f)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EraseRemovesTheSelectionByTypedCommandOrDeleteKey()
         Dim f = NewForm()
         Try

@@ -86,4 +86,26 @@ Public Class PurgeTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PurgeAllKeepsABlockUsedOnlyInsideAnotherBlock()
+        Dim oldBlocks = BlockManager.Blocks.ToList()
+        Try
+            BlockManager.Blocks.Clear()
+            Dim outer As New Block("Outer", PointF.Empty)
+            outer.Entities.Add(New BlockReference With {.BlockName = "Inner"})
+            BlockManager.Blocks("Outer") = outer
+            Dim inner As New Block("Inner", PointF.Empty)
+            inner.Entities.Add(New LineEntity(New PointF(0, 0), New PointF(1, 0)))
+            BlockManager.Blocks("Inner") = inner
+            Dim r = PurgeManager.PurgeAll(New List(Of Entity) From {New BlockReference With {.BlockName = "Outer"}}, New LayerManager(), False, False, False, True)
+            Assert.Equal({"Outer", "Inner"}, BlockManager.Blocks.Keys)
+            Assert.Equal(0, r.BlocksPurged)
+        Finally
+            BlockManager.Blocks.Clear()
+            For Each kv In oldBlocks
+                BlockManager.Blocks(kv.Key) = kv.Value
+            Next
+        End Try
+    End Sub
+
 End Class

@@ -76,6 +76,28 @@ Public Class SelectionTests
     End Sub
 
     <Fact>
+    Public Sub DeleteWhileTypingInTheCommandBoxKeepsTheSelection()
+        Dim f = NewForm()
+        Try
+            Dim a = Add(f, New LineEntity(New PointF(1, 1), New PointF(3, 1)))
+            Click(f, New PointF(2, 1))
+            Dim box = DirectCast(GetField(f, "KomutSatiriTextBox"), TextBox)
+            box.Text = "abc"
+            f.Activate()
+            box.Focus()
+            box.SelectionStart = 0
+            Application.DoEvents()
+            Assert.True(box.Focused)
+            ' the key goes to ProcessCmdKey first, then to the form's key preview
+            If Not CBool(CallPrivate(f, "ProcessCmdKey", New Message(), Keys.Delete)) Then PressKey(f, Keys.Delete)
+            Assert.Contains(a, f.Entities)
+            Assert.Equal(New List(Of Entity) From {a}, Selected(f))
+        Finally
+            Close(f)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NetAreaInsideAFullEllipseIsTheEllipseArea()
         Dim elips As New EllipseEntity(New PointF(0, 0), New PointF(10, 0), 0.5F)
         Dim r = BoundaryDetector.CalculateNetAreaAtPoint(New List(Of Entity) From {elips}, New PointF(1, 1))
