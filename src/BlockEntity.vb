@@ -466,23 +466,9 @@ Public Class BlockEntity
             a.Radius *= uniformScale
             ' VB Mod keeps the sign of the dividend, so a negative sum stays negative. Example:
             ' -30 Mod 360 is -30.
-            Dim startA = a.StartAngle
-            Dim endA = a.EndAngle
-            If sx < 0 Then
-                startA = 180 - startA
-                endA = 180 - endA
-            End If
-            If sy < 0 Then
-                startA = -startA
-                endA = -endA
-            End If
-            If (sx < 0) Xor (sy < 0) Then
-                Dim tmpA = startA
-                startA = endA
-                endA = tmpA
-            End If
-            a.StartAngle = (startA + Rotation) Mod 360.0F
-            a.EndAngle = (endA + Rotation) Mod 360.0F
+            MirrorArcAngles(a, sx, sy)
+            a.StartAngle = (a.StartAngle + Rotation) Mod 360.0F
+            a.EndAngle = (a.EndAngle + Rotation) Mod 360.0F
         ElseIf TypeOf ent Is PolylineEntity Then
             Dim pl = DirectCast(ent, PolylineEntity)
             For i As Integer = 0 To pl.Points.Count - 1

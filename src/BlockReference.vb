@@ -126,23 +126,9 @@ Public Class BlockReference
             arc.Radius *= uniformScale
             ' VB Mod keeps the sign, so -30 stays -30, while 350 + 20 becomes 10. Angles may
             ' end up negative.
-            Dim startA = arc.StartAngle
-            Dim endA = arc.EndAngle
-            If ScaleX < 0 Then
-                startA = 180 - startA
-                endA = 180 - endA
-            End If
-            If ScaleY < 0 Then
-                startA = -startA
-                endA = -endA
-            End If
-            If (ScaleX < 0) Xor (ScaleY < 0) Then
-                Dim tmpA = startA
-                startA = endA
-                endA = tmpA
-            End If
-            arc.StartAngle = (startA + Rotation) Mod 360
-            arc.EndAngle = (endA + Rotation) Mod 360
+            MirrorArcAngles(arc, ScaleX, ScaleY)
+            arc.StartAngle = (arc.StartAngle + Rotation) Mod 360
+            arc.EndAngle = (arc.EndAngle + Rotation) Mod 360
 
         ElseIf TypeOf cloned Is PolylineEntity Then
             Dim poly = DirectCast(cloned, PolylineEntity)
@@ -462,6 +448,26 @@ Public Class BlockReference
         Return New PointF(rotX + InsertionPoint.X, rotY + InsertionPoint.Y)
     End Function
 
+    ''' <summary>
+    ''' A negative X scale turns an arc angle θ into 180 - θ and a negative Y scale into -θ; a
+    ''' mirror in one axis only also swaps start and end, so the arc keeps its side.
+    ''' </summary>
+    Protected Shared Sub MirrorArcAngles(arc As ArcEntity, sx As Single, sy As Single)
+        If sx < 0 Then
+            arc.StartAngle = 180 - arc.StartAngle
+            arc.EndAngle = 180 - arc.EndAngle
+        End If
+        If sy < 0 Then
+            arc.StartAngle = -arc.StartAngle
+            arc.EndAngle = -arc.EndAngle
+        End If
+        If (sx < 0) Xor (sy < 0) Then
+            Dim startA = arc.StartAngle
+            arc.StartAngle = arc.EndAngle
+            arc.EndAngle = startA
+        End If
+    End Sub
+
     Private Sub TransformExplodedChild(ByVal ent As Entity,
                                        ByVal originOffset As PointF,
                                        ByVal sx As Single,
@@ -485,23 +491,9 @@ Public Class BlockReference
             Dim arc = DirectCast(ent, ArcEntity)
             arc.CenterPoint = TransformExplodedPoint(arc.CenterPoint, originOffset, sx, sy, cosA, sinA)
             arc.Radius *= uniformScale
-            Dim startA = arc.StartAngle
-            Dim endA = arc.EndAngle
-            If sx < 0 Then
-                startA = 180 - startA
-                endA = 180 - endA
-            End If
-            If sy < 0 Then
-                startA = -startA
-                endA = -endA
-            End If
-            If (sx < 0) Xor (sy < 0) Then
-                Dim tmpA = startA
-                startA = endA
-                endA = tmpA
-            End If
-            arc.StartAngle = (startA + Me.Rotation) Mod 360
-            arc.EndAngle = (endA + Me.Rotation) Mod 360
+            MirrorArcAngles(arc, sx, sy)
+            arc.StartAngle = (arc.StartAngle + Me.Rotation) Mod 360
+            arc.EndAngle = (arc.EndAngle + Me.Rotation) Mod 360
 
         ElseIf TypeOf ent Is PolylineEntity Then
             Dim pl = DirectCast(ent, PolylineEntity)
