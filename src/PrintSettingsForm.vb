@@ -627,6 +627,7 @@ Public Class PrintSettingsForm
     End Sub
 
     Private Sub SyncPrintStyleFromControls()
+        ' Kalınlık kaynağı
         If rdoWeightByColor.Checked Then
             LineWeightSource = "color"
         ElseIf rdoWeightMonochrome.Checked Then
@@ -634,6 +635,7 @@ Public Class PrintSettingsForm
         Else
             LineWeightSource = "layer"
         End If
+        ' Renk modu
         If rdoMonoMode.Checked Then
             ColorMode = "mono"
         ElseIf rdoGrayscaleMode.Checked Then
@@ -1216,23 +1218,7 @@ Public Class PrintSettingsForm
             SelectedPrinterName = cboPrinter.SelectedItem.ToString()
         End If
 
-        ' Kalınlık kaynağı
-        If rdoWeightByColor.Checked Then
-            LineWeightSource = "color"
-        ElseIf rdoWeightMonochrome.Checked Then
-            LineWeightSource = "mono"
-        Else
-            LineWeightSource = "layer"
-        End If
-
-        ' Renk modu
-        If rdoMonoMode.Checked Then
-            ColorMode = "mono"
-        ElseIf rdoGrayscaleMode.Checked Then
-            ColorMode = "grayscale"
-        Else
-            ColorMode = "color"
-        End If
+        SyncPrintStyleFromControls()
 
         ' Arkaplan: mono modunda arkaplan yazdırılmaz
         PrintBackground = chkPrintBackground.Checked
