@@ -516,20 +516,7 @@ Public Class BlockEntity
             el.CenterPoint = transformPoint(el.CenterPoint)
             el.MajorAxisEndPoint = transformPoint(el.MajorAxisEndPoint)
         ElseIf TypeOf ent Is HatchEntity Then
-            Dim h = DirectCast(ent, HatchEntity)
-            If h.BoundaryPoints IsNot Nothing Then
-                For i As Integer = 0 To h.BoundaryPoints.Count - 1
-                    h.BoundaryPoints(i) = transformPoint(h.BoundaryPoints(i))
-                Next
-            End If
-            If h.BoundaryLoops IsNot Nothing Then
-                For Each lp In h.BoundaryLoops
-                    If lp Is Nothing OrElse ReferenceEquals(lp, h.BoundaryPoints) Then Continue For
-                    For i As Integer = 0 To lp.Count - 1
-                        lp(i) = transformPoint(lp(i))
-                    Next
-                Next
-            End If
+            DirectCast(ent, HatchEntity).TransformBoundary(transformPoint)
         ElseIf TypeOf ent Is LinearDimensionEntity Then
             Dim ld = DirectCast(ent, LinearDimensionEntity)
             ld.StartPoint = transformPoint(ld.StartPoint)
