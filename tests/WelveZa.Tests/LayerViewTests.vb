@@ -270,28 +270,20 @@ Public Class LayerViewTests
             Dim before = f.viewport.Scale
             Type(f, "ze")
             Dim area = Ctl(Of Control)(f, "PanelCanvas").ClientRectangle
-            For Each p In {line.StartPoint, line.EndPoint}
-                Dim s = f.WorldToScreen(p)
-                Assert.True(area.Contains(CInt(s.X), CInt(s.Y)), s.ToString())
-            Next
+            Dim lineInView = Sub()
+                                 For Each p In {line.StartPoint, line.EndPoint}
+                                     Dim s = f.WorldToScreen(p)
+                                     Assert.True(area.Contains(CInt(s.X), CInt(s.Y)), s.ToString())
+                                 Next
+                             End Sub
+            lineInView()
             Type(f, "zp")
             Assert.Equal(before, f.viewport.Scale, 3)
-        Finally
-            Close(f)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub ZoomExtentsFitsADrawingOfOnlyAHorizontalLine()
-        Dim f = NewForm()
-        Try
-            Dim line = AddLine(f, New PointF(500, 400), New PointF(560, 400))
+            ' a horizontal line alone has a box of zero height and still fits
+            line.EndPoint = New PointF(560, 400)
+            line.InvalidateBoundsCache()
             Type(f, "ze")
-            Dim area = Ctl(Of Control)(f, "PanelCanvas").ClientRectangle
-            For Each p In {line.StartPoint, line.EndPoint}
-                Dim s = f.WorldToScreen(p)
-                Assert.True(area.Contains(CInt(s.X), CInt(s.Y)), s.ToString())
-            Next
+            lineInView()
         Finally
             Close(f)
         End Try
