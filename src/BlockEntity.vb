@@ -383,10 +383,8 @@ Public Class BlockEntity
                 If ent Is Nothing Then Continue For
                 Dim cloned = ent.Clone()
                 If cloned Is Nothing Then Continue For
-                ' Block base point is already embedded in entity world coordinates; re-zero it.
-                If Math.Abs(BlockBasePoint.X) > 0.0001F OrElse Math.Abs(BlockBasePoint.Y) > 0.0001F Then
-                    OffsetClonedEntity(cloned, New PointF(-BlockBasePoint.X, -BlockBasePoint.Y))
-                End If
+                ' Inline entities are in world coordinates and are drawn where they are, so the
+                ' copies stay there too, whatever BlockBasePoint holds.
                 ' Children on layer "0", in any case, or with no layer take the instance's layer.
                 If String.IsNullOrEmpty(cloned.Layer) OrElse String.Equals(cloned.Layer, "0", StringComparison.OrdinalIgnoreCase) Then
                     cloned.Layer = Me.Layer

@@ -243,6 +243,11 @@ Public Class ModifyTests
             CallPrivate(f, "SelectAllEntities")
             Type(f, "explode")
             Assert.Equal({9.0F, 8.0F}, f.Entities.OfType(Of TextEntity)().Select(Function(t) t.Position.Y))
+            ' a block's own shapes, whatever base point it was read with
+            Dim blk = Add(f, New BlockEntity() With {.BlockName = "B", .BlockBasePoint = New PointF(1, 1), .Layer = "0"})
+            blk.Entities.Add(Line(2, 2, 3, 2))
+            Dim piece = DirectCast(blk.Explode().Single(), LineEntity)
+            Near(New PointF(2, 2), piece.StartPoint)
         Finally
             Close(f)
         End Try
