@@ -181,16 +181,17 @@ Public Class OffsetOperation
             End If
         End If
 
-        ' Averaged normals are rescaled to unit length. At a corner going +x then +y, (0,1) and
-        ' (-1,0) average to (-0.5,0.5) and become about (-0.707,0.707). If the path doubles back,
-        ' the normals cancel to zero and the vertex does not move.
+        ' The averaged normal is divided by its squared length, so a corner moves to where both
+        ' offset segments meet. At a corner going +x then +y, (0,1) and (-1,0) average to
+        ' (-0.5,0.5) and become (-1,1). If the path doubles back, the normals cancel to zero and
+        ' the vertex does not move.
         If normalCount > 0 Then
             avgNormalX /= normalCount
             avgNormalY /= normalCount
             Dim avgLength As Single = Math.Sqrt(avgNormalX * avgNormalX + avgNormalY * avgNormalY)
             If avgLength > 0 Then
-                avgNormalX /= avgLength
-                avgNormalY /= avgLength
+                avgNormalX /= avgLength * avgLength
+                avgNormalY /= avgLength * avgLength
             End If
         Else
             ' All adjacent segments have zero length, so the vertex stays in place.

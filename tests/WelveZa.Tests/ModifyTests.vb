@@ -482,6 +482,9 @@ Public Class ModifyTests
         Assert.Equal(New RectangleF(0.1F, 0.1F, 1.8F, 0.8F), DirectCast(OffsetOperation.OffsetEntity(r, 0.1F, "inside"), RectangleEntity).WorldRect)
         Assert.Equal(New RectangleF(-0.1F, -0.1F, 2.2F, 1.2F), DirectCast(OffsetOperation.OffsetEntity(r, 0.1F, "outside"), RectangleEntity).WorldRect)
         Assert.Null(OffsetOperation.OffsetEntity(l, 0, "left"))
+        ' a right-angle corner goes to where both offset sides meet
+        Dim pl As New PolylineEntity(New List(Of PointF) From {New PointF(0, 0), New PointF(2, 0), New PointF(2, 2)}, False)
+        Near(New PointF(1.5F, 0.5F), DirectCast(OffsetOperation.OffsetEntity(pl, 0.5F, "left"), PolylineEntity).Points(1), 0.01F)
     End Sub
 
     <Fact>
