@@ -371,13 +371,12 @@ Public Class MirrorOperation
         If originalBlock Is Nothing AndAlso Not hasInline Then Return Nothing
 
         ' Create a temporary mirrored version of the block
-        ' First, place copies of the block's entities at the insertion point
+        ' First, place copies of the block's entities as the reference shows them: Explode
+        ' applies its scale, rotation and insertion point.
         Dim localMirroredEnts As New List(Of Entity)
         ' The block's entities are cloned, so the stored definition is never modified.
-        For Each ent In If(hasInline, inlineBlock.Entities, originalBlock.Entities)
+        For Each ent In If(hasInline, inlineBlock.Entities, blockRef.Explode())
             Dim localEnt = ent.Clone()
-            ' Offset by the insertion point
-            If Not hasInline Then MoveEntityLocal(localEnt, blockRef.InsertionPoint.X, blockRef.InsertionPoint.Y)
             localMirroredEnts.Add(localEnt)
         Next
 
@@ -529,7 +528,8 @@ Public Class MirrorOperation
         ' the x-axis gives mirrored angles 0 and 270, an extent of 270. That is further from the
         ' original 90 than from 360 - 90, so the ends are swapped to give 270 to 0, which again
         ' spans 90 degrees.
-        If Math.Abs(mirroredExtent - originalExtent) > Math.Abs(mirroredExtent - (360 - originalExtent)) Then
+        ' A half circle is as near to both, and it is swapped too.
+        If Math.Abs(mirroredExtent - originalExtent) >= Math.Abs(mirroredExtent - (360 - originalExtent)) Then
             ' The mirrored arc goes in the wrong direction, swap angles
             finalStartAngle = mirroredEndAngle
             finalEndAngle = mirroredStartAngle
@@ -589,8 +589,9 @@ Public Class MirrorOperation
         Dim mirroredMajorAxis = MirrorPoint(el.MajorAxisEndPoint, mirrorLineStart, mirrorLineEnd)
 
         ' Calculate mirrored start and end angles
-        Dim mirroredEndAngle = (180 - el.EndAngle) Mod 360
-        Dim mirroredStartAngle = (180 - el.StartAngle) Mod 360
+        ' The mirrored minor axis points the other way, so a parameter t becomes -t.
+        Dim mirroredEndAngle = (360 - el.EndAngle) Mod 360
+        Dim mirroredStartAngle = (360 - el.StartAngle) Mod 360
 
         If mirroredEndAngle < 0 Then mirroredEndAngle += 360
         If mirroredStartAngle < 0 Then mirroredStartAngle += 360
@@ -684,7 +685,7 @@ Public Class MirrorOperation
             .Color = dimEnt.Color,
             .LineType = dimEnt.LineType,
             .LineWeight = dimEnt.LineWeight,
-            .DimensionLineOffset = dimEnt.DimensionLineOffset,
+            .DimensionLineOffset = -dimEnt.DimensionLineOffset,
             .TextOverride = dimEnt.TextOverride,
             .TextHeight = dimEnt.TextHeight
         }

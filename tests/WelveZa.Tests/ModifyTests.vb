@@ -488,6 +488,26 @@ Public Class ModifyTests
     End Sub
 
     <Fact>
+    Public Sub MirrorKeepsEachKindOnTheMirroredSide()
+        Dim a As New PointF(0, -1), b As New PointF(0, 1) ' the y axis
+        ' an upper half circle stays upper
+        Dim arc = MirrorOperation.MirrorEntity(New ArcEntity(New PointF(1, 0), 1, 0, 180), a, b)
+        Assert.True(arc.IsPointOnEntity(New PointF(-1, 1), 0.01F))
+        ' an elliptical arc keeps its quarter
+        Dim el = MirrorOperation.MirrorEntity(New EllipseEntity(New PointF(2, 0), New PointF(3, 0), 0.5F, 0, 90), a, b)
+        Assert.True(el.IsPointOnEntity(New PointF(-2.707F, 0.354F), 0.05F))
+        ' an aligned dimension line stays above the points it measures
+        Dim d = DirectCast(MirrorOperation.MirrorEntity(New AlignedDimensionEntity(New PointF(1, 0), New PointF(3, 0)) With {.DimensionLineOffset = 0.5F}, a, b), AlignedDimensionEntity)
+        Assert.Equal(-0.5F, d.DimensionLineOffset) ' the mirrored end lies left of its start
+        ' a block placed turned by 90°
+        BlockManager.CreateBlock("Turned", PointF.Empty, New List(Of Entity) From {Line(0, 0, 1, 0)})
+        Dim ref As New BlockEntity() With {.BlockName = "Turned", .InsertionPoint = New PointF(5, 0), .Rotation = 90}
+        Dim mirrored = DirectCast(MirrorOperation.MirrorEntity(ref, a, b), BlockEntity)
+        BlockManager.Blocks.Remove("Turned") : BlockManager.Blocks.Remove(mirrored.BlockName)
+        Near(New PointF(-5, 1), mirrored.Entities.OfType(Of LineEntity)().Single().EndPoint, 0.01F)
+    End Sub
+
+    <Fact>
     Public Sub TrimRemovesOnlyThePieceBetweenTheNearestCrossings()
         Dim f = NewForm()
         Try
