@@ -265,12 +265,13 @@ Partial Public Class Form1
 
             ElseIf TypeOf ent Is ArcEntity Then
                 Dim arc As ArcEntity = CType(ent, ArcEntity)
-                Dim bbox As RectangleF = arc.GetBoundingBox()
+                Dim bbox As New RectangleF(arc.CenterPoint.X - arc.Radius, arc.CenterPoint.Y - arc.Radius, arc.Radius * 2, arc.Radius * 2)
                 Dim topLeft As PointF = map(New PointF(bbox.Left, bbox.Bottom))
                 Dim bottomRight As PointF = map(New PointF(bbox.Right, bbox.Top))
-                ' Min and Abs give a valid rectangle whichever mapped corner ends up higher.
-                g.DrawEllipse(printPen, Math.Min(topLeft.X, bottomRight.X), Math.Min(topLeft.Y, bottomRight.Y),
-                             Math.Abs(bottomRight.X - topLeft.X), Math.Abs(bottomRight.Y - topLeft.Y))
+                ' Min and Abs give a valid rectangle whichever mapped corner ends up higher. The
+                ' page's Y points down, so the counterclockwise sweep starts at 360 - EndAngle.
+                g.DrawArc(printPen, Math.Min(topLeft.X, bottomRight.X), Math.Min(topLeft.Y, bottomRight.Y),
+                             Math.Abs(bottomRight.X - topLeft.X), Math.Abs(bottomRight.Y - topLeft.Y), 360 - arc.EndAngle, arc.SweepAngle)
 
             ElseIf TypeOf ent Is EllipseEntity Then
                 Dim ellipse As EllipseEntity = CType(ent, EllipseEntity)

@@ -877,10 +877,11 @@ Public Class PrintSettingsForm
 
             ElseIf TypeOf ent Is ArcEntity Then
                 Dim arc As ArcEntity = CType(ent, ArcEntity)
-                Dim bb = arc.GetBoundingBox()
+                Dim bb As New RectangleF(arc.CenterPoint.X - arc.Radius, arc.CenterPoint.Y - arc.Radius, arc.Radius * 2, arc.Radius * 2)
                 Dim tl = map(New PointF(bb.Left, bb.Bottom))
                 Dim br = map(New PointF(bb.Right, bb.Top))
-                g.DrawEllipse(drawPen, Math.Min(tl.X, br.X), Math.Min(tl.Y, br.Y), Math.Abs(br.X - tl.X), Math.Abs(br.Y - tl.Y))
+                ' Mapping flips Y, so the counterclockwise sweep starts at 360 - EndAngle.
+                g.DrawArc(drawPen, Math.Min(tl.X, br.X), Math.Min(tl.Y, br.Y), Math.Abs(br.X - tl.X), Math.Abs(br.Y - tl.Y), 360 - arc.EndAngle, arc.SweepAngle)
 
             ElseIf TypeOf ent Is EllipseEntity Then
                 Dim ell As EllipseEntity = CType(ent, EllipseEntity)

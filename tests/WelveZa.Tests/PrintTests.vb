@@ -24,6 +24,8 @@ Public Class PrintTests
         Dim f = FormWithLine()
         Try
             Dim line = f.Entities.OfType(Of LineEntity)().Single()
+            ' An upper half circle around the line's middle, inside the line's extent.
+            f.Entities.Add(New ArcEntity(New PointF(5, 2.5F), 1, 0, 180) With {.Layer = "0"})
             Dim a4 As New PaperSize("A4", 827, 1169)
             Dim area = DirectCast(CallPrivate(f, "ComputePrintAreaForSettings", f.Entities, a4, False, "1:100"), RectangleF)
             Using settings As New PrintSettingsForm With {.PrintEntities = f.Entities, .PrintLayerManager = DirectCast(GetField(f, "LayerManagerRef"), LayerManager)}
@@ -50,6 +52,12 @@ Public Class PrintTests
                     Assert.True(inked(onPage(line.EndPoint)))
                     ' Not mirrored top to bottom.
                     Assert.False(inked(onPage(New PointF(quarter.X, 2 * c.Y - quarter.Y))))
+                    ' The arc is printed as the arc, ending level with its centre, and so is it in
+                    ' the dialog's page preview.
+                    Assert.True(inked(onPage(New PointF(c.X - 1, c.Y))))
+                    g.Clear(Color.White)
+                    CallPrivate(settings, "DrawEntityForPreview", g, f.Entities.OfType(Of ArcEntity)().Single(), New Func(Of PointF, PointF)(AddressOf onPage.Invoke), 1.0F)
+                    Assert.True(inked(onPage(New PointF(c.X - 1, c.Y))))
                 End Using
             End Using
         Finally
