@@ -38,7 +38,6 @@ Public Class PrintPreviewFullScreenForm
         BuildToolStrip()
 
         AddHandler KeyDown, AddressOf OnFormKeyDown
-        AddHandler _previewControl.DoubleClick, AddressOf OnPreviewDoubleClick
         AddHandler _previewControl.MouseDoubleClick, AddressOf OnPreviewMouseDoubleClick
         AddHandler _previewControl.MouseClick, AddressOf OnPreviewMouseClick
         AddHandler Resize, AddressOf OnFormResize

@@ -105,6 +105,18 @@ Public Class PrintTests
     End Sub
 
     <Fact>
+    Public Sub ALeftDoubleClickOnThePreviewTurnsFullScreenOn()
+        Using doc As New PrintDocument(), preview As New PrintPreviewFullScreenForm(doc, "")
+            preview.Show()
+            Dim ctl = DirectCast(GetField(preview, "_previewControl"), Control)
+            For Each msg In {&H203, &H202} ' WM_LBUTTONDBLCLK, WM_LBUTTONUP
+                CallPrivate(ctl, "WndProc", Message.Create(ctl.Handle, msg, New IntPtr(1), IntPtr.Zero))
+            Next
+            Assert.True(CBool(GetField(preview, "_isFullScreen")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AreaPickOnTheCanvasReachesTheDialogAndRightClickCancelsIt()
         Dim f = FormWithLine()
         Try
