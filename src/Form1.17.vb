@@ -539,6 +539,9 @@ Partial Public Class Form1
                     OpenDXFFile(filePath)
                 End If
             End If
+            ' Each loader saves an undo state only once it has read the file. With none, the
+            ' cleared drawing starts over as a new one, with its layers and no file name.
+            If UndoStack.Count = 0 Then NewDrawing() : Return
 
             ' Shell ardından gelen dosyanın üst pencerede görünmesi için
             Me.Text = AnaformText + "[" & ACILANDOSYA & "]"

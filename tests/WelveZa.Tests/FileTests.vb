@@ -208,6 +208,12 @@ Public Class FileTests
             Assert.Equal(New PointF(3, 4), f.Entities.OfType(Of PointEntity)().Single().Position)
             Assert.Contains(sat, f.Text)
             Assert.Null(CallPrivate(appType, "GetPendingFilePath"))
+            ' A file that can't be read leaves a new drawing with its layers, under no file name.
+            Dim bad = Path.Combine(dir, "bozuk.jalmelio2d")
+            File.WriteAllText(bad, "bozuk")
+            Assert.Single(Answering(Sub(d) d.Close(), Sub() f.OpenFileFromCommandLine(bad)))
+            Assert.DoesNotContain(bad, f.Text)
+            Assert.Equal("0", DirectCast(GetField(f, "LayerManagerRef"), LayerManager).AktifKatman.Name)
         Finally
             Close(f)
             Directory.Delete(dir, True)
