@@ -17,6 +17,8 @@ Public Class PurgeManager
         ' All four steps append to the same Details list, in the order layers, text styles,
         ' dimension styles, blocks.
         Dim result As New PurgeResult()
+        ' A missing entity list counts as an empty drawing, so every unprotected item is unused.
+        If entities Is Nothing Then entities = New List(Of Entity)()
 
         ' --- KATMANLARI TEMİZLE ---
         If includeLayers Then
@@ -59,7 +61,6 @@ Public Class PurgeManager
         Dim usedLayerNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
         For Each ent As Entity In entities
-            ' The entities list itself must not be Nothing, because For Each over Nothing throws.
             ' Nothing entries and empty layer names are skipped.
             If ent IsNot Nothing AndAlso Not String.IsNullOrEmpty(ent.Layer) Then
                 usedLayerNames.Add(ent.Layer)
