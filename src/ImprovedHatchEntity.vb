@@ -75,8 +75,9 @@ Public Class ImprovedHatchEntity
             Select Case HatchPattern.ToUpper()
                 Case "LINE45"
                     ' Angles are in degrees. 0 gives horizontal lines and 90 vertical ones, so
-                    ' "LINE90" and "VERTICAL" draw the same, and "CROSS" draws both.
-                    DrawLinePattern(g, hatchPen, bounds, 45)
+                    ' "LINE90" and "VERTICAL" draw the same, and "CROSS" draws both. "LINE45"
+                    ' draws at PatternAngle, 45 by default.
+                    DrawLinePattern(g, hatchPen, bounds, PatternAngle)
                 Case "LINE90"
                     DrawLinePattern(g, hatchPen, bounds, 90)
                 Case "LINE135"
