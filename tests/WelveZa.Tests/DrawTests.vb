@@ -143,6 +143,11 @@ Public Class DrawTests
             Type(f, "polygon")
             Type(f, "2")
             Assert.Equal("Kenar sayısı 3 ile 1024 arasında olmalıdır", Status(f))
+            ' a count too big for an Integer gets the same answer, and the command keeps asking
+            Type(f, "99999999999")
+            Assert.Equal("Kenar sayısı 3 ile 1024 arasında olmalıdır", Status(f))
+            Assert.True(DirectCast(GetField(f, "_polygonCmd"), PolygonDrawCommand).IsActive)
+            Assert.Empty(f.Entities)
             Type(f, "5")
             Dim c = Click(f, New PointF(1, 1))
             Type(f, "2")

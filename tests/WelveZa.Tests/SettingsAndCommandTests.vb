@@ -62,20 +62,6 @@ Public Class SettingsAndCommandTests
     End Sub
 
     <Fact>
-    Public Sub PolygonRejectsAHugeSideCountAndKeepsAsking()
-        Dim f = NewForm()
-        Try
-            Type(f, "polygon")
-            Type(f, "99999999999")
-            Assert.Equal("Kenar sayısı 3 ile 1024 arasında olmalıdır", Status(f))
-            Assert.True(DirectCast(GetField(f, "_polygonCmd"), PolygonDrawCommand).IsActive)
-            Assert.Empty(f.Entities)
-        Finally
-            Close(f)
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub EscapeWithNoCommandEndsPanOrClearsTheSelection()
         Dim f = NewForm()
         Try
